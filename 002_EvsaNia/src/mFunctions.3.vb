@@ -1,0 +1,242 @@
+Imports Microsoft
+Imports System.Net
+Imports System.IO
+
+Partial Module mFunctions
+
+    Public Function FGetDataJson(ByVal myUrl As String, Optional ByVal myReturn As String = "1")
+        Dim objs
+        Dim objd As New System.Net.WebClient
+        Dim obji As String
+        Dim SourceStr, UrlSt As String
+        On Error GoTo L0
+
+        UrlSt = myUrl
+
+        If InStr(1, myUrl, "http://", CompareMethod.Text) > 0 _
+           Or
+           InStr(1, myUrl, "https://", CompareMethod.Text) > 0 _
+           Or
+           InStr(1, myUrl, "file:///", CompareMethod.Text) > 0 _
+           Or
+           My.Computer.FileSystem.FileExists(myUrl) Then
+
+            Dim reader As New StreamReader(objd.OpenRead(UrlSt))
+            If UCase(Right(myUrl, 4)) = ".DOC" Or UCase(Right(myUrl, 5)) = ".DOCX" Then
+                SourceStr = FGetWordText(myUrl)
+            Else
+                SourceStr = reader.ReadToEnd()
+            End If
+        Else
+            SourceStr = myUrl
+        End If
+
+        obji = SourceStr
+
+        If myReturn = "1" Or myReturn = "" Then
+            Return (FGetDataJsonTableParser(obji, True))
+        ElseIf myReturn = "0" Then
+            Return (FGetDataJsonTableParser(obji, False))
+        ElseIf myReturn = "?" Or Right(myReturn, 1) = ":" Then
+            If Len(obji) > 1000 Then
+                Return ("#LONG! (1000): " + Left(obji, 1000))
+            Else
+                Return (obji)
+            End If
+        Else
+
+            objs = CreateObject("scriptcontrol")
+            objs.UseSafeSubset = True
+            objs.Language = "JScript"
+            objs.Eval("var obj=(" + obji + ")")
+            objs.AddCode("function myFun1(){return obj." + myReturn + ";}")
+
+            Return (objs.Run("myFun1"))
+        End If
+
+        Exit Function
+L0:
+        psErrorText = "#FGDJ0:" + Err.Description
+        Return psErrorText
+    End Function
+
+    Function FGetDataJsonTableParser(lsJson As String, Optional lbFillDown As Boolean = True)
+        Dim llindex As Integer
+        Dim llc, llb, lli, llS, llD, llv, llcol, llaux, lbc As Long
+        Dim lResult, lResult2, lsfinal, lKeys, lSKeys
+        Dim vl As String
+        Dim ltitulo As String = ""
+        Dim ba, lbb, lbf As Long
+        Dim lbsubtitle As Boolean = False
+
+        On Error GoTo L3
+
+        ReDim lResult(1000, 100)
+        ReDim lKeys(100)
+        ReDim lSKeys(100)
+
+        llc = 0
+        ba = 0
+        llc = 0
+        llcol = 0
+        llaux = 0
+        lbc = 0
+
+        lsJson = LTrim(RTrim(Replace(lsJson, vbLf, "")))
+
+        If Left(lsJson, 1) = "[" Then
+            lsJson = "{main:" + lsJson + "}"
+        End If
+
+        Do            'Administrar Json
+
+            lResult2 = ""
+            llS = InStr(llindex + 1, lsJson, "{")
+            If llS = 0 Then llS = 32500
+            llD = InStr(llindex + 1, lsJson, "}")
+            If llD = 0 Then llD = 32500
+            llv = InStr(llindex + 1, lsJson, "[")
+            If llv = 0 Then llv = 32500
+            lli = InStr(llindex + 1, lsJson, "]")
+            If lli = 0 Then lli = 32500
+            llb = InStr(llindex + 1, lsJson, ",")
+            If llb = 0 Then llb = 32500
+
+            If (llS + llD + llv + lli + llb) / 5 = 32500 Then Exit Do  'Termina Parseo
+
+            If llS < llD And llS < llv And llS < lli And llS < llb Then 'Hay un Objeto
+
+                llc = llc + 1
+
+                llindex = llS
+
+            ElseIf llD < llv And llD < lli And llD < llb And llD < llS Then 'Corte de un objeto
+
+                vl = LTrim(RTrim(Mid(lsJson, llindex + 1, llD - llindex - 1)))
+
+                If InStr(1, vl, ":") > 0 Then
+                    lResult2 = Split(vl, ":")
+                    If Len(lResult(0, llcol)) = 0 Then
+                        lResult(0, llcol) = ltitulo & IIf(Len(ltitulo) > 0, ".", "") & Replace(lResult2(0), Chr(34), "")
+                    End If
+                    lResult(llc, llcol) = lResult2(1)
+                    llcol = lSKeys(ba) - 1
+                End If
+
+                llindex = llD
+
+            ElseIf llv < lli And llv < llb And llv < llS And llv < llD Then 'Hay una Lista
+
+                ba = ba + 1
+
+                vl = LTrim(RTrim(Mid(lsJson, llindex + 1, llv - llindex - 1)))
+
+                If InStr(1, vl, ":") > 0 Then
+
+                    lResult2 = Split(vl, ":")
+
+                    lKeys(ba) = Replace(ltitulo & IIf(Len(ltitulo) > 0, ".", "") & Replace(lResult2(0), Chr(34), ""), " ", "")
+                    lSKeys(ba) = llcol
+                    Dim result As String = Join(lKeys, " ")
+
+                    ltitulo = Replace(Trim(result), " ", "")
+                    ltitulo = Replace(ltitulo, "main", "")
+
+                End If
+
+                llc = llc - 1
+
+                llindex = llv
+
+            ElseIf lli < llb And lli < llS And lli < llD And lli < llv Then 'Corte de una lista, se reinicia
+
+                vl = LTrim(RTrim(Mid(lsJson, llindex + 1, lli - llindex - 1)))
+
+                If Len(vl) > 0 Then
+                    If InStr(1, vl, ":") > 0 Then 'Hay un Par Atributo - Valor
+
+                        lResult2 = Split(vl, ":")
+
+                        If Len(lResult(0, llcol)) = 0 Then
+                            lResult(0, llcol) = Replace(ltitulo & IIf(Len(ltitulo) > 0, ".", "") & Replace(lResult2(0), Chr(34), ""), " ", "")
+                        End If
+
+                        lResult(llc, llcol) = lResult2(1)
+
+                    Else
+                        llc = llc + 1
+                        If Len(lResult(0, llcol)) = 0 Then
+                            lResult(0, llcol) = Replace(ltitulo & IIf(Len(ltitulo) > 0, ".", "") & Replace(lResult2(0), Chr(34), ""), " ", "")
+                        End If
+                        lResult(llc, llcol) = vl
+                        llcol = lSKeys(ba) - 1
+
+                    End If
+                Else
+                    llcol = lSKeys(ba) - 1
+                End If
+                ba = ba - 1
+
+                llcol = lSKeys(ba) - 1
+
+                llindex = lli
+
+            ElseIf llb < llS And llb < llD And llb < llv And llb < lli Then 'Estamos en medio de un item normal.
+
+                vl = LTrim(RTrim(Mid(lsJson, llindex + 1, llb - llindex - 1)))
+
+                If Len(vl) > 0 Then
+                    If InStr(1, vl, ":") > 0 Then
+                        lResult2 = Split(vl, ":")
+                        If Len(lResult(0, llcol)) = 0 Then
+                            lResult(0, llcol) = Replace(ltitulo & IIf(Len(ltitulo) > 0, ".", "") & Replace(lResult2(0), Chr(34), ""), " ", "")
+                        End If
+                        lResult(llc, llcol) = lResult2(1)
+                    Else
+                        llc = llc + 1
+                        If Len(lResult(0, llcol)) = 0 Then
+                            lResult(0, llcol) = lKeys(ba)
+                        End If
+
+                        lResult(llc, llcol) = vl
+                        llcol = lSKeys(ba) - 1
+                    End If
+                End If
+
+                llcol = llcol + 1
+
+                If llcol > lbc Then lbc = llcol
+
+                llindex = llb
+
+            End If
+
+        Loop
+
+        If lbFillDown Then
+            ReDim lsfinal(llc, lbc)
+            For lbf = 0 To llc
+                For lbb = 0 To lbc
+
+                    If Len(lResult(lbf, lbb)) = 0 Then
+                        lResult(lbf, lbb) = lResult(lbf - 1, lbb)
+                    End If
+                    lsfinal(lbf, lbb) = LTrim(RTrim(lResult(lbf, lbb)))
+
+                Next
+            Next
+
+            FGetDataJsonTableParser = lsfinal
+        Else
+            FGetDataJsonTableParser = lResult
+        End If
+
+        lResult = 0
+        Exit Function
+
+L3:
+        Return ("#0:" + Err.Description)
+
+    End Function
+
+End Module
