@@ -600,4 +600,11 @@ SkipErrorHandlerUsage:
 
     End Sub
 
+
+    ''' <summary>
+    ''' The values of a range of a closed workbook, as Range.Value gives them, through FGetExcelValue.
+    ''' </summary>
+    Function AFnExternalFileData(ByVal lsFolder As String, ByVal lsFileName As String, ByVal lsShtName As String, ByVal lsRngAddr As String) As Object
+        Return FGetExcelValue(lsFolder & "\" & lsFileName, lsShtName, lsRngAddr)
+    End Function
 End Module

@@ -402,4 +402,59 @@ ErrorHandler:
 ErrorHandler:
         FGetHtmlTableHtmlFile = "FGHTHF0!:" & Err.Description
     End Function
+
+    ''' <summary>
+    ''' Converts a table as the parameters say, with the words of PArrayDataIntoASheet:
+    ''' UnPivot=1 (before Transpose), Transpose=1 and AddLabels=1 (a row of F1, F2... on top).
+    ''' </summary>
+    Function FConvertTable(ByVal lvTable As Object, ByVal lsWhatToDo As String)
+        Dim lbTranspose As Boolean = False
+        Dim lbUnpivot As Boolean = False
+        Dim lbAddLabels As Boolean = False
+        Dim lvOut(0, 0)
+        Dim llRow, llCol As Long
+        On Error Resume Next
+        lbTranspose = "0" & FGetParValue("Transpose", lsWhatToDo, ";")
+        lbUnpivot = "0" & FGetParValue("UnPivot", lsWhatToDo, ";")
+        lbAddLabels = "0" & FGetParValue("AddLabels", lsWhatToDo, ";")
+        On Error GoTo L0
+        If Not IsArray(lvTable) Then
+            If Not lbAddLabels Then Return lvTable
+            ReDim lvOut(1, 0)
+            lvOut(0, 0) = "F1"
+            lvOut(1, 0) = lvTable
+            Return lvOut
+        End If
+        If UBound(lvTable) = -1 Then Return lvTable
+        If lbUnpivot Then
+            lvTable = FUnpivot2(lvTable)
+        ElseIf lbTranspose Then
+            lvTable = FTranspose(lvTable)
+        End If
+        If lbAddLabels Then
+            ReDim lvOut(UBound(lvTable, 1) - LBound(lvTable, 1) + 1, UBound(lvTable, 2) - LBound(lvTable, 2))
+            For llCol = 0 To UBound(lvOut, 2)
+                lvOut(0, llCol) = "F" & llCol + 1
+                For llRow = 1 To UBound(lvOut, 1)
+                    lvOut(llRow, llCol) = lvTable(LBound(lvTable, 1) + llRow - 1, LBound(lvTable, 2) + llCol)
+                Next
+            Next
+            lvTable = lvOut
+        End If
+        Return lvTable
+L0:
+        Return "#0:" & Err.Description
+    End Function
+
+    ''' <summary>
+    ''' Turns ";\"-separated text into table rows: each ";\" starts a row and ";" parts it into
+    ''' cells, so ";\a;b;\c;d" gives two rows of two cells.
+    ''' </summary>
+    Function s2f(ByVal lsText As String) As String
+        Dim lsRow As String
+        s2f = ""
+        For Each lsRow In Split(Mid(lsText, 3), ";\")
+            s2f = s2f & "<tr><td>" & Replace(lsRow, ";", "</td><td>") & "</td></tr>"
+        Next
+    End Function
 End Module

@@ -440,4 +440,11 @@ L1:
 
     End Function
 
+    ''' <summary>
+    ''' Writes the text as one line of the file: "A" appends it, any other mode replaces the file.
+    ''' </summary>
+    Public Sub SaveToFile(ByVal lsFileName As String, ByVal lsText As String, Optional ByVal lsMode As String = "W")
+        My.Computer.FileSystem.WriteAllText(lsFileName, lsText & vbCrLf, UCase(lsMode) = "A")
+    End Sub
+
 End Module

@@ -403,4 +403,19 @@ pxError:
         Next oneProcess
     End Sub
 
+
+    ''' <summary>
+    ''' Posts the query (name=value pairs joined by "&amp;") to the web service and returns its answer.
+    ''' The service address is WebServiceUrl= in EvsaNia.ini, so a run can point it at any host.
+    ''' </summary>
+    Function AFnAwsPutValueByHttpPost(ByVal lsQuery As String) As String
+        On Error GoTo LError
+        Dim lsUrl As String = FGetDataText(psEvsaNiaDocumentsFolder & "\EvsaNia.ini", "", "WebServiceUrl=.*\r?", "WebServiceUrl= \r", "")
+        Using loClient As New System.Net.WebClient
+            loClient.Headers(System.Net.HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
+            Return loClient.UploadString(lsUrl, "POST", lsQuery)
+        End Using
+LError:
+        Return "#AWS1:" & Err.Description
+    End Function
 End Module

@@ -210,4 +210,24 @@ LExit:
         poCell = Nothing
         poSheet = Nothing
     End Function
+
+    ''' <summary>
+    ''' Uploads the local file over FTP as lsRemoteName. lsFtpString holds "ftp=host;uid=user;pwd=password".
+    ''' Returns "OK", or the error text starting with "#FFU0:".
+    ''' </summary>
+    Function FFileUpload(ByVal lsLocalFile As String, ByVal lsRemoteName As String, ByVal lsFtpString As String) As String
+        On Error GoTo LError
+        Dim loRequest As System.Net.FtpWebRequest
+        loRequest = System.Net.WebRequest.Create("ftp://" & FGetParValue("ftp", lsFtpString, ";") & "/" & lsRemoteName)
+        loRequest.Method = System.Net.WebRequestMethods.Ftp.UploadFile
+        loRequest.Credentials = New System.Net.NetworkCredential(CStr(FGetParValue("uid", lsFtpString, ";")), CStr(FGetParValue("pwd", lsFtpString, ";")))
+        Dim laBytes() As Byte = My.Computer.FileSystem.ReadAllBytes(lsLocalFile)
+        Using loStream = loRequest.GetRequestStream()
+            loStream.Write(laBytes, 0, laBytes.Length)
+        End Using
+        loRequest.GetResponse().Close()
+        Return "OK"
+LError:
+        Return "#FFU0:" & Err.Description
+    End Function
 End Module

@@ -119,4 +119,11 @@ ErrorHandler:
         MsgBox(Err.Description, vbCritical, psApplSelbezaName)
     End Sub
 
+    '################################################################################
+    ''' <summary>
+    ''' A double-click on an =AFnAFQL (old: GETDATAAFQL) cell shows the query that the cell holds.
+    ''' </summary>
+    Public Sub GETDATAAFQL_OnDoubleClick()
+        PMsgBoxFormShow(poExcelApp.ActiveCell.Formula, psApplSelbezaName)
+    End Sub
 End Module

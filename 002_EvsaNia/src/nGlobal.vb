@@ -30,6 +30,7 @@ Public Module nGlobal
         If psExcelVerNo >= "15" Then ' Only for version 2013(15) or higher
             With poExcelApp
                 oWbk = .Workbooks.Add
+                poHiddenWbk = oWbk ' Kept for PEndSelbeza, which closes it
                 Dim oSht = oWbk.activesheet ' Hides the opened workbook
                 pv1 = psApplSelbezaName
                 psEN = "{{pv1}} message for those who have unhidden this sheet (workbook hidden):" ' 1

@@ -1,0 +1,157 @@
+' Stand-in for Excel's Worksheet, over a ClosedXML worksheet.
+Imports ClosedXML.Excel
+
+Namespace Microsoft.Office.Interop.Excel
+    Public Class Worksheet
+        Private ReadOnly moBook As Workbook
+        Friend ReadOnly moXl As IXLWorksheet
+        Private moActiveCell As Range
+        Private moSelection As Object
+
+        Friend Sub New(loBook As Workbook, loXl As IXLWorksheet)
+            moBook = loBook
+            moXl = loXl
+        End Sub
+        Public ReadOnly Property Application As Application
+            Get
+                Return moBook.Application
+            End Get
+        End Property
+        Public ReadOnly Property Parent As Workbook
+            Get
+                Return moBook
+            End Get
+        End Property
+        Public Property Name As String
+            Get
+                Return moXl.Name
+            End Get
+            Set(value As String)
+                moXl.Name = value
+            End Set
+        End Property
+        Public ReadOnly Property Index As Integer
+            Get
+                Return moBook.moSheets.moList.IndexOf(Me) + 1
+            End Get
+        End Property
+        Public ReadOnly Property Type As XlSheetType = XlSheetType.xlWorksheet
+        ''' <summary>-1 visible, 0 hidden, 2 very hidden, as Excel's XlSheetVisibility.</summary>
+        Public Property Visible As Object
+            Get
+                Return If(moXl.Visibility = XLWorksheetVisibility.Visible, -1, If(moXl.Visibility = XLWorksheetVisibility.Hidden, 0, 2))
+            End Get
+            Set(value As Object)
+                Dim liValue As Integer = CInt(value)
+                moXl.Visibility = If(liValue = -1 Or liValue = 1, XLWorksheetVisibility.Visible, If(liValue = 0, XLWorksheetVisibility.Hidden, XLWorksheetVisibility.VeryHidden))
+            End Set
+        End Property
+
+        Public ReadOnly Property Range(Cell1 As Object, Optional Cell2 As Object = Nothing) As Range
+            Get
+                Dim loFirst As Range = If(TypeOf Cell1 Is Range, CType(Cell1, Range), Parse(CStr(Cell1)))
+                If Cell2 Is Nothing Then Return loFirst
+                Dim loLast As Range = If(TypeOf Cell2 Is Range, CType(Cell2, Range), Parse(CStr(Cell2)))
+                Return New Range(Me, Math.Min(loFirst.R1, loLast.R1), Math.Min(loFirst.C1, loLast.C1), Math.Max(loFirst.R2, loLast.R2), Math.Max(loFirst.C2, loLast.C2))
+            End Get
+        End Property
+
+        Friend Function Parse(lsAddress As String) As Range
+            lsAddress = lsAddress.Trim()
+            Dim liBang As Integer = lsAddress.LastIndexOf("!"c)
+            If liBang > 0 Then
+                Dim lsSheet As String = lsAddress.Substring(0, liBang).Trim("'"c)
+                If lsSheet.Contains("]") Then lsSheet = lsSheet.Substring(lsSheet.IndexOf("]"c) + 1)
+                Return moBook.Sheets.Item(lsSheet).Parse(lsAddress.Substring(liBang + 1))
+            End If
+            Dim loAreas As New List(Of Range)
+            For Each lsPart In lsAddress.Split(","c)
+                loAreas.Add(ParseArea(lsPart.Trim()))
+            Next
+            If loAreas.Count = 1 Then Return loAreas(0)
+            Return New Range(loAreas)
+        End Function
+
+        Private Function ParseArea(lsArea As String) As Range
+            Dim loMatch = Text.RegularExpressions.Regex.Match(lsArea.Replace("$", ""), "^([A-Za-z]{0,3})(\d*)(?::([A-Za-z]{0,3})(\d*))?$")
+            If Not loMatch.Success OrElse (loMatch.Groups(1).Value = "" And loMatch.Groups(2).Value = "") Then
+                Dim loName As IXLDefinedName = Nothing
+                If Not moXl.DefinedNames.TryGetValue(lsArea, loName) AndAlso Not moBook.moXl.DefinedNames.TryGetValue(lsArea, loName) Then
+                    Throw New ArgumentException("Method 'Range' of object '_Worksheet' failed")
+                End If
+                Dim loXlRange = loName.Ranges.First()
+                Dim loSheet = moBook.moSheets.moList.First(Function(s) s.moXl Is loXlRange.Worksheet)
+                Return New Range(loSheet, loXlRange.FirstRow().RowNumber(), loXlRange.FirstColumn().ColumnNumber(), loXlRange.LastRow().RowNumber(), loXlRange.LastColumn().ColumnNumber())
+            End If
+            Dim lsCol1 = loMatch.Groups(1).Value, lsRow1 = loMatch.Groups(2).Value
+            Dim lsCol2 = If(loMatch.Groups(3).Success, loMatch.Groups(3).Value, lsCol1)
+            Dim lsRow2 = If(loMatch.Groups(4).Success, loMatch.Groups(4).Value, lsRow1)
+            Dim liR1 = If(lsRow1 = "", 1, CInt(lsRow1)), liR2 = If(lsRow2 = "", XLHelper.MaxRowNumber, CInt(lsRow2))
+            Dim liC1 = If(lsCol1 = "", 1, XLHelper.GetColumnNumberFromLetter(lsCol1)), liC2 = If(lsCol2 = "", XLHelper.MaxColumnNumber, XLHelper.GetColumnNumberFromLetter(lsCol2))
+            Return New Range(Me, liR1, liC1, liR2, liC2)
+        End Function
+
+        Public Property Cells(Optional RowIndex As Object = Nothing, Optional ColumnIndex As Object = Nothing) As Object
+            Get
+                Dim loAll As New Range(Me, 1, 1, XLHelper.MaxRowNumber, XLHelper.MaxColumnNumber)
+                If RowIndex Is Nothing Then Return loAll
+                Return loAll.Cell(RowIndex, ColumnIndex)
+            End Get
+            Set(value As Object)
+                CType(Cells(RowIndex, ColumnIndex), Range).Value() = value
+            End Set
+        End Property
+        Public ReadOnly Property Rows(Optional RowIndex As Object = Nothing) As Range
+            Get
+                If RowIndex Is Nothing Then Return CType(Cells(), Range)
+                Return New Range(Me, CInt(RowIndex), 1, CInt(RowIndex), XLHelper.MaxColumnNumber)
+            End Get
+        End Property
+        Public ReadOnly Property Columns(Optional ColumnIndex As Object = Nothing) As Range
+            Get
+                If ColumnIndex Is Nothing Then Return CType(Cells(), Range)
+                Dim liCol As Integer = If(TypeOf ColumnIndex Is String, XLHelper.GetColumnNumberFromLetter(CStr(ColumnIndex)), CInt(ColumnIndex))
+                Return New Range(Me, 1, liCol, XLHelper.MaxRowNumber, liCol)
+            End Get
+        End Property
+        ''' <summary>From A1 to the last used cell; A1 alone on an empty sheet.</summary>
+        Public ReadOnly Property UsedRange As Range
+            Get
+                Dim loUsed = moXl.RangeUsed(XLCellsUsedOptions.AllContents)
+                If loUsed Is Nothing Then Return New Range(Me, 1, 1, 1, 1)
+                Return New Range(Me, loUsed.FirstRow().RowNumber(), loUsed.FirstColumn().ColumnNumber(), loUsed.LastRow().RowNumber(), loUsed.LastColumn().ColumnNumber())
+            End Get
+        End Property
+        Public ReadOnly Property ActiveCell As Range
+            Get
+                If moActiveCell Is Nothing Then moActiveCell = New Range(Me, 1, 1, 1, 1)
+                Return moActiveCell
+            End Get
+        End Property
+        Public ReadOnly Property Selection As Object
+            Get
+                Return If(moSelection, ActiveCell)
+            End Get
+        End Property
+        Friend Sub SelectRange(loRange As Range)
+            moSelection = loRange
+            moActiveCell = loRange.Cell(1, 1)
+        End Sub
+
+        Public Sub Activate()
+            moBook.Activate()
+            moBook.moActiveSheet = Me
+            Application.RaiseSheetActivate(Me)
+        End Sub
+        Public Sub [Select](Optional Replace As Object = Nothing)
+            Activate()
+        End Sub
+        Public Sub Calculate()
+            Application.RaiseSheetCalculate(Me)
+        End Sub
+        Public Sub Delete()
+            moBook.moSheets.Removed(Me)
+            moXl.Delete()
+        End Sub
+    End Class
+End Namespace
