@@ -1,0 +1,40 @@
+Imports Microsoft.Office.Interop
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Does Excel's part, as the example host does: one Excel stand-in for the whole run (the add-in's
+''' poExcelApp attaches to it once), the add-in workbook EvsaNia.xlam whose macros are a cEvsaNia made
+''' with CreateObject, and a fresh HOME for each start.
+''' </summary>
+Public NotInheritable Class Host
+    Public Shared ReadOnly Excel As New Excel.Application()
+    Public Shared AddIn As Object
+    Public Shared EvsaNia As Object
+    Public Shared Home As String
+
+    ''' <summary>Starts the add-in as Excel does when it opens it; the demo welcome is answered with OK.</summary>
+    Public Shared Sub Start()
+        Dialogs.Reset()
+        Microsoft.Office.Interop.Excel.Application.Running = Excel
+        Home = Path.Combine(Path.GetTempPath(), "evsania-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(Home, "EvsaNia"))
+        Environment.SetEnvironmentVariable("HOME", Home)
+        AddIn = Excel.Workbooks.Open(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EvsaNia.xlam"))
+        EvsaNia = CreateObject("EvsaNia.EvsaNia")
+        AddIn.Macros = EvsaNia
+        EvsaNia.PStartSelbeza()
+    End Sub
+
+    ''' <summary>A workbook made by the test and opened as the user would open it.</summary>
+    Public Shared Function OpenBook(lsName As String, ParamArray laCells() As String) As Object
+        Dim loBook = Excel.Workbooks.Add()
+        For liCell = 0 To laCells.Length - 1 Step 2
+            loBook.ActiveSheet.Range(laCells(liCell)).Value = laCells(liCell + 1)
+        Next
+        Dim lsFile = Path.Combine(Home, lsName)
+        loBook.SaveAs(lsFile)
+        loBook.Close()
+        Return Excel.Workbooks.Open(lsFile)
+    End Function
+End Class
