@@ -26,6 +26,24 @@ Public NotInheritable Class Host
         EvsaNia.PStartSelbeza()
     End Sub
 
+    ''' <summary>A script workbook made by the test: each row (library, object, command, parameters) from row 11, then the script started as the user starts it (ByUser=1), with the demo draws made repeatable by the seed.</summary>
+    Public Shared Function RunScript(lsName As String, liSeed As Integer, ParamArray laRows()() As String) As Object
+        Dim loBook = MakeScript(lsName, laRows)
+        Rnd(-1)
+        Randomize(liSeed)
+        EvsaNia.PStartScript0("ByUser=1")
+        Return loBook
+    End Function
+    Public Shared Function MakeScript(lsName As String, ParamArray laRows()() As String) As Object
+        Dim loBook = OpenBook(lsName)
+        For liRow = 0 To laRows.Length - 1
+            For liCol = 0 To laRows(liRow).Length - 1
+                loBook.ActiveSheet.Cells(11 + liRow, liCol + 1).Value = laRows(liRow)(liCol)
+            Next
+        Next
+        Return loBook
+    End Function
+
     ''' <summary>A workbook made by the test and opened as the user would open it.</summary>
     Public Shared Function OpenBook(lsName As String, ParamArray laCells() As String) As Object
         Dim loBook = Excel.Workbooks.Add()

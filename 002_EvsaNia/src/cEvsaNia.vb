@@ -22,4 +22,12 @@ Public Class cEvsaNia
     End Sub
 #End Region
 
+#Region "Add-in workbook macros, called back through poExcelApp.Run"
+    ''' <summary>Schedules the restart of the script at pvNextStartTime (Selbeza.ScriptManager|Restart).</summary>
+    Public Function EvsaNiaOnTimeStart() As Object
+        poExcelApp.OnTime(pvNextStartTime, "'EvsaNia.xlam'!PStartScript0")
+        Return pvNextStartTime
+    End Function
+#End Region
+
 End Class

@@ -40,7 +40,7 @@ Module mForeignLibrary
 
         ' With no address, the result is not written to any sheet.
         If lsStorageAddress <> "" Then
-            Call PArrayDataIntoASheet(lvResult, lsStorageAddress)
+            Call PArrayDataIntoASheet(lvResult, "PasteTo=" & lsStorageAddress)
         End If
 
 

@@ -227,7 +227,6 @@ Partial Module mFunctions
                     psEN = "Type a value for the " & IIf(lbIsItHiddenPar, "hidden ", "") & "user parameter:  "
                     psPL = "Wprowadź wartość " & IIf(lbIsItHiddenPar, "ukrytego ", "") & "parametru użytkownika:  "
                     PFormInputBoxShow(FMB() & vbCr & vbCr & WhatToGet, lbIsItHiddenPar, psApplSelbezaName)
-                    PFormInputBoxShow(FMB() & vbCr & vbCr & WhatToGet, lbIsItHiddenPar, psApplSelbezaName)
 
                     ' When the input box text is not a string, the default message is returned
                     ' unchanged.

@@ -390,12 +390,14 @@ NextLine:
         End With
         ' The last used row is the first used row plus the row count minus one; for a used range
         ' over rows 3 to 40 that is 3 + 38 - 1 = 40. Old results below the summary row are cleared
-        ' so a shorter run leaves no stale statuses.
+        ' so a shorter run leaves no stale statuses; with none below, nothing is cleared.
+        If loScriptSheet.UsedRange.Rows(1).Row + loScriptSheet.UsedRange.Rows.Count - 1 > liLineEnd Then
         With loScriptSheet.Range("$E$" & Format(liLineEnd + 1, "#0") & ":$E$" & Format(loScriptSheet.UsedRange.Rows(1).Row + loScriptSheet.UsedRange.Rows.Count - 1, "#0"))
             If lbTrace Or lbDemoSymbol Then MsgBox("pStartScript.ClearingAddress: " & .address)
             .clearcontents()
             .clearformats()
         End With
+        End If
     Else
         ' When no row was processed the sheet is not treated as a script; the message appears only
         ' for an interactive start.

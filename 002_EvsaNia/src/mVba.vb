@@ -262,7 +262,7 @@ L4:
         lsRng = FGetPartFromAddress("RNG", lsPasteTo)
         ' An empty range address means A1, and an invalid one is also replaced by A1 in L2.
         If lsRng = "" Then lsRng = "A1"
-        lvRange = lvWorksheet.range(lsRng)
+        lvRange = lvWorksheet.range(Replace(lsRng, "+", ""))
 
         'Skasowanie zawartosci obszaru programu, jezeli to on
         'Jezeli plus, to po _+. Jezeli 'Clear', to po nadpisaniu

@@ -12,6 +12,8 @@ Namespace Microsoft.Office.Interop.Excel
         Friend moActive As Workbook
         Private moAddIns As New List(Of Workbook)
         Public ReadOnly SentKeys As New List(Of String)
+        ''' <summary>The objects that serve the macros of workbooks by file name, as a workbook's VBA project would; Workbooks.Open hands each to its workbook.</summary>
+        Public ReadOnly MacroServers As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Public ReadOnly Scheduled As New List(Of KeyValuePair(Of Date, String))
 
         Public Event SheetBeforeDoubleClick(Sh As Object, Target As Object, ByRef Cancel As Boolean)

@@ -303,7 +303,13 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
         Friend Sub Style(loAction As Action(Of IXLStyle))
             For Each loArea In moAreas
-                loAction(loArea.Xl.Style)
+                If loArea.C1 = 1 And loArea.C2 = XLHelper.MaxColumnNumber Then
+                    loAction(moSheet.moXl.Rows(loArea.R1, loArea.R2).Style)
+                ElseIf loArea.R1 = 1 And loArea.R2 = XLHelper.MaxRowNumber Then
+                    loAction(moSheet.moXl.Columns(loArea.C1, loArea.C2).Style)
+                Else
+                    loAction(loArea.Xl.Style)
+                End If
             Next
         End Sub
         Friend ReadOnly Property FirstStyle As IXLStyle
@@ -394,6 +400,31 @@ Namespace Microsoft.Office.Interop.Excel
         Private Function UsedCells() As IEnumerable(Of IXLCell)
             Return moSheet.moXl.CellsUsed(XLCellsUsedOptions.All).Where(Function(c) c.Address.RowNumber >= R1 AndAlso c.Address.RowNumber <= R2 AndAlso c.Address.ColumnNumber >= C1 AndAlso c.Address.ColumnNumber <= C2).ToList()
         End Function
+
+        ''' <summary>Inserts cells here, moving the others down (whole rows, or a block) or right (whole columns).</summary>
+        Public Sub Insert(Optional Shift As Object = Nothing, Optional CopyOrigin As Object = Nothing)
+            If C1 = 1 And C2 = XLHelper.MaxColumnNumber Then
+                moSheet.moXl.Row(R1).InsertRowsAbove(R2 - R1 + 1)
+            ElseIf R1 = 1 And R2 = XLHelper.MaxRowNumber Then
+                moSheet.moXl.Column(C1).InsertColumnsBefore(C2 - C1 + 1)
+            Else
+                Xl.InsertRowsAbove(R2 - R1 + 1)
+            End If
+        End Sub
+        ''' <summary>Deletes the cells, moving the others up (rows and blocks) or left (whole columns); the whole sheet is emptied.</summary>
+        Public Sub Delete(Optional Shift As Object = Nothing)
+            If C1 = 1 And C2 = XLHelper.MaxColumnNumber And R1 = 1 And R2 = XLHelper.MaxRowNumber Then
+                moSheet.moXl.Clear()
+            ElseIf C1 = 1 And C2 = XLHelper.MaxColumnNumber Then
+                moSheet.moXl.Rows(R1, R2).Delete()
+            ElseIf R1 = 1 And R2 = XLHelper.MaxRowNumber Then
+                moSheet.moXl.Columns(C1, C2).Delete()
+            Else
+                Xl.Delete(XLShiftDeletedCells.ShiftCellsUp)
+            End If
+        End Sub
+        Public Sub Calculate()
+        End Sub
 
         Public Sub [Select]()
             moSheet.Activate()

@@ -3,6 +3,7 @@
 Imports System.IO
 Imports System.Reflection
 Imports ClosedXML.Excel
+Imports System.Xml.Linq
 
 Namespace Microsoft.Office.Interop.Excel
     Public Class Workbooks
@@ -75,9 +76,34 @@ Namespace Microsoft.Office.Interop.Excel
             If Not File.Exists(lsFull) Then Throw New FileNotFoundException("'" & Filename & "' could not be found.", Filename)
             Dim loBook As New Workbook(moApp, lsFull)
             loBook.SetName(Path.GetFileName(lsFull), Path.GetDirectoryName(lsFull))
+            moApp.MacroServers.TryGetValue(loBook.Name, loBook.Macros)
             moList.Add(loBook)
             moApp.Activated(loBook)
             moApp.RaiseWorkbookOpen(loBook)
+            Return loBook
+        End Function
+
+        ''' <summary>Imports an XML file as a list: one row for each child of the root, one column for each of their attributes and child elements.</summary>
+        Public Function OpenXML(Filename As String, Optional Stylesheets As Object = Nothing, Optional LoadOption As Object = Nothing) As Workbook
+            Dim loXml = XDocument.Load(Filename.Replace("\"c, "/"c))
+            Dim loBook = Add()
+            Dim loSheet = CType(loBook.Sheets.Item(1), Worksheet).moXl
+            Dim loColumns As New List(Of String)
+            Dim liRow As Integer = 1
+            For Each loRecord In loXml.Root.Elements()
+                liRow += 1
+                Dim loFields = loRecord.Attributes().Select(Function(a) New KeyValuePair(Of String, String)(a.Name.LocalName, a.Value)).Concat(
+                               loRecord.Elements().Select(Function(e) New KeyValuePair(Of String, String)(e.Name.LocalName, e.Value)))
+                If Not loRecord.HasElements AndAlso Not loRecord.HasAttributes Then loFields = {New KeyValuePair(Of String, String)(loRecord.Name.LocalName, loRecord.Value)}
+                For Each loField In loFields
+                    If Not loColumns.Contains(loField.Key) Then loColumns.Add(loField.Key)
+                    Range.SetCell(loSheet.Cell(liRow, loColumns.IndexOf(loField.Key) + 1), loField.Value)
+                Next
+            Next
+            For liCol = 0 To loColumns.Count - 1
+                loSheet.Cell(1, liCol + 1).Value = loColumns(liCol)
+            Next
+            loBook.SetName(Path.GetFileName(Filename), Path.GetDirectoryName(Path.GetFullPath(Filename.Replace("\"c, "/"c))))
             Return loBook
         End Function
 
@@ -229,13 +255,29 @@ Namespace Microsoft.Office.Interop.Excel
             If moXl IsNot Nothing Then moXl.Dispose()
         End Sub
 
+        ''' <summary>Refreshes every query table and table query of every sheet.</summary>
+        Public Sub RefreshAll()
+            For Each loSheet In moSheets.moList
+                For Each loTable In loSheet.QueryTables.moList.Concat(loSheet.ListObjects.moList.Select(Function(l) CallByName(l, "QueryTable", CallType.Get)))
+                    CallByName(loTable, "Refresh", CallType.Method, False)
+                Next
+            Next
+        End Sub
+
+        Public Sub ExportAsFixedFormat(Type As Object, Optional Filename As Object = Nothing, Optional Quality As Object = Nothing, Optional IncludeDocProperties As Object = Nothing,
+                                       Optional IgnorePrintAreas As Object = Nothing, Optional From As Object = Nothing, Optional [To] As Object = Nothing,
+                                       Optional OpenAfterPublish As Object = Nothing, Optional FixedFormatExtClassPtr As Object = Nothing)
+            PlainExport.WritePdf(CStr(Filename), moSheets.moList)
+        End Sub
+
+        ''' <summary>One row a line, empty lines included, as Excel opens a CSV file.</summary>
         Private Shared Sub ReadCsv(loSheet As IXLWorksheet, lsFile As String)
-            Dim liRow As Integer = 0
-            Using loParser As New FileIO.TextFieldParser(lsFile)
-                loParser.SetDelimiters(",")
-                loParser.HasFieldsEnclosedInQuotes = True
-                While Not loParser.EndOfData
-                    liRow += 1
+            Dim laLines = File.ReadAllLines(lsFile)
+            For liRow = 1 To laLines.Length
+                If laLines(liRow - 1) = "" Then Continue For
+                Using loParser As New FileIO.TextFieldParser(New StringReader(laLines(liRow - 1)))
+                    loParser.SetDelimiters(",")
+                    loParser.HasFieldsEnclosedInQuotes = True
                     Dim laFields = loParser.ReadFields()
                     For liCol = 0 To laFields.Length - 1
                         Dim ldNumber As Double
@@ -245,8 +287,8 @@ Namespace Microsoft.Office.Interop.Excel
                             loSheet.Cell(liRow, liCol + 1).Value = laFields(liCol)
                         End If
                     Next
-                End While
-            End Using
+                End Using
+            Next
         End Sub
 
         Private Shared Sub WriteCsv(loSheet As IXLWorksheet, lsFile As String)

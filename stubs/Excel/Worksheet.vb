@@ -88,7 +88,7 @@ Namespace Microsoft.Office.Interop.Excel
             Dim lsRow2 = If(loMatch.Groups(4).Success, loMatch.Groups(4).Value, lsRow1)
             Dim liR1 = If(lsRow1 = "", 1, CInt(lsRow1)), liR2 = If(lsRow2 = "", XLHelper.MaxRowNumber, CInt(lsRow2))
             Dim liC1 = If(lsCol1 = "", 1, XLHelper.GetColumnNumberFromLetter(lsCol1)), liC2 = If(lsCol2 = "", XLHelper.MaxColumnNumber, XLHelper.GetColumnNumberFromLetter(lsCol2))
-            Return New Range(Me, liR1, liC1, liR2, liC2)
+            Return New Range(Me, Math.Min(liR1, liR2), Math.Min(liC1, liC2), Math.Max(liR1, liR2), Math.Max(liC1, liC2))
         End Function
 
         Public Property Cells(Optional RowIndex As Object = Nothing, Optional ColumnIndex As Object = Nothing) As Object
@@ -149,6 +149,38 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub Calculate()
             Application.RaiseSheetCalculate(Me)
         End Sub
+        Public ReadOnly Property PageSetup As New PageSetup
+        ''' <summary>Query tables and tables on the sheet.</summary>
+        Public ReadOnly Property QueryTables As New QueryTables(Me)
+        Public ReadOnly Property ListObjects As New ListObjects(Me)
+
+        ''' <summary>Copies the sheet into a new workbook, which becomes the active one, as Excel's Copy with no argument.</summary>
+        Public Sub Copy(Optional Before As Object = Nothing, Optional After As Object = Nothing)
+            Dim loBook As Workbook = CType(Application.Books.Add(), Workbook)
+            Dim loEmpty As Worksheet = CType(loBook.Sheets.Item(1), Worksheet)
+            Dim loCopy As New Worksheet(loBook, moXl.CopyTo(loBook.moXl, Name))
+            loBook.moSheets.moList.Add(loCopy)
+            loEmpty.Delete()
+            loCopy.Activate()
+        End Sub
+
+        ''' <summary>Excel renders the PDF; this plain export writes the used cells' text, one row a line.</summary>
+        Public Sub ExportAsFixedFormat(Type As Object, Optional Filename As Object = Nothing, Optional Quality As Object = Nothing, Optional IncludeDocProperties As Object = Nothing,
+                                       Optional IgnorePrintAreas As Object = Nothing, Optional From As Object = Nothing, Optional [To] As Object = Nothing,
+                                       Optional OpenAfterPublish As Object = Nothing, Optional FixedFormatExtClassPtr As Object = Nothing)
+            PlainExport.WritePdf(CStr(Filename), {Me})
+        End Sub
+
+        Friend Function TextLines() As List(Of String)
+            Dim loLines As New List(Of String)
+            Dim loUsed = moXl.RangeUsed()
+            If loUsed Is Nothing Then Return loLines
+            For Each loRow In loUsed.Rows()
+                loLines.Add(String.Join(vbTab, loRow.Cells().Select(Function(c) c.GetFormattedString())))
+            Next
+            Return loLines
+        End Function
+
         Public Sub Delete()
             moBook.moSheets.Removed(Me)
             moXl.Delete()
