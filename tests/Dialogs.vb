@@ -5,7 +5,7 @@ Imports System.Windows.Forms
 ''' <summary>
 ''' Answers the dialogs that the code under test opens, as a user would: it types the queued text into
 ''' the dialog's text box, then clicks the queued button (by its caption). With nothing queued it clicks
-''' OK, or the dialog's first button. Each dialog is noted in Seen as "title|text".
+''' OK, or the dialog's first button. Each dialog is noted in Seen as "title|text", with "|icon" for a message box (Default, Information, Warning, Error, Question).
 ''' </summary>
 Public NotInheritable Class Dialogs
     Private Shared ReadOnly moAnswers As New Queue(Of String())
@@ -58,7 +58,8 @@ Public NotInheritable Class Dialogs
 
     Private Shared Function TextOf(loForm As Form) As String
         Dim loField = loForm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-        If loField IsNot Nothing Then Return CStr(loField.GetValue(loForm))
+        Dim loAlert = loForm.GetType().GetField("alert_type", BindingFlags.NonPublic Or BindingFlags.Instance)
+        If loField IsNot Nothing Then Return CStr(loField.GetValue(loForm)) & "|" & loAlert.GetValue(loForm).ToString()
         Return String.Join(vbLf, Controls(loForm).OfType(Of Label)().Select(Function(c) c.Text))
     End Function
 

@@ -5,7 +5,7 @@ Imports Microsoft.Office.Interop
 ''' <summary>
 ''' Does Excel's part, as the example host does: one Excel stand-in for the whole run (the add-in's
 ''' poExcelApp attaches to it once), the add-in workbook EvsaNia.xlam whose macros are a cEvsaNia made
-''' with CreateObject, and a fresh HOME for each start.
+''' with CreateObject, and HOME (EvsaNia.runsettings) emptied for each start.
 ''' </summary>
 Public NotInheritable Class Host
     Public Shared ReadOnly Excel As New Excel.Application()
@@ -17,9 +17,9 @@ Public NotInheritable Class Host
     Public Shared Sub Start()
         Dialogs.Reset()
         Microsoft.Office.Interop.Excel.Application.Running = Excel
-        Home = Path.Combine(Path.GetTempPath(), "evsania-" & Guid.NewGuid().ToString("N"))
+        Home = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
+        If Directory.Exists(Home) Then Directory.Delete(Home, True)
         Directory.CreateDirectory(Path.Combine(Home, "EvsaNia"))
-        Environment.SetEnvironmentVariable("HOME", Home)
         AddIn = Excel.Workbooks.Open(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EvsaNia.xlam"))
         EvsaNia = CreateObject("EvsaNia.EvsaNia")
         AddIn.Macros = EvsaNia

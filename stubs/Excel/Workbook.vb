@@ -137,9 +137,8 @@ Namespace Microsoft.Office.Interop.Excel
                 moXl = New XLWorkbook()
                 ReadCsv(moXl.AddWorksheet(IO.Path.GetFileNameWithoutExtension(lsFile)), lsFile)
             Else
-                Using loStream As New FileStream(lsFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                    moXl = New XLWorkbook(loStream)
-                End Using
+                ' ClosedXML reads the source again when saving, so it keeps a copy of the file in memory.
+                moXl = New XLWorkbook(New MemoryStream(File.ReadAllBytes(lsFile)))
             End If
             moSheets.Load()
             moActiveSheet = moSheets.Item(1)
