@@ -16,6 +16,7 @@ Public NotInheritable Class Host
     ''' <summary>Starts the add-in as Excel does when it opens it; the demo welcome is answered with OK.</summary>
     Public Shared Sub Start()
         Dialogs.Reset()
+        Excel.Quit()
         Microsoft.Office.Interop.Excel.Application.Running = Excel
         Home = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
         If Directory.Exists(Home) Then Directory.Delete(Home, True)

@@ -22,6 +22,12 @@ Public Class cEvsaNia
     End Sub
 #End Region
 
+#Region "Worksheet functions"
+    Public Function FGetExcelValue(ByVal lsWbkName As String, ByVal lsShtName As String, ByVal lsRngAddr As String) As Object
+        Return mExcelObjects.FGetExcelValue(lsWbkName, lsShtName, lsRngAddr)
+    End Function
+#End Region
+
 #Region "Add-in workbook macros, called back through poExcelApp.Run"
     ''' <summary>Schedules the restart of the script at pvNextStartTime (Selbeza.ScriptManager|Restart).</summary>
     Public Function EvsaNiaOnTimeStart() As Object
