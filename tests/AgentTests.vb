@@ -25,7 +25,7 @@ Public Class AgentTests
         File.WriteAllText(Path.Combine(lsProgramFiles, "EvsaNia", "EvsaNia.xlam"), "")
         Dim lsOutput = Program.Run(Agent, "", New Dictionary(Of String, String) From {
             {"WinDir", Path.Combine(Program.Root, "stubs", "windows")}, {"ProgramFiles", lsProgramFiles},
-            {"PATH", Path.Combine(Program.Root, "stubs", "bin") & ":" & Environment.GetEnvironmentVariable("PATH")}})
+            {"PATH", Path.Combine(Program.Root, "stubs", "path") & ":" & Environment.GetEnvironmentVariable("PATH")}})
         Dim lsDll = Path.Combine(lsProgramFiles, "EvsaNia", "EvsaNia.dll")
         Assert.Equal(2, Split(lsOutput, "RegAsm /codebase: types of '" & lsDll & "' registered").Length - 1)
         Assert.Equal(2, Split(lsOutput, "RegAsm: types of '" & lsDll & "' registered").Length - 1)
