@@ -17,7 +17,7 @@ Public Class FunctionTests
 
     <Fact>
     Public Sub S2fMakesOneTableRowForEachPart()
-        Assert.Equal("<tr><td>a</td><td>b</td></tr><tr><td>c</td></tr>", EvsaNia.mFunctions.s2f(";\a;b;\c"))
+        Assert.Equal("<tr><td>A</td><td>B</td></tr><tr><td>1</td><td></td></tr>", EvsaNia.mFunctions.s2f(";\A\B;\1\"))
     End Sub
 
     <Fact>

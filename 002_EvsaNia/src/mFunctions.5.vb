@@ -447,14 +447,15 @@ L0:
     End Function
 
     ''' <summary>
-    ''' Turns ";\"-separated text into table rows: each ";\" starts a row and ";" parts it into
-    ''' cells, so ";\a;b;\c;d" gives two rows of two cells.
+    ''' Turns ";\"-separated text, as FGetDataOdbcNetOK gives it with AF.Out=H, into table rows: each ";"
+    ''' starts a row and each "\" a cell, so ";\A\B;\1\2" gives two rows of two cells.
     ''' </summary>
     Function s2f(ByVal lsText As String) As String
         Dim lsRow As String
         s2f = ""
-        For Each lsRow In Split(Mid(lsText, 3), ";\")
-            s2f = s2f & "<tr><td>" & Replace(lsRow, ";", "</td><td>") & "</td></tr>"
+        For Each lsRow In Split(Mid(lsText, 2), ";")
+            s2f = s2f & "<tr><td>" & Replace(Mid(lsRow, 2), "\", "</td><td>") & "</td></tr>"
         Next
     End Function
 End Module
+

@@ -178,7 +178,7 @@ Err_:
                     If VarType(xTableData(lnX, lnY)) <= 1 Then
                         xTableData(lnX, lnY) = ""
                     ElseIf VarType(xTableData(lnX, lnY)) = vbDate Then
-                        xTableData(lnX, lnY) = Format(xTableData(lnX, lnY), "yyyy-mm-ddThh:mm:ss")
+                        xTableData(lnX, lnY) = Format(xTableData(lnX, lnY), "yyyy-MM-ddTHH:mm:ss")
                     ElseIf IsNumeric(xTableData(lnX, lnY)) Then
                         xTableData(lnX, lnY) = Replace(xTableData(lnX, lnY), ",", ".")
                     End If

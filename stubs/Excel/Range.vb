@@ -369,8 +369,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
         Public Property Name As Object
             Get
-                Dim loName = moSheet.Parent.moXl.DefinedNames.FirstOrDefault(Function(n) n.Ranges.Any(Function(r) r.Worksheet Is moSheet.moXl AndAlso r.RangeAddress.ToStringRelative() = Xl.RangeAddress.ToStringRelative()))
-                Return If(loName Is Nothing, Nothing, New NameRef(loName.Name, Me))
+                Return New Names(moSheet.Parent, Nothing).Cast(Of Name)().FirstOrDefault(Function(n) n.RefersToRange.Address() = Address())
             End Get
             Set(value As Object)
                 Dim lsName As String = CStr(value)
@@ -426,6 +425,28 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub Calculate()
         End Sub
 
+        ''' <summary>Writes the recordset's rows, from its current one on, down from this cell; returns how many.</summary>
+        Public Function CopyFromRecordset(Data As Object, Optional MaxRows As Object = Nothing, Optional MaxColumns As Object = Nothing) As Integer
+            Dim loData = CType(Data, ADODB.Recordset)
+            Dim liRow As Integer = 0
+            While Not loData.EOF
+                Dim laValues = loData.Current()
+                For liCol = 0 To laValues.Length - 1
+                    SetCell(XlCell(R1 + liRow, C1 + liCol), laValues(liCol))
+                Next
+                liRow += 1
+                loData.MoveNext()
+            End While
+            Return liRow
+        End Function
+
+        ''' <summary>The table (ListObject) that holds this cell, if any.</summary>
+        Public ReadOnly Property ListObject As ListObject
+            Get
+                Return moSheet.ListObjects.moList.Cast(Of ListObject)().FirstOrDefault(Function(l) l.Range.Intersect(Me) IsNot Nothing)
+            End Get
+        End Property
+
         Public Sub [Select]()
             moSheet.Activate()
             moSheet.SelectRange(Me)
@@ -479,16 +500,6 @@ Namespace Microsoft.Office.Interop.Excel
             Next
             Return loParts.GetEnumerator()
         End Function
-    End Class
-
-    ''' <summary>A defined name as Range.Name gives it.</summary>
-    Public Class NameRef
-        Friend Sub New(lsName As String, loRange As Range)
-            Name = lsName
-            RefersToRange = loRange
-        End Sub
-        Public Property Name As String
-        Public ReadOnly Property RefersToRange As Range
     End Class
 
     Public Class Font

@@ -254,6 +254,12 @@ Namespace Microsoft.Office.Interop.Excel
             If moXl IsNot Nothing Then moXl.Dispose()
         End Sub
 
+        Public ReadOnly Property Names As Names
+            Get
+                Return New Names(Me, Nothing)
+            End Get
+        End Property
+
         ''' <summary>Refreshes every query table and table query of every sheet.</summary>
         Public Sub RefreshAll()
             For Each loSheet In moSheets.moList

@@ -150,6 +150,11 @@ Namespace Microsoft.Office.Interop.Excel
             Application.RaiseSheetCalculate(Me)
         End Sub
         Public ReadOnly Property PageSetup As New PageSetup
+        Public ReadOnly Property Names As Names
+            Get
+                Return New Names(moBook, Me)
+            End Get
+        End Property
         ''' <summary>Query tables and tables on the sheet.</summary>
         Public ReadOnly Property QueryTables As New QueryTables(Me)
         Public ReadOnly Property ListObjects As New ListObjects(Me)

@@ -1,0 +1,77 @@
+Imports System.Net
+Imports System.Data.Odbc
+
+''' <summary>A loopback HTTP server that serves the test's own pages by path, and notes each request as "METHOD path body".</summary>
+Public NotInheritable Class WebServer
+    Implements IDisposable
+    Private ReadOnly moListener As New HttpListener()
+    Public ReadOnly Pages As New Dictionary(Of String, String)
+    Public ReadOnly Requests As New List(Of String)
+    Public ReadOnly Url As String
+
+    Public Sub New()
+        Dim loProbe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        loProbe.Start()
+        Url = "http://127.0.0.1:" & CType(loProbe.LocalEndpoint, IPEndPoint).Port & "/"
+        loProbe.Stop()
+        moListener.Prefixes.Add(Url)
+        moListener.Start()
+        moListener.BeginGetContext(AddressOf Serve, Nothing)
+    End Sub
+
+    Private Sub Serve(loResult As IAsyncResult)
+        Dim loContext As HttpListenerContext
+        Try
+            loContext = moListener.EndGetContext(loResult)
+        Catch
+            Return
+        End Try
+        moListener.BeginGetContext(AddressOf Serve, Nothing)
+        Dim lsBody = New IO.StreamReader(loContext.Request.InputStream).ReadToEnd()
+        Dim lsPath = loContext.Request.Url.AbsolutePath
+        SyncLock Requests
+            Requests.Add(loContext.Request.HttpMethod & " " & loContext.Request.Url.PathAndQuery & " " & lsBody)
+        End SyncLock
+        Dim lsPage As String = Nothing
+        loContext.Response.StatusCode = If(Pages.TryGetValue(lsPath, lsPage), 200, 404)
+        Dim laBytes = Text.Encoding.UTF8.GetBytes(If(lsPage, "not found"))
+        loContext.Response.ContentType = If(lsPage IsNot Nothing AndAlso lsPage.TrimStart().StartsWith("{"), "application/json", "text/html; charset=utf-8")
+        loContext.Response.OutputStream.Write(laBytes, 0, laBytes.Length)
+        loContext.Response.Close()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        moListener.Close()
+    End Sub
+End Class
+
+''' <summary>An SQLite database that the test makes with its own SQL, reached through the SQLite ODBC driver.</summary>
+Public NotInheritable Class Database
+    Public Shared Function Make(lsName As String) As String
+        Dim lsFile = Path.Combine(Host.Home, lsName)
+        Dim lsConnection = "Driver=SQLite3;Database=" & lsFile
+        Using loOdbc As New OdbcConnection(lsConnection)
+            loOdbc.Open()
+            For Each lsSql In {"CREATE TABLE sales (region TEXT, amount REAL, day DATE)",
+                               "INSERT INTO sales VALUES ('North', 10.5, '2024-01-05'), ('South', 20, '2024-02-29'), ('West', NULL, NULL)"}
+                Using loCommand As New OdbcCommand(lsSql, loOdbc)
+                    loCommand.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+        Return lsConnection
+    End Function
+
+    Public Shared Function Query(lsConnection As String, lsSql As String) As List(Of String)
+        Dim loRows As New List(Of String)
+        Using loOdbc As New OdbcConnection(lsConnection), loCommand As New OdbcCommand(lsSql, loOdbc)
+            loOdbc.Open()
+            Using loReader = loCommand.ExecuteReader()
+                While loReader.Read()
+                    loRows.Add(String.Join("|", Enumerable.Range(0, loReader.FieldCount).Select(Function(i) loReader.GetValue(i).ToString())))
+                End While
+            End Using
+        End Using
+        Return loRows
+    End Function
+End Class
