@@ -856,8 +856,9 @@ Exit_:
         ' The connection string is used as given, without the correction the other readers apply.
         ' It returns "#Err" for no rows and "." on any error.
         FGetDataOledbNet2 = "#Err"
-        Dim myConnection As New System.Data.OleDb.OleDbConnection(lsConnStr)
+        Dim myConnection As System.Data.OleDb.OleDbConnection
         Try
+            myConnection = New System.Data.OleDb.OleDbConnection(lsConnStr)
             myConnection.Open()
 
             Dim myCmd As System.Data.OleDb.OleDbCommand
