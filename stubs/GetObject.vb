@@ -10,6 +10,7 @@ Public Module GetObjectStandIn
             Dim loRunning As Object = Nothing
             Select Case UCase([Class])
                 Case "EXCEL.APPLICATION" : loRunning = Excel.Application.Running
+                Case "INTERNETEXPLORER.APPLICATION" : loRunning = SHDocVw.InternetExplorer.Running.LastOrDefault()
             End Select
             If loRunning Is Nothing Then Err.Raise(429, , "ActiveX component can't create object")
             Return loRunning

@@ -27,6 +27,11 @@ Public NotInheritable Class Host
         EvsaNia.PStartSelbeza()
     End Sub
 
+    ''' <summary>Sets a public variable of the add-in (mDeclarations), found by reflection so that no test touches the module before the Excel stand-in runs.</summary>
+    Public Shared Sub SetVariable(lsName As String, loValue As Object)
+        GetType(EvsaNia.cEvsaNia).Assembly.GetType("EvsaNia.mDeclarations").GetField(lsName).SetValue(Nothing, loValue)
+    End Sub
+
     ''' <summary>A script workbook made by the test: each row (library, object, command, parameters) from row 11, then the script started as the user starts it (ByUser=1), with the demo draws made repeatable by the seed.</summary>
     Public Shared Function RunScript(lsName As String, liSeed As Integer, ParamArray laRows()() As String) As Object
         Dim loBook = MakeScript(lsName, laRows)

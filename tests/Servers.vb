@@ -9,13 +9,15 @@ Public NotInheritable Class WebServer
     Public ReadOnly Requests As New List(Of String)
     Public ReadOnly Url As String
 
-    Public Sub New()
+    ''' <summary>With lbProxy it also takes requests for any host, as a proxy, and becomes the run's HTTP proxy until disposed.</summary>
+    Public Sub New(Optional lbProxy As Boolean = False)
         Dim loProbe As New Sockets.TcpListener(IPAddress.Loopback, 0)
         loProbe.Start()
         Url = "http://127.0.0.1:" & CType(loProbe.LocalEndpoint, IPEndPoint).Port & "/"
         loProbe.Stop()
-        moListener.Prefixes.Add(Url)
+        moListener.Prefixes.Add(If(lbProxy, Url.Replace("127.0.0.1", "+"), Url))
         moListener.Start()
+        If lbProxy Then WebRequest.DefaultWebProxy = New WebProxy(Url, True)
         moListener.BeginGetContext(AddressOf Serve, Nothing)
     End Sub
 
@@ -30,7 +32,7 @@ Public NotInheritable Class WebServer
         Dim lsBody = New IO.StreamReader(loContext.Request.InputStream).ReadToEnd()
         Dim lsPath = loContext.Request.Url.AbsolutePath
         SyncLock Requests
-            Requests.Add(loContext.Request.HttpMethod & " " & loContext.Request.Url.PathAndQuery & " " & lsBody)
+            Requests.Add(loContext.Request.HttpMethod & " " & If(loContext.Request.Url.Host = "127.0.0.1", loContext.Request.Url.PathAndQuery, loContext.Request.Url.ToString()) & " " & lsBody)
         End SyncLock
         Dim lsPage As String = Nothing
         loContext.Response.StatusCode = If(Pages.TryGetValue(lsPath, lsPage), 200, 404)
@@ -41,6 +43,7 @@ Public NotInheritable Class WebServer
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If TypeOf WebRequest.DefaultWebProxy Is WebProxy AndAlso CType(WebRequest.DefaultWebProxy, WebProxy).Address.ToString() = Url Then WebRequest.DefaultWebProxy = Nothing
         moListener.Close()
     End Sub
 End Class

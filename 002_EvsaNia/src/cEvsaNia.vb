@@ -54,6 +54,85 @@ Public Class cEvsaNia
     Public Function ListOfColumnsOleDb(ByVal lsFileName As String) As Object
         Return mFunctions.ListOfColumnsOleDb(lsFileName)
     End Function
+
+    Public Function FGetDataText(ByVal lsTextSource As String, Optional ByVal lsPatternToReplaceBefore As String = "", Optional ByVal lsPatternToMatch As String = "",
+                                 Optional ByVal lsPatternToReplaceAfter As String = "", Optional ByVal lsWhatToDoWithTableReturned As String = "") As Object
+        Return mFunctions.FGetDataText(lsTextSource, lsPatternToReplaceBefore, lsPatternToMatch, lsPatternToReplaceAfter, lsWhatToDoWithTableReturned)
+    End Function
+
+    Public Function FGetDataJson(ByVal lsSource As String, Optional ByVal lsReturn As String = "1") As Object
+        Return mFunctions.FGetDataJson(lsSource, lsReturn)
+    End Function
+
+    Public Function FGetDataXml(ByVal lsXmlOrFileOrUrl As String, Optional ByVal lsXPath As String = "", Optional ByVal lsParameters As String = "") As Object
+        Return mFunctions.FGetDataXml(lsXmlOrFileOrUrl, lsXPath, lsParameters)
+    End Function
+
+    Public Function FGetDataXml2(ByVal lsXmlOrFileOrUrl As String, Optional ByVal lsXPath As String = "") As Object
+        Return mFunctions.FGetDataXml2(lsXmlOrFileOrUrl, lsXPath)
+    End Function
+
+    Public Function FGetHtmlTable(ByVal lsUrl As String, Optional ByVal liTableNo As Integer = 1, Optional ByVal liMode As Integer = 1, Optional ByVal lsPatternsToReplace As String = "",
+                                  Optional ByVal llRowNo As Integer = 0, Optional ByVal llColNo As Integer = 0) As Object
+        Return mFunctions.FGetHtmlTable(lsUrl, liTableNo, liMode, lsPatternsToReplace, llRowNo, llColNo)
+    End Function
+
+    Public Function FGetHtmlTableIE2(ByVal lsUrl As String, Optional ByVal liTableNo As Integer = 1, Optional ByVal liRowNo As Integer = 0, Optional ByVal liColNo As Integer = 0) As Object
+        Return mFunctions.FGetHtmlTableIE2(lsUrl, liTableNo, liRowNo, liColNo)
+    End Function
+
+    Public Function FGetDataGSheets(ByVal lsGoogleSheetId As String, Optional ByVal lsSheetName As String = "", Optional ByVal lsRange As String = "", Optional ByVal lsQuery As String = "") As Object
+        Return mFunctions.FGetDataGSheets(lsGoogleSheetId, lsSheetName, lsRange, lsQuery)
+    End Function
+
+    Public Function FGetRateNbp(ByVal lsCurrency As String, ByVal lsDate As String) As Object
+        Return mFunctions.FGetRateNbp(lsCurrency, lsDate)
+    End Function
+
+    Public Function FGetTranslation(ByVal lsText As String, ByVal lsLangFrom As String, Optional ByVal lsLangTo As String = "en", Optional ByVal liMode As Integer = 0) As Object
+        Return mFunctions.FGetTranslation(lsText, lsLangFrom, lsLangTo, liMode)
+    End Function
+
+    Public Function FUnionAll(ByVal loRanges As Object) As Object
+        Return mFunctions.FUnionAll(loRanges)
+    End Function
+
+    Public Function FUnpivot(ByVal loTableRange As Object, Optional ByVal liFixedColumns As Integer = 1) As Object
+        Return mFunctions.FUnpivot(loTableRange, liFixedColumns)
+    End Function
+
+    Public Function FUnpivot2(ByVal laArrayIn As Object) As Object
+        Return mFunctions.FUnpivot2(laArrayIn)
+    End Function
+
+    Public Function FTranspose(ByVal laArrayIn As Object) As Object
+        Return mFunctions.FTranspose(laArrayIn)
+    End Function
+
+    Public Function FVal2Str(ByVal ldValue As Double, Optional ByVal lsLanguage As String = "EN", Optional ByVal lsCurrency As String = "EUR", Optional ByVal lsCents As String = "/100",
+                             Optional ByVal lbThreeLetters As Boolean = False) As Object
+        Return mFunctions.FVal2Str(ldValue, lsLanguage, lsCurrency, lsCents, lbThreeLetters)
+    End Function
+
+    Public Function FUrlEncode(ByVal lsText As String) As Object
+        Return mFunctions.FUrlEncode(lsText)
+    End Function
+
+    Public Function FUrlDecode(ByVal lsText As String) As Object
+        Return mFunctions.FUrlDecode(lsText)
+    End Function
+
+    Public Function FGetDataFso(ByVal lsPath As String, Optional ByVal lsMatch As String = "") As Object
+        Return mFunctions.FGetDataFso(lsPath, lsMatch)
+    End Function
+
+    Public Function FPutDataText(ByVal lsPath As String, ByVal loTextOrTableOrRange As Object) As Object
+        Return mFunctions.FPutDataText(lsPath, loTextOrTableOrRange)
+    End Function
+
+    Public Function FGetVar(Optional ByVal lsWhatToGet As String = "") As Object
+        Return mFunctions.FGetVar(lsWhatToGet)
+    End Function
 #End Region
 
 #Region "Menu commands (by their OnAction names)"
@@ -84,6 +163,11 @@ Public Class cEvsaNia
             If lsName <> "" And psErrorText = "OK" Then poExcelApp.Workbooks(lsWbk).Sheets(lsSht).Range(Replace(lsRng, "+", "")).CurrentRegion.Name = lsName
         End If
         Return psErrorText
+    End Function
+
+    ''' <summary>The HTML table number lngTableNo of the page as a 0-based 2-D array of cell texts, through FGetHtmlTableDataset.</summary>
+    Public Function FGetHtmlTableHtmlFile(ByVal strUrl As String, ByVal lngTableNo As Long) As Object
+        Return mFunctions.FGetHtmlTableDataset(strUrl, lngTableNo)
     End Function
 
     ''' <summary>Runs the DML/DDL command through ADO; returns the status.</summary>

@@ -182,7 +182,7 @@ L0:     ' On error
         loXmlDoc.validateOnParse = False
         loXmlDoc.resolveExternals = False
 
-        If loXmlDoc.Loadxml("http://www.vendor.example/samples/Data/ODBC/SalesInHTML/Region.htm") Then
+        If loXmlDoc.Loadxml(FGetTextFromTextSource(lsXmlOrFileOrUrl)) Then
             loXmlDoc.setProperty("SelectionLanguage", "XPath")
             For Each lvCell In loXmlDoc.SelectNodes(myXPath)
                 ' Each match widens the second dimension, and each value is cut to 255 characters.

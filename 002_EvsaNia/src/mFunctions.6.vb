@@ -163,7 +163,7 @@ Partial Module mFunctions
 		Return hits
 	End Function
 
-	Private Function FGetHtmlTableDataset(lsUrl As String, Optional liTableNo As Long = 1, Optional lsPatternsToRemove As String = "") As Object
+	Friend Function FGetHtmlTableDataset(lsUrl As String, Optional liTableNo As Long = 1, Optional lsPatternsToRemove As String = "") As Object
 		Dim lasValues(0, 0) As Object
 
 		'Declare new dataset objects
@@ -212,10 +212,10 @@ Partial Module mFunctions
 		Next
 
 		Dim C(0, 0) As Object
-		ReDim C(UBound(lasValues) - 1, UBound(lasValues, 2))
+		ReDim C(UBound(lasValues), UBound(lasValues, 2))
 		For rr As Integer = LBound(C, 1) To UBound(C, 1)
 			For cc As Integer = LBound(C, 2) To UBound(C, 2)
-				C(rr, cc) = FRegexpPatternsToReplace(lasValues(rr, cc), lsPatternsToRemove)
+				C(rr, cc) = lasValues(rr, cc) ' the patterns were applied above
 				If C(rr, cc) = "#NULL" Then
 					C(rr, cc) = "."
 				End If

@@ -132,11 +132,11 @@ L0:
 
 
     Function FUrlEncode(ByVal lsTxt As String)
-        FUrlEncode = System.Net.WebUtility.HtmlEncode(lsTxt)
+        FUrlEncode = System.Net.WebUtility.UrlEncode(lsTxt)
     End Function
 
     Function FUrlDecode(ByVal lsTxt As String)
-        FUrlDecode = System.Net.WebUtility.HtmlDecode(lsTxt)
+        FUrlDecode = System.Net.WebUtility.UrlDecode(lsTxt)
     End Function
 
     Private Function FAddTblInfo(ltTable)
