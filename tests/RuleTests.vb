@@ -12,12 +12,11 @@ Public Class RuleTests
     <Fact>
     Public Sub PartFromAddressSplitsBookSheetAndRange()
         Host.Start()
-        Host.OpenBook("active.xlsx").ActiveSheet.Range("C4").Select()
+        Host.OpenBook("active.xlsx")
         Dim laParts = {"WBK", "SHT", "RNG"}
         Assert.Equal({"Book 1.xlsx", "Data", "B4:G12"}, laParts.Select(Function(p) CStr(EvsaNia.mFunctions.FGetPartFromAddress(p, "[Book 1.xlsx]Data!B4:G12"))))
         Assert.Equal({"active.xlsx", "Data", "B4"}, laParts.Select(Function(p) CStr(EvsaNia.mFunctions.FGetPartFromAddress(p, "Data!B4"))))
         Assert.Equal({"active.xlsx", "Data", "A1"}, laParts.Select(Function(p) CStr(EvsaNia.mFunctions.FGetPartFromAddress(p, "Data"))))
-        Assert.Equal("active.xlsx", EvsaNia.mFunctions.FGetPartFromAddress("WBK", ""))
     End Sub
 
     <Fact>

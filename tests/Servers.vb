@@ -5,6 +5,7 @@ Imports System.Data.Odbc
 Public NotInheritable Class WebServer
     Implements IDisposable
     Private ReadOnly moListener As New HttpListener()
+    Private moProxy As WebProxy
     Public ReadOnly Pages As New Dictionary(Of String, String)
     Public ReadOnly Requests As New List(Of String)
     Public ReadOnly Url As String
@@ -17,7 +18,10 @@ Public NotInheritable Class WebServer
         loProbe.Stop()
         moListener.Prefixes.Add(If(lbProxy, Url.Replace("127.0.0.1", "+"), Url))
         moListener.Start()
-        If lbProxy Then WebRequest.DefaultWebProxy = New WebProxy(Url, True)
+        If lbProxy Then
+            moProxy = New WebProxy(Url, True)
+            WebRequest.DefaultWebProxy = moProxy
+        End If
         moListener.BeginGetContext(AddressOf Serve, Nothing)
     End Sub
 
@@ -43,7 +47,7 @@ Public NotInheritable Class WebServer
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If TypeOf WebRequest.DefaultWebProxy Is WebProxy AndAlso CType(WebRequest.DefaultWebProxy, WebProxy).Address.ToString() = Url Then WebRequest.DefaultWebProxy = Nothing
+        If moProxy IsNot Nothing AndAlso WebRequest.DefaultWebProxy Is moProxy Then WebRequest.DefaultWebProxy = Nothing
         moListener.Close()
     End Sub
 End Class

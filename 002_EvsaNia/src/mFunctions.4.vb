@@ -184,6 +184,7 @@ L0:     ' On error
 
         If loXmlDoc.Loadxml(FGetTextFromTextSource(lsXmlOrFileOrUrl)) Then
             loXmlDoc.setProperty("SelectionLanguage", "XPath")
+            i = 0 ' the shared counter starts again for each call
             For Each lvCell In loXmlDoc.SelectNodes(myXPath)
                 ' Each match widens the second dimension, and each value is cut to 255 characters.
                 ReDim Preserve lvArr(0, i)
