@@ -13,6 +13,11 @@ Public NotInheritable Class Host
     Public Shared EvsaNia As Object
     Public Shared Home As String
 
+    ''' <summary>The stand-ins of Windows programs (cmd.exe, ftp.exe, the desktop's opener) go first on PATH.</summary>
+    Shared Sub New()
+        Environment.SetEnvironmentVariable("PATH", Path.Combine(Program.Root, "stubs", "path") & ":" & Environment.GetEnvironmentVariable("PATH"))
+    End Sub
+
     ''' <summary>Starts the add-in as Excel does when it opens it; the demo welcome is answered with OK.</summary>
     Public Shared Sub Start()
         Dialogs.Reset()

@@ -82,3 +82,44 @@ Public NotInheritable Class Database
         Return loRows
     End Function
 End Class
+
+''' <summary>A loopback FTP server (Debian's pyftpdlib) with user "u", password "p", writing under Root.</summary>
+Public NotInheritable Class FtpServer
+    Implements IDisposable
+    Private ReadOnly moProcess As Diagnostics.Process
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "evsania-ftp-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Port As Integer
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(Root, "up"))
+        Dim loProbe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        loProbe.Start()
+        Port = CType(loProbe.LocalEndpoint, IPEndPoint).Port
+        loProbe.Stop()
+        moProcess = Diagnostics.Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & Port & " -w -d " & Root & " -u u -P p") With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
+        For liTry = 1 To 50
+            Try
+                Using loClient As New Sockets.TcpClient("127.0.0.1", Port)
+                    Exit For
+                End Using
+            Catch
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        moProcess.Kill()
+    End Sub
+End Class
+
+''' <summary>Waits up to five seconds for what a program started in the background leaves.</summary>
+Public NotInheritable Class Eventually
+    Public Shared Function FileText(lsFile As String, Optional lsUntil As String = "") As String
+        For liTry = 1 To 50
+            If File.Exists(lsFile) AndAlso New FileInfo(lsFile).Length > 0 AndAlso File.ReadAllText(lsFile).Contains(lsUntil) Then Return File.ReadAllText(lsFile)
+            Threading.Thread.Sleep(100)
+        Next
+        Return ""
+    End Function
+End Class

@@ -130,6 +130,18 @@ Public Class cEvsaNia
         Return mFunctions.FPutDataText(lsPath, loTextOrTableOrRange)
     End Function
 
+    Public Function FGetFromShell(ByVal lsShellCommand As String) As Object
+        Return mShell.FGetFromShell(lsShellCommand)
+    End Function
+
+    Public Function FGetWordText(ByVal lsWordFileName As String) As Object
+        Return mWord.FGetWordText(lsWordFileName)
+    End Function
+
+    Public Function FGetWordTable(ByVal lsWordFileName As String, Optional ByVal liTableNo As Object = 1, Optional ByVal liRowNo As Object = 0, Optional ByVal liColNo As Object = 0) As Object
+        Return mWord.FGetWordTable(lsWordFileName, liTableNo, liRowNo, liColNo)
+    End Function
+
     Public Function FGetVar(Optional ByVal lsWhatToGet As String = "") As Object
         Return mFunctions.FGetVar(lsWhatToGet)
     End Function
@@ -142,6 +154,10 @@ Public Class cEvsaNia
 
     Public Sub WizardGetDataOdbc()
         mQuery.PWizardGetDataOdbc()
+    End Sub
+
+    Public Sub PPublication()
+        mPublication.PPublication()
     End Sub
 #End Region
 
@@ -174,6 +190,19 @@ Public Class cEvsaNia
     Public Function AdoDbConnExecute(ByVal lsConnStr As String, ByVal lsQueryText As String) As String
         mSql.PExecuteSqlAdoDb("", lsConnStr, lsQueryText)
         Return psErrorText
+    End Function
+
+    ''' <summary>Sends the mail through Outlook; the attachment is a file path, if any.</summary>
+    Public Function PSendMailOutlook(ByVal lsTo As String, ByVal lsCc As String, ByVal lsSubject As String, ByVal lsBody As String, ByVal lsAttachment As String) As String
+        Dim loOutlook As Object = CreateObject("Outlook.Application")
+        Dim loMail As Object = loOutlook.CreateItem(0) ' 0: a mail
+        loMail.To = lsTo
+        loMail.CC = lsCc
+        loMail.Subject = lsSubject
+        loMail.Body = lsBody
+        If lsAttachment <> "" Then loMail.Attachments.Add(lsAttachment)
+        loMail.Send()
+        Return "OK"
     End Function
 
     ''' <summary>Imports the XML file's tables and data into the Access database, through Access.</summary>

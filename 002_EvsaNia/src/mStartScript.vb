@@ -240,6 +240,9 @@ Sub PStartScript(ByRef loScriptSheet As Object, Optional ByVal lsParameters As S
             ElseIf UCase(loCommandColumnA) = "SELBEZA.OUTLOOK" Then
                 Call POutlookCommands("", loCommandColumnB, loCommandColumnC, loCommandColumnD)
                 If psErrorText <> "" Then lbExecute = True
+            ElseIf UCase(loCommandColumnA) = "SELBEZA.WORD" Then
+                Call PWordCommands("", loCommandColumnB, loCommandColumnC, loCommandColumnD)
+                If psErrorText <> "" Then lbExecute = True
             ElseIf UCase(loCommandColumnA) = "SELBEZA.INTERNETEXPLORER" Then
                 Call PInternetExplorerCommands("", loCommandColumnB, loCommandColumnC, loCommandColumnD)
                 If psErrorText <> "" Then lbExecute = True

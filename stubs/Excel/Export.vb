@@ -7,7 +7,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Orientation As Object = 1
     End Class
 
-    Friend NotInheritable Class PlainExport
+    Partial Friend NotInheritable Class PlainExport
         ''' <summary>One page a sheet, the sheet's name on top and its used cells below, in Helvetica.</summary>
         Friend Shared Sub WritePdf(lsFile As String, laSheets As IEnumerable(Of Worksheet))
             Dim loObjects As New List(Of String) From {"<< /Type /Catalog /Pages 2 0 R >>", Nothing, "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>"}

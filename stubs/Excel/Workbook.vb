@@ -224,7 +224,7 @@ Namespace Microsoft.Office.Interop.Excel
             Saved = True
         End Sub
 
-        ''' <summary>FileFormat: 6 is CSV; 51, 52 and the others are written as Open XML workbooks.</summary>
+        ''' <summary>FileFormat: 6 is CSV, 44 HTML and 60 ODS (plain exports); 51, 52 and the others are written as Open XML workbooks.</summary>
         Public Sub SaveAs(Optional Filename As Object = Nothing, Optional FileFormat As Object = Nothing, Optional Password As Object = Nothing,
                           Optional WriteResPassword As Object = Nothing, Optional ReadOnlyRecommended As Object = Nothing, Optional CreateBackup As Object = Nothing,
                           Optional AccessMode As Object = Nothing, Optional ConflictResolution As Object = Nothing, Optional AddToMru As Object = Nothing,
@@ -239,6 +239,10 @@ Namespace Microsoft.Office.Interop.Excel
         Private Sub WriteFile(lsFull As String, loFormat As Object)
             If (loFormat IsNot Nothing AndAlso CInt(loFormat) = 6) OrElse (loFormat Is Nothing AndAlso lsFull.EndsWith(".csv", StringComparison.OrdinalIgnoreCase)) Then
                 WriteCsv(CType(moActiveSheet, Worksheet).moXl, lsFull)
+            ElseIf loFormat IsNot Nothing AndAlso CInt(loFormat) = 44 Then
+                PlainExport.WriteHtml(lsFull, moSheets.moList)
+            ElseIf loFormat IsNot Nothing AndAlso CInt(loFormat) = 60 Then
+                PlainExport.WriteOds(lsFull, moSheets.moList)
             Else
                 Using loStream As New FileStream(lsFull, FileMode.Create)
                     moXl.SaveAs(loStream)

@@ -176,6 +176,23 @@ Namespace Microsoft.Office.Interop.Excel
             PlainExport.WritePdf(CStr(Filename), {Me})
         End Sub
 
+        ''' <summary>Pastes the clipboard's text at the active cell: HTML tables as cells, other text by lines and tabs.</summary>
+        Public Sub Paste(Optional Destination As Object = Nothing, Optional Link As Object = Nothing)
+            Dim lsText = Windows.Forms.Clipboard.GetText()
+            Dim loRows As List(Of Object())
+            If lsText.IndexOf("<table", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                loRows = HtmlTables.Rows(lsText, "")
+            Else
+                loRows = lsText.Replace(vbCrLf, vbLf).TrimEnd(ControlChars.Lf).Split(ControlChars.Lf).Select(Function(l) l.Split(ControlChars.Tab).Cast(Of Object)().ToArray()).ToList()
+            End If
+            Dim loTarget As Range = If(TypeOf Destination Is Range, CType(Destination, Range), ActiveCell)
+            For liRow = 0 To loRows.Count - 1
+                For liCol = 0 To loRows(liRow).Length - 1
+                    Excel.Range.SetCell(moXl.Cell(loTarget.R1 + liRow, loTarget.C1 + liCol), loRows(liRow)(liCol))
+                Next
+            Next
+        End Sub
+
         Friend Function TextLines() As List(Of String)
             Dim loLines As New List(Of String)
             Dim loUsed = moXl.RangeUsed()

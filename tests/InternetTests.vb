@@ -1,0 +1,70 @@
+''' <summary>Selbeza.Internet / WebService rows (mInternet) and Selbeza.InternetExplorer rows (mInternetExplorer), against the test's loopback servers.</summary>
+Public Class InternetTests
+    Private Const NET As String = "Selbeza.Internet"
+    Private Const IE As String = "Selbeza.InternetExplorer"
+    Private Const Page As String = "<html><body><p>Intro</p><table><tr><td>one</td><td>1</td></tr></table><table><tr><td>two</td><td>2</td></tr><tr><td>three</td><td>3</td></tr></table></body></html>"
+
+    Private Shared Function Opened(Optional lsUntil As String = "") As String
+        Return Eventually.FileText(Path.Combine(Host.Home, "xdg-open.log"), lsUntil)
+    End Function
+
+    <Fact>
+    Public Sub OpenAndPageCopyPasteHandTheAddressToTheOpener()
+        Host.Start()
+        Dim loBook = Host.RunScript("open.xlsx", 2, {NET, "http://site.example/a?b=1", "Open", "Wait=10"}, {"AF.Internet", "http://site.example/page", "PageCopyPaste", "PasteTo=Copy!A1"})
+        Assert.Equal("http://site.example/a?b=1" & vbLf & "http://site.example/page" & vbLf, Opened("page"))
+        Assert.Equal(1, loBook.Sheets("Copy").Index - 1)
+        Assert.Equal({4, 4}, {loBook.Sheets("Sheet1").Range("E11").Interior.ColorIndex, loBook.Sheets("Sheet1").Range("E12").Interior.ColorIndex})
+    End Sub
+
+    <Fact>
+    Public Sub DownloadGetTableAndSaveHtml()
+        Host.Start()
+        Using loServer As New WebServer()
+            loServer.Pages("/page") = Page
+            Dim lsFile = Path.Combine(Host.Home, "got.html"), lsSaved = Path.Combine(Host.Home, "saved.html")
+            Dim loBook = Host.RunScript("net.xlsx", 2, {NET, loServer.Url & "page", "Download", "LocalFile=" & lsFile}, {"Selbeza.WebService", loServer.Url & "page", "Get Table", "TableNo=2;PasteTo=Web!A1"},
+                                        {NET, loServer.Url & "page", "SaveHtml", "SaveAs=" & lsSaved}, {NET, loServer.Url & "page", "Juggle"})
+            Assert.Equal(Page, File.ReadAllText(lsFile))
+            Assert.Equal({"two", "2", "three"}, {loBook.Sheets("Web").Range("A1").Value, CStr(loBook.Sheets("Web").Range("B1").Value), loBook.Sheets("Web").Range("A2").Value})
+            Assert.Contains("<td>three</td>", File.ReadAllText(lsSaved))
+            Assert.Equal(".", loBook.Sheets("Sheet1").Range("E14").Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UploadRunsTheFtpScriptThroughCmdAndFtp()
+        Host.Start()
+        Using loFtp As New FtpServer()
+            Dim lsFile = Path.Combine(Host.Home, "report.txt")
+            File.WriteAllText(lsFile, "quarter")
+            Host.RunScript("upload.xlsx", 2, {NET, lsFile, "Upload", "Ftp=localhost " & loFtp.Port & ";Uid=u;Pwd=p;Folder=up"})
+            Assert.Equal("quarter", Eventually.FileText(Path.Combine(loFtp.Root, "up", "report.txt")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PutValuePostsToTheServiceThatTheIniNames()
+        Host.Start()
+        Using loServer As New WebServer()
+            loServer.Pages("/put") = "stored"
+            File.WriteAllText(Path.Combine(Host.Home, "EvsaNia", "EvsaNia.ini"), "WebServiceUrl=" & loServer.Url & "put" & vbCrLf)
+            Dim lsFile = Path.Combine(Host.Home, "value.txt")
+            File.WriteAllText(lsFile, "42", Text.Encoding.Unicode)
+            Dim loBook = Host.RunScript("put.xlsx", 2, {NET, lsFile, "PutValue", "key=k1"})
+            Assert.Equal("POST /put key=k1&val=42", loServer.Requests.Single())
+            Assert.Contains(Dialogs.Seen, Function(s) s.Contains("|>stored<|"))
+            Assert.Equal("{Enter}", Host.Excel.SentKeys.Last())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InfoBoxesAnswerNoAndYesGoesToTheSite()
+        Host.Start()
+        Dialogs.Answer("Yes")
+        Dialogs.Answer("No")
+        Dim loBook = Host.RunScript("net-info.xlsx", 2, {NET, "Info"}, {IE, "Info"})
+        Assert.Equal("http://product-help.example/" & vbLf, Opened())
+        Assert.Equal(2, Dialogs.Seen.Count - 1)
+    End Sub
+End Class
