@@ -15,6 +15,38 @@ Module mDeclarations
     ''' </summary>
     Public WithEvents poExcelApp As Excel.Application = GetObject(, "Excel.Application")
 
+    ' Excel's events reach their handlers in nEvents (and mSelbezaCloudQuery).
+    Private Sub poExcelApp_SheetBeforeDoubleClick(Sh As Object, Target As Object, ByRef Cancel As Boolean) Handles poExcelApp.SheetBeforeDoubleClick
+        PDoubleClickEventHandler()
+    End Sub
+    Private Sub poExcelApp_NewWorkbook(Wb As Object) Handles poExcelApp.NewWorkbook
+        PTemplateWorkbookHandler()
+    End Sub
+    Private Sub poExcelApp_SheetChange(Sh As Object, Target As Object) Handles poExcelApp.SheetChange
+        PSheetChangeEventHandler(Target)
+    End Sub
+    Private Sub poExcelApp_SheetActivate(Sh As Object) Handles poExcelApp.SheetActivate
+        PSheetActivateEventHandler(Sh)
+    End Sub
+    Private Sub poExcelApp_SheetCalculate(Sh As Object) Handles poExcelApp.SheetCalculate
+        PSheetCalculateEventHandler(Sh)
+    End Sub
+    Private Sub poExcelApp_WorkbookBeforeSave(Wb As Object, SaveAsUI As Boolean, ByRef Cancel As Boolean) Handles poExcelApp.WorkbookBeforeSave
+        PWorkbookBeforeSaveHandler(Wb)
+    End Sub
+    Private Sub poExcelApp_WorkbookOpen(Wb As Object) Handles poExcelApp.WorkbookOpen
+        PWorkbookOpenEventHandler(Wb)
+    End Sub
+    Private Sub poExcelApp_WorkbookActivate(Wb As Object) Handles poExcelApp.WorkbookActivate
+        PWorkbookActivateEventHandler(Wb)
+    End Sub
+    Private Sub poExcelApp_SheetFollowHyperlink(Sh As Object, Target As Object) Handles poExcelApp.SheetFollowHyperlink
+        PWorkbookSheetFollowHyperlinkEventHandler(Sh, Target.SubAddress)
+    End Sub
+    Private Sub poExcelApp_SheetPivotTableUpdate(Sh As Object, Target As Object) Handles poExcelApp.SheetPivotTableUpdate
+        PSheetPivotTableUpdateEventHandler(Target)
+    End Sub
+
     Public pvNextStartTime As Date = #1/1/2018 1:01:01 AM# 'czas pie przeliczeniem
     Public poHiddenWbk, poSampleObj, poEvsaNiaWorksheet
     Public poForeignLibraryTable()
