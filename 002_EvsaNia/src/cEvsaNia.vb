@@ -159,6 +159,78 @@ Public Class cEvsaNia
     Public Sub PPublication()
         mPublication.PPublication()
     End Sub
+
+    Public Sub PasteSpecialOnlyValues()
+        nOther.PPasteSpecialOnlyValues()
+    End Sub
+
+    Public Sub BrowseForFile()
+        nOther.PBrowseForFile()
+    End Sub
+
+    Public Sub BrowseForFolder()
+        nOther.PBrowseForFolder()
+    End Sub
+
+    Public Sub pMakeGroupOfSheets()
+        nOther.pMakeGroupOfSheets()
+    End Sub
+
+    Public Sub pHideGroupOfSheets()
+        nOther.pHideGroupOfSheets()
+    End Sub
+
+    Public Sub pUnhideGroupOfSheets()
+        nOther.pUnhideGroupOfSheets()
+    End Sub
+
+    Public Sub pDeleteGroupOfSheets()
+        nOther.pDeleteGroupOfSheets()
+    End Sub
+
+    Public Sub ClearFieldSums()
+        nOther.PClearFieldSums()
+    End Sub
+
+    Public Sub WizardGetDataOdbcFromPivot()
+        nOther.PWizardGetDataOdbcFromPivot()
+    End Sub
+
+    Public Sub PDataStructureCollapse()
+        nOther.PDataStructureCollapse()
+    End Sub
+
+    Public Sub PDataStructureExpand()
+        nOther.PDataStructureExpand()
+    End Sub
+
+    Public Sub POpenTheBasicTemplate()
+        nOther.POpenTheBasicTemplate()
+    End Sub
+
+    Public Sub POpenEvsaNiaDB()
+        nOther.POpenEvsaNiaDB()
+    End Sub
+
+    Public Sub PResetEvsaNiaUserVariables()
+        nOther.PResetEvsaNiaUserVariables()
+    End Sub
+
+    Public Sub PHelp()
+        nInterface.PHelp()
+    End Sub
+
+    Public Sub PCalc()
+        nInterface.PCalc()
+    End Sub
+
+    Public Sub PSetCalculationManual()
+        nGlobal.PSetCalculationManual()
+    End Sub
+
+    Public Function EvsaNiaTemporalFunction(ByVal loArgsArray As Object) As Object
+        Return nOther.FEvsaNiaTemporalFunction(loArgsArray)
+    End Function
 #End Region
 
 #Region "Add-in workbook macros, called back through poExcelApp.Run"

@@ -1,0 +1,47 @@
+''' <summary>Right-click menu commands, through cEvsaNia under the OnAction names the menus give them.</summary>
+Public Class MenuTests
+    <Fact>
+    Public Sub BrowseForFileAndFolderWriteTheAnswerIntoTheActiveCell()
+        Host.Start()
+        Dim loSheet = Host.OpenBook("browse.xlsx", "A1", "old").ActiveSheet
+        Dialogs.Answer("OK", "/data/file.csv")
+        Host.EvsaNia.BrowseForFile()
+        Assert.Equal("/data/file.csv", loSheet.Range("A1").Value)
+        Dialogs.Answer("Cancel")
+        Host.EvsaNia.BrowseForFile()
+        Assert.Equal("/data/file.csv", loSheet.Range("A1").Value)
+        loSheet.Range("B1").Select()
+        Dialogs.Answer("OK", "/data")
+        Host.EvsaNia.BrowseForFolder()
+        Assert.Equal("/data", loSheet.Range("B1").Value)
+    End Sub
+
+    <Fact>
+    Public Sub ResetUserVariablesReloadsTheParametersFromTheDatabase()
+        Host.Start()
+        Dialogs.Answer("OK", "typed")
+        Assert.Equal("typed", Host.EvsaNia.FGetVar("ResetMenuVar"))
+        Dim loDb = Host.Excel.Workbooks.Add()
+        loDb.ActiveSheet.Name = "tParameters"
+        loDb.ActiveSheet.Range("A1").Value = "ParName"
+        loDb.ActiveSheet.Range("A2").Value = "ResetMenuVar"
+        loDb.ActiveSheet.Range("B2").Value = "from database"
+        loDb.SaveAs(Path.Combine(Host.Home, "EvsaNia", "EvsaNiaDb.xlsx"))
+        loDb.Close()
+        Dialogs.Answer("Yes")
+        Host.EvsaNia.PResetEvsaNiaUserVariables()
+        Assert.Equal("from database", Host.EvsaNia.FGetVar("ResetMenuVar"))
+    End Sub
+
+    <Fact>
+    Public Sub HelpCalculationAndManualMode()
+        Host.Start()
+        Host.OpenBook("calc.xlsx")
+        Host.EvsaNia.PHelp()
+        Assert.Contains("http://help.example/addin", Eventually.FileText(Path.Combine(Host.Home, "xdg-open.log")))
+        Host.EvsaNia.PCalc()
+        Host.EvsaNia.PSetCalculationManual()
+        Assert.Equal(Microsoft.Office.Interop.Excel.XlCalculation.xlCalculationManual, Host.Excel.Calculation)
+        Assert.False(Host.Excel.CalculateBeforeSave)
+    End Sub
+End Class
