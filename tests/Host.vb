@@ -55,6 +55,11 @@ Public NotInheritable Class Host
         Return loBook
     End Function
 
+    ''' <summary>The cells' values as text, empty for a blank cell.</summary>
+    Public Shared Function Cells(loSheet As Object, ParamArray laAddresses() As String) As String()
+        Return laAddresses.Select(Function(a) CStr(loSheet.Range(a).Value & "")).ToArray()
+    End Function
+
     ''' <summary>A workbook made by the test and opened as the user would open it.</summary>
     Public Shared Function OpenBook(lsName As String, ParamArray laCells() As String) As Object
         Dim loBook = Excel.Workbooks.Add()

@@ -2,10 +2,6 @@
 Public Class QueryAndAccessTests
     Private Const QY As String = "Selbeza.Query"
 
-    Private Shared Function Cells(loSheet As Object, ParamArray laAddresses() As String) As String()
-        Return laAddresses.Select(Function(a) CStr(loSheet.Range(a).Value & "")).ToArray()
-    End Function
-
     <Fact>
     Public Sub OdbcQueriesWriteTheirTableWithRowNumbersAndAName()
         Host.Start()
@@ -18,9 +14,9 @@ Public Class QueryAndAccessTests
         loBook.Sheets("Sheet1").Activate()
         Rnd(-1) : Randomize(2)
         Host.EvsaNia.PStartScript0("ByUser=1")
-        Assert.Equal({"RowNo", "region", "amount", "1", "North", "3", "West"}, Cells(loBook.Sheets("Out"), "B2", "C2", "D2", "B3", "C3", "B5", "C5"))
+        Assert.Equal({"RowNo", "region", "amount", "1", "North", "3", "West"}, Host.Cells(loBook.Sheets("Out"), "B2", "C2", "D2", "B3", "C3", "B5", "C5"))
         Assert.Equal("$B$2:$D$5", loBook.Names("Regions").RefersToRange.Address)
-        Assert.Equal({"n", "3"}, Cells(loBook.Sheets("Count"), "A1", "A2"))
+        Assert.Equal({"n", "3"}, Host.Cells(loBook.Sheets("Count"), "A1", "A2"))
     End Sub
 
     <Fact>
@@ -33,7 +29,7 @@ Public Class QueryAndAccessTests
             loBook.Sheets("Sheet1").Activate()
             Rnd(-1) : Randomize(2)
             Host.EvsaNia.PStartScript0("ByUser=1")
-            Assert.Equal({"code", "rate", "EUR", "4.3", ""}, Cells(loBook.Sheets("Web"), "A1", "B1", "A2", "B2", "A3"))
+            Assert.Equal({"code", "rate", "EUR", "4.3", ""}, Host.Cells(loBook.Sheets("Web"), "A1", "B1", "A2", "B2", "A3"))
             Assert.Equal("POST /rates day=1", loServer.Requests.Single())
         End Using
     End Sub
@@ -48,7 +44,7 @@ Public Class QueryAndAccessTests
         loBook.Sheets("Sheet1").Activate()
         Rnd(-1) : Randomize(2)
         Host.EvsaNia.PStartScript0("ByUser=1")
-        Assert.Equal({"region", "amount", "day", "North"}, Cells(loBook.Sheets("Table"), "A1", "B1", "C1", "A2"))
+        Assert.Equal({"region", "amount", "day", "North"}, Host.Cells(loBook.Sheets("Table"), "A1", "B1", "C1", "A2"))
         Assert.Equal("#0S:Provider cannot be found. It may not be properly installed.", loBook.Sheets("Sheet1").Range("E12").Value)
     End Sub
 
@@ -59,7 +55,7 @@ Public Class QueryAndAccessTests
         File.WriteAllText(lsXml, "<data><people><name>Ann</name><age>30</age></people><people><name>Bob</name><age>41</age></people></data>")
         Dim loBook = Host.RunScript("access.xlsx", 2, {"Selbeza.Access", lsDb1, "CreateFile"}, {"Selbeza.Access", lsDb2, "Create File", "Method=2"},
                                     {"Selbeza.Access", lsDb1, "ImportXml", "XmlFile=" & lsXml}, {"Selbeza.Access", lsDb1, "Compact"})
-        Assert.Equal({"00", "00", "00", "00"}, Cells(loBook.ActiveSheet, "E11", "E12", "E13", "E14").Select(Function(s) Left(s, 2)))
+        Assert.Equal({"00", "00", "00", "00"}, Host.Cells(loBook.ActiveSheet, "E11", "E12", "E13", "E14").Select(Function(s) Left(s, 2)))
         Assert.True(File.Exists(Path.Combine(Host.Home, "two.accdb")))
         Assert.False(File.Exists(Path.Combine(Host.Home, "one_Compacted.accdb")))
         Assert.Equal({"Ann|30", "Bob|41"}, Database.Query("Driver=SQLite3;Database=" & Path.Combine(Host.Home, "one.accdb"), "SELECT name, age FROM people ORDER BY name"))
@@ -113,7 +109,7 @@ Public Class QueryAndAccessTests
         loBook.Sheets("Data").Activate()
         Dialogs.Answer("OK", "Sheet1!A20")
         Host.EvsaNia.GetDefFromQuery()
-        Assert.Equal({"selbeza.sql", lsConnection, "SELECT region FROM sales", "PasteTo=SheetNameForDataHere"}, Cells(loBook.Sheets("Sheet1"), "A20", "B20", "C20", "D20"))
+        Assert.Equal({"selbeza.sql", lsConnection, "SELECT region FROM sales", "PasteTo=SheetNameForDataHere"}, Host.Cells(loBook.Sheets("Sheet1"), "A20", "B20", "C20", "D20"))
         loBook.Sheets("Data").Activate()
         Dialogs.Answer("OK", "Data!H2")
         Host.EvsaNia.WizardGetDataOdbc()

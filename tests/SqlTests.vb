@@ -2,10 +2,6 @@
 Public Class SqlTests
     Private Const SQ As String = "Selbeza.SQL"
 
-    Private Shared Function Cells(loSheet As Object, ParamArray laAddresses() As String) As String()
-        Return laAddresses.Select(Function(a) CStr(loSheet.Range(a).Value & "")).ToArray()
-    End Function
-
     <Fact>
     Public Sub QueriesGoIntoASheetThroughNetAndThroughTheAddInMacro()
         Host.Start()
@@ -14,11 +10,11 @@ Public Class SqlTests
             {SQ, lsDb, "SELECT region, amount FROM sales ORDER BY region", "Method=N;PasteTo=[sql-query.xlsx]Net!B2;Name=NetSales"},
             {SQ, lsDb, "SELECT region, amount FROM sales ORDER BY region", "PasteTo=[sql-query.xlsx]Macro!B2;Name=MacroSales"})
         For Each lsSheet In {"Net", "Macro"}
-            Assert.Equal({"region", "amount", "North", "10.5", "West", ""}, Cells(loBook.Sheets(lsSheet), "B2", "C2", "B3", "C3", "B5", "C5"))
+            Assert.Equal({"region", "amount", "North", "10.5", "West", ""}, Host.Cells(loBook.Sheets(lsSheet), "B2", "C2", "B3", "C3", "B5", "C5"))
         Next
         Assert.Equal("$B$2:$C$5", loBook.Names("NetSales").RefersToRange.Address)
         Assert.Equal("$B$2:$C$5", loBook.Names("MacroSales").RefersToRange.Address)
-        Assert.Equal({"EvsaNia Info: $Net added.", "EvsaNia Info: $Macro added."}, Cells(loBook.Sheets("Sheet1"), "E11", "E12"))
+        Assert.Equal({"EvsaNia Info: $Net added.", "EvsaNia Info: $Macro added."}, Host.Cells(loBook.Sheets("Sheet1"), "E11", "E12"))
     End Sub
 
     <Fact>
@@ -31,7 +27,7 @@ Public Class SqlTests
             {SQ, lsDb, "DELETE FROM sales WHERE region = 'West'"},
             {SQ, lsDb, "UPDATE nothing SET a = 1", "Method=O"})
         Assert.Equal({"East|7", "North|10.5", "South|20"}, Database.Query(lsDb, "SELECT region, amount FROM sales ORDER BY region"))
-        Assert.Equal({"00", "00", "00"}, Cells(loBook.ActiveSheet, "E11", "E12", "E13").Select(Function(s) Left(s, 2)))
+        Assert.Equal({"00", "00", "00"}, Host.Cells(loBook.ActiveSheet, "E11", "E12", "E13").Select(Function(s) Left(s, 2)))
         Assert.StartsWith("#2:", loBook.ActiveSheet.Range("E14").Value)
     End Sub
 
@@ -72,7 +68,7 @@ Public Class SqlTests
             loSheet.Range("D4:E5").Value = "old"
             loSheet.Range("H9").Value = "far"
             EvsaNia.mSql.PIntoASheetNet("", lsDb, "SELECT 1 AS one", "PasteTo=[clear.xlsx]C" & lsMode & "!D4:D5;Clear=" & lsMode)
-            laResults.Add(String.Join(",", Cells(loSheet, "D4", "D5", "E4", "E5", "H9")))
+            laResults.Add(String.Join(",", Host.Cells(loSheet, "D4", "D5", "E4", "E5", "H9")))
         Next
         Assert.Equal({"one,1,old,old,far", "one,1,old,old,far", "one,1,,,far", "one,1,,,", "one,1,,,"}, laResults)
     End Sub

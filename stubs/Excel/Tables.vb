@@ -1,17 +1,13 @@
 ' Stand-in for Excel's external data: QueryTables, ListObjects and their QueryTable. Refresh runs the
 ' query itself: ODBC through System.Data.Odbc, OLEDB through ODBC when its provider is MSDASQL, and a web
 ' query (URL;) over HTTP, its HTML tables read by AngleSharp. Also the defined names (Names, Name).
-Imports System.Data.Odbc
 Imports AngleSharp.Html.Parser
 
 Namespace Microsoft.Office.Interop.Excel
-    Public Class QueryTables
+    ''' <summary>What a sheet holds of one kind: Count, Item from 1, and For Each.</summary>
+    Public MustInherit Class SheetObjects
         Implements IEnumerable
-        Private ReadOnly moSheet As Worksheet
         Friend ReadOnly moList As New List(Of Object)
-        Friend Sub New(loSheet As Worksheet)
-            moSheet = loSheet
-        End Sub
         Public ReadOnly Property Count As Integer
             Get
                 Return moList.Count
@@ -22,42 +18,28 @@ Namespace Microsoft.Office.Interop.Excel
                 Return moList(CInt(Index) - 1)
             End Get
         End Property
-        Public Function Add(Connection As Object, Destination As Object, Optional Sql As Object = Nothing) As QueryTable
-            Dim loTable As New QueryTable(CType(Destination, Range), CStr(Connection)) With {.CommandText = Sql}
-            moList.Add(loTable)
-            Return loTable
-        End Function
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return moList.ToList().GetEnumerator()
         End Function
     End Class
 
+    Public Class QueryTables
+        Inherits SheetObjects
+        Public Function Add(Connection As Object, Destination As Object, Optional Sql As Object = Nothing) As QueryTable
+            Dim loTable As New QueryTable(CType(Destination, Range), CStr(Connection)) With {.CommandText = Sql}
+            moList.Add(loTable)
+            Return loTable
+        End Function
+    End Class
+
     Public Class ListObjects
-        Implements IEnumerable
-        Private ReadOnly moSheet As Worksheet
-        Friend ReadOnly moList As New List(Of Object)
-        Friend Sub New(loSheet As Worksheet)
-            moSheet = loSheet
-        End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(Index As Object) As Object
-            Get
-                Return moList(CInt(Index) - 1)
-            End Get
-        End Property
+        Inherits SheetObjects
         ''' <summary>SourceType 0 is external data, whose query is given in Source.</summary>
         Public Function Add(Optional SourceType As Object = 0, Optional Source As Object = Nothing, Optional LinkSource As Object = Nothing,
                             Optional XlListObjectHasHeaders As Object = Nothing, Optional Destination As Object = Nothing, Optional TableStyleName As Object = Nothing) As ListObject
             Dim loList As New ListObject(Me, New QueryTable(CType(Destination, Range), CStr(Source))) With {.Name = "Table_" & (moList.Count + 1)}
             moList.Add(loList)
             Return loList
-        End Function
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.ToList().GetEnumerator()
         End Function
     End Class
 
@@ -158,22 +140,18 @@ Namespace Microsoft.Office.Interop.Excel
             Dim lsKind = lsConnection.Substring(0, Math.Max(liSemicolon, 0)).ToUpperInvariant()
             Dim lsSource = lsConnection.Substring(liSemicolon + 1)
             If lsKind = "URL" Then Return WebTablesOf(lsSource)
-            If lsKind = "OLEDB" Then lsSource = ADODB.Connection.OdbcString(lsSource)
             If lsKind <> "ODBC" And lsKind <> "OLEDB" Then Throw New System.Runtime.InteropServices.COMException("The query connection is not valid.")
             Dim lsSql = CStr(CommandText)
             If CInt(CommandType) = 3 Then lsSql = "SELECT * FROM """ & lsSql.Replace("""", """""") & """"
+            ' The ADO stand-in runs it through ODBC; it makes an OLE DB string whose provider is MSDASQL an ODBC one.
+            Dim loRecords As New ADODB.Recordset()
+            loRecords.Open(lsSql, lsSource)
             Dim loRows As New List(Of Object())
-            Using loOdbc As New OdbcConnection(lsSource), loCommand As New OdbcCommand(lsSql, loOdbc)
-                loOdbc.Open()
-                Using loReader = loCommand.ExecuteReader()
-                    If FieldNames Then loRows.Add(Enumerable.Range(0, loReader.FieldCount).Select(Function(i) CObj(loReader.GetName(i))).ToArray())
-                    While loReader.Read()
-                        Dim laValues(loReader.FieldCount - 1) As Object
-                        loReader.GetValues(laValues)
-                        loRows.Add(laValues)
-                    End While
-                End Using
-            End Using
+            If FieldNames Then loRows.Add(loRecords.Names.Cast(Of Object)().ToArray())
+            While Not loRecords.EOF
+                loRows.Add(loRecords.Current())
+                loRecords.MoveNext()
+            End While
             Return loRows
         End Function
 

@@ -156,8 +156,8 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
         ''' <summary>Query tables and tables on the sheet.</summary>
-        Public ReadOnly Property QueryTables As New QueryTables(Me)
-        Public ReadOnly Property ListObjects As New ListObjects(Me)
+        Public ReadOnly Property QueryTables As New QueryTables()
+        Public ReadOnly Property ListObjects As New ListObjects()
 
         ''' <summary>Copies the sheet into a new workbook, which becomes the active one, as Excel's Copy with no argument.</summary>
         Public Sub Copy(Optional Before As Object = Nothing, Optional After As Object = Nothing)
