@@ -24,7 +24,16 @@ Public NotInheritable Class Host
         Excel.Quit()
         Microsoft.Office.Interop.Excel.Application.Running = Excel
         Home = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
-        If Directory.Exists(Home) Then Directory.Delete(Home, True)
+        ' A program that an earlier test started in the background (the opener, a shell command) may still be
+        ' writing there, so the folder is emptied again until it is gone.
+        For liTry = 1 To 20
+            Try
+                If Directory.Exists(Home) Then Directory.Delete(Home, True)
+                Exit For
+            Catch loError As IOException
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
         Directory.CreateDirectory(Path.Combine(Home, "EvsaNia"))
         AddIn = Excel.Workbooks.Open(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EvsaNia.xlam"))
         EvsaNia = CreateObject("EvsaNia.EvsaNia")
