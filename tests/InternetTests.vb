@@ -67,4 +67,27 @@ Public Class InternetTests
         Assert.Equal("http://product-help.example/" & vbLf, Opened())
         Assert.Equal(2, Dialogs.Seen.Count - 1)
     End Sub
+
+    <Fact>
+    Public Sub PublicationWritesTheMirrorAndItsFormsAndUploadsTheHtm()
+        Host.Start()
+        Using loFtp As New FtpServer()
+            Dim loBook = Host.OpenBook("budget.xlsx", "B1", "=LEN(""AFN"")")
+            Dim loProperties = loBook.Worksheets.Add()
+            loProperties.Name = "#afproperties#"
+            Dim laProperties = {"FormatList", "PDF ODS HTM FTP", "FtpServer", "localhost:" & loFtp.Port, "FtpUid", "u", "FtpPwd", "p", "FtpFolder", "up"}
+            For liRow = 1 To 5
+                loProperties.Range("A" & liRow).Value = "afpPublication" & laProperties(2 * liRow - 2)
+                loProperties.Range("B" & liRow).Value = laProperties(2 * liRow - 1)
+            Next
+            Dialogs.Answer("Yes")
+            Host.EvsaNia.PPublication()
+            Assert.Contains("budget_mirror.htm", Dialogs.Seen.Last())
+            Dim loMirror = Host.Excel.Workbooks.Open(Path.Combine(Host.Home, "budget_mirror.xlsx"))
+            Assert.Equal({"1", "3"}, {CStr(loMirror.Sheets.Count), loMirror.Sheets(1).Range("B1").Formula})
+            Assert.Equal("=LEN(""AFN"")", Host.Excel.Workbooks("budget.xlsx").Sheets("Sheet1").Range("B1").Formula)
+            Assert.True(File.Exists(Path.Combine(Host.Home, "budget_mirror.pdf")) And File.Exists(Path.Combine(Host.Home, "budget_mirror.ods")))
+            Assert.Contains("3", File.ReadAllText(Path.Combine(loFtp.Root, "up", "budget_mirror.htm")))
+        End Using
+    End Sub
 End Class

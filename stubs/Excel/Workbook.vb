@@ -244,9 +244,10 @@ Namespace Microsoft.Office.Interop.Excel
             ElseIf loFormat IsNot Nothing AndAlso CInt(loFormat) = 60 Then
                 PlainExport.WriteOds(lsFull, moSheets.moList)
             Else
-                Using loStream As New FileStream(lsFull, FileMode.Create)
-                    moXl.SaveAs(loStream)
-                End Using
+                ' ClosedXML reads the stream it last saved to when it saves again, so that stream stays open in memory.
+                Dim loStream As New MemoryStream()
+                moXl.SaveAs(loStream)
+                File.WriteAllBytes(lsFull, loStream.ToArray())
             End If
         End Sub
 
