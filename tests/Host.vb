@@ -13,8 +13,13 @@ Public NotInheritable Class Host
     Public Shared EvsaNia As Object
     Public Shared Home As String
 
-    ''' <summary>The stand-ins of Windows programs (cmd.exe, ftp.exe, the desktop's opener) go first on PATH.</summary>
+    ''' <summary>
+    ''' The stand-ins of Windows programs (cmd.exe, ftp.exe, the desktop's opener) go first on PATH. Mono's HttpListener (the
+    ''' WebServer's) reads the system code page once, which fails after AngleSharp (the HTML stand-ins) registers the Windows
+    ''' code pages, so it reads it now.
+    ''' </summary>
     Shared Sub New()
+        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(Net.HttpListener).Assembly.GetType("System.Net.HttpListenerRequestUriBuilder").TypeHandle)
         Environment.SetEnvironmentVariable("PATH", Path.Combine(Program.Root, "stubs", "path") & ":" & Environment.GetEnvironmentVariable("PATH"))
     End Sub
 

@@ -90,4 +90,37 @@ Public Class InternetTests
             Assert.Contains("3", File.ReadAllText(Path.Combine(loFtp.Root, "up", "budget_mirror.htm")))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub InternetExplorerRowsFillAndSubmitTheFormAndReadThePage()
+        Host.Start()
+        Using loServer As New WebServer()
+            loServer.Pages("/form") = "<html><body><form action=""/send"" method=""post""><input name=""q""><input name=""r""><input type=""submit"" name=""go"" value=""Go""></form><table><tr><td>one</td><td>1</td></tr></table></body></html>"
+            Dim lsUrl = loServer.Url & "form", lsFirst = Path.Combine(Host.Home, "first.html"), lsSaved = Path.Combine(Host.Home, "saved.html")
+            Dim loBook = Host.RunScript("ie.xlsx", 2, {IE, lsUrl, "Open", "LeaveOpen=1"}, {IE, lsUrl, "Open", "UseExisting=1"},
+                                        {IE, lsUrl, "InputData", "Input1.Text=abc;Input1.Pos=1;Input2.Text=d e;Input2.Pos=2;Submit1.Pos=3;SaveAs=" & lsFirst},
+                                        {IE, lsUrl, "InputData", "TestMode=1"}, {IE, lsUrl, "GetElement", "TagName=table;ElementNo=1;PasteTo=Element!A1"},
+                                        {IE, lsUrl, "SaveHtml", "SaveAs=" & lsSaved}, {IE, lsUrl, "GetCopied", "PasteTo=Copied!A1"})
+            Assert.DoesNotContain(Host.Cells(loBook.Sheets("Sheet1"), "E11", "E12", "E13", "E14", "E15", "E16", "E17"), Function(s) s.StartsWith("#"))
+            Assert.Contains("POST /send q=abc&r=d%20e&go=Go", loServer.Requests)
+            Assert.Contains("<input name=""q"">", File.ReadAllText(lsFirst))
+            Dim loList = Host.Excel.Workbooks(Host.Excel.Workbooks.Count).Sheets("HtmlNodeList")
+            Assert.Equal({"3", "INPUT", "go", "Go"}, Host.Cells(loList, "A4", "B4", "C4", "F4"))
+            Assert.Contains("EvsaNia|<table><tbody><tr><td>one</td><td>1</td></tr></tbody></table>|Default", Dialogs.Seen)
+            Assert.StartsWith("<body><form", File.ReadAllText(lsSaved))
+            Assert.Equal({"one", "1"}, Host.Cells(loBook.Sheets("Copied"), "A1", "B1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InternetExplorerTestLoadsTheTwoSamplePagesThroughTheProxy()
+        Host.Start()
+        Using loProxy As New WebServer(True)
+            loProxy.Pages("/samples/Data/ODBC/SalesInHTML/Region.htm") = "<html><body>regions</body></html>"
+            loProxy.Pages("/samples/Data/ODBC/SalesInHTML/Towar.htm") = "<html><body>goods</body></html>"
+            Host.RunScript("ie-test.xlsx", 2, {IE, "", "Test"})
+            Assert.Equal(2, loProxy.Requests.Count)
+            Assert.Equal("EvsaNia|goods|Default", Dialogs.Seen.Last())
+        End Using
+    End Sub
 End Class
