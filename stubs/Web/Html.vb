@@ -253,7 +253,6 @@ Namespace SHDocVw
         ''' <summary>Loads the page synchronously; a file path or file: URL is read from disk.</summary>
         Public Sub Navigate(URL As String, Optional Flags As Object = Nothing, Optional TargetFrameName As Object = Nothing, Optional PostData As Object = Nothing, Optional Headers As Object = Nothing)
             Dim lsHtml As String
-            Console.WriteLine("SYNC " & If(Threading.SynchronizationContext.Current Is Nothing, "none", Threading.SynchronizationContext.Current.GetType().FullName))
             If IO.File.Exists(Scripting.FileSystemObject.Local(URL)) Then
                 lsHtml = IO.File.ReadAllText(Scripting.FileSystemObject.Local(URL))
             Else
