@@ -11,7 +11,7 @@ Public Class InternetTests
     <Fact>
     Public Sub OpenAndPageCopyPasteHandTheAddressToTheOpener()
         Host.Start()
-        Dim loBook = Host.RunScript("open.xlsx", 2, {NET, "http://site.example/a?b=1", "Open", "Wait=10"}, {"AF.Internet", "http://site.example/page", "PageCopyPaste", "PasteTo=Copy!A1"})
+        Dim loBook = Host.RunScript("open.xlsx", 2, {NET, "http://site.example/a?b=1", "Open", "Wait=10;SendKeys=a"}, {"AF.Internet", "http://site.example/page", "PageCopyPaste", "PasteTo=Copy!A1"})
         Assert.Equal("http://site.example/a?b=1" & vbLf & "http://site.example/page" & vbLf, Opened("page"))
         Assert.Equal(1, loBook.Sheets("Copy").Index - 1)
         Assert.Equal({4, 4}, {loBook.Sheets("Sheet1").Range("E11").Interior.ColorIndex, loBook.Sheets("Sheet1").Range("E12").Interior.ColorIndex})

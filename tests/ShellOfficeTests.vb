@@ -35,11 +35,15 @@ Public Class ShellOfficeTests
         Host.Start()
         Dim lsAttachment = Path.Combine(Host.Home, "a.txt")
         File.WriteAllText(lsAttachment, "x")
+        Dialogs.Answer("No")
+        Dialogs.Answer("Yes")
         Host.RunScript("mail.xlsx", 2, {"Selbeza.Outlook", "Body one", "Send", "To=a@b.example;Cc=c@d.example;Subject=Hi;Attachment=" & lsAttachment},
-                       {"Selbeza.Word", "Body two", "Send", "To=e@f.example;Title=Report"})
+                       {"Selbeza.Word", "Body two", "Send", "To=e@f.example;Title=Report"}, {"Selbeza.Outlook", "Info"}, {"Selbeza.Word", "Info"})
         Dim laMails = Directory.GetFiles(Path.Combine(Host.Home, "Outbox")).OrderBy(Function(f) f).Select(AddressOf File.ReadAllText).ToList()
         Assert.Equal("To: a@b.example" & vbCrLf & "Cc: c@d.example" & vbCrLf & "Subject: Hi" & vbCrLf & "X-Attachment: " & lsAttachment & vbCrLf & vbCrLf & "Body one", laMails(0))
         Assert.StartsWith("To: e@f.example" & vbCrLf & "Cc: " & vbCrLf & "Subject: Report", laMails(1))
+        Assert.Equal({"SelbeZa.Outlook", "Selbeza.Word"}, Dialogs.Seen.Skip(1).Select(Function(s) s.Split("|"c)(1).Split(" "c)(1)))
+        Assert.Equal("http://help.example/scripting" & vbLf, Eventually.FileText(Path.Combine(Host.Home, "xdg-open.log")))
     End Sub
 
     <Fact>
