@@ -44,4 +44,45 @@ Public Class MenuTests
         Assert.Equal(Microsoft.Office.Interop.Excel.XlCalculation.xlCalculationManual, Host.Excel.Calculation)
         Assert.False(Host.Excel.CalculateBeforeSave)
     End Sub
+
+    <Fact>
+    Public Sub CollapseAndExpandSendTheirKeys()
+        Host.Start()
+        Host.OpenBook("pivot-keys.xlsx")
+        Host.EvsaNia.PDataStructureCollapse()
+        Host.EvsaNia.PDataStructureExpand()
+        Assert.Equal({"%UH2", "%UJ"}, Host.Excel.SentKeys.Skip(Host.Excel.SentKeys.Count - 2))
+        Assert.Equal(False, Host.Excel.StatusBar)
+    End Sub
+
+    <Fact>
+    Public Sub OpenTheTemplateAndTheDatabase()
+        Host.Start()
+        Dim loTemplate = Host.OpenBook("template.xlsx")
+        loTemplate.Close()
+        Dialogs.Answer("OK", Path.Combine(Host.Home, "template.xlsx"))
+        Host.EvsaNia.POpenTheBasicTemplate()
+        Assert.Equal("template.xlsx", Host.Excel.ActiveWorkbook.Name)
+        Host.EvsaNia.POpenEvsaNiaDB()
+        Assert.Contains("Niezdefiniowany parametr 'EvsaNiaDB'", Dialogs.Seen.Last())
+        File.Copy(Path.Combine(Host.Home, "template.xlsx"), Path.Combine(Host.Home, "EvsaNia", "EvsaNiaDB.xlsx"))
+        Dialogs.Answer("Yes")
+        Host.EvsaNia.PResetEvsaNiaUserVariables()
+        Host.EvsaNia.POpenEvsaNiaDB()
+        Assert.Equal("EvsaNiaDB.xlsx", Host.Excel.ActiveWorkbook.Name)
+    End Sub
+
+    <Fact>
+    Public Sub LibraryInfoBoxesSendYesToTheirSites()
+        Host.Start()
+        For liBox = 1 To 5
+            Dialogs.Answer("Yes")
+        Next
+        Dim loBook = Host.MakeScript("infos.xlsx", {"Selbeza.SQL", "Info"}, {"Selbeza.Access", "Info"}, {"Selbeza.Vba", "Info"}, {"Selbeza.Query", "Info"}, {"Info"})
+        loBook.ActiveSheet.Range("A15").Font.Italic = True
+        Host.EvsaNia.PStartScript0("ByUser=1")
+        Assert.Equal(5, Eventually.FileText(Path.Combine(Host.Home, "xdg-open.log"), "scriptsite").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+        Host.EvsaNia.AF_Msgbox()
+        Assert.StartsWith("EvsaNia|Ala 4 " & vbCr & "ma ", Dialogs.Seen.Last())
+    End Sub
 End Class

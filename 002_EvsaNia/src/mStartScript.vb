@@ -271,7 +271,7 @@ Sub PStartScript(ByRef loScriptSheet As Object, Optional ByVal lsParameters As S
         Else
             If UCase(loCommandColumnA) = "INFO" Or UCase(loCommandColumnA) = "INFO" Or UCase(loCommandColumnA) = "INFO" Or UCase(loCommandColumnA) = "INFO" Then
                 'Info about the library package (if called from its rows)
-                MsgBox("Info")
+                PInfo()
             End If
             loScriptSheet.Rows(liLineEnd).font.themecolor = 7
         End If
