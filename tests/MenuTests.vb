@@ -85,4 +85,44 @@ Public Class MenuTests
         Host.EvsaNia.AF_Msgbox()
         Assert.StartsWith("EvsaNia|Ala 4 " & vbCr & "ma ", Dialogs.Seen.Last())
     End Sub
+
+    <Fact>
+    Public Sub GroupOfSheetsListsLinksHidesUnhidesAndDeletes()
+        Host.Start()
+        Dim loBook = Host.OpenBook("group.xlsx", "A1", "one")
+        Dim loSecond = loBook.Sheets.Add(After:=loBook.Sheets(1))
+        loSecond.Range("B2").Value = "two"
+        Dim loOther = loBook.Sheets.Add(After:=loSecond)
+        loOther.Activate()
+        Host.EvsaNia.pHideGroupOfSheets()
+        Assert.Contains("To nie jest grupa.", Dialogs.Seen.Last())
+        loBook.Sheets(1).Select()
+        loSecond.Select(False)
+        Host.EvsaNia.pMakeGroupOfSheets()
+        Dim loGroup = Host.Excel.ActiveSheet
+        Assert.Matches("^GR_\d{8}_\d{6}$", loGroup.Name)
+        Assert.Equal({"ID", "Worksheet", "Hyperlink", "A1", "1", "Sheet1", "Sheet1!A1", "2", "Sheet2"}, Host.Cells(loGroup, "A5", "B5", "C5", "D5", "A6", "B6", "C6", "A7", "B7"))
+        Assert.Equal({0, 0, 1}, {loBook.Sheets("Sheet1").Visible, loSecond.Visible, loGroup.Index})
+        Assert.Equal({">>>", "<<<", "X"}, {loGroup.Buttons(1).Text, loGroup.Buttons(2).Text, loGroup.Buttons(3).Text})
+        loGroup.Hyperlinks(2).Follow()
+        Assert.Equal({"-1", "Sheet2", "$A$1"}, {CStr(loSecond.Visible), Host.Excel.ActiveSheet.Name, Host.Excel.ActiveCell.Address})
+        loGroup.Activate()
+        loGroup.Buttons(1).Click()
+        Assert.Equal(-1, loBook.Sheets("Sheet1").Visible)
+        loGroup.Buttons(2).Click()
+        Assert.Equal({0, 0}, {loBook.Sheets("Sheet1").Visible, loSecond.Visible})
+        Dialogs.Answer("Yes")
+        loGroup.Buttons(3).Click()
+        Assert.Equal({"-1", "-1", "3"}, {CStr(loBook.Sheets("Sheet1").Visible), CStr(loSecond.Visible), CStr(loBook.Sheets.Count)})
+    End Sub
+
+    <Fact>
+    Public Sub PasteSpecialPastesTheCopiedValuesOnly()
+        Host.Start()
+        Dim loSheet = Host.OpenBook("paste.xlsx", "A1", "2", "B1", "=A1*3").ActiveSheet
+        loSheet.Range("A1:B1").Copy()
+        loSheet.Range("D1").Select()
+        Host.EvsaNia.PasteSpecialOnlyValues()
+        Assert.Equal({"2", "6", "6"}, {CStr(loSheet.Range("D1").Value), CStr(loSheet.Range("E1").Value), loSheet.Range("E1").Formula})
+    End Sub
 End Class

@@ -46,6 +46,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Calculation As XlCalculation = XlCalculation.xlCalculationAutomatic
         Public Property CalculateBeforeSave As Boolean = True
         Public Property CutCopyMode As Object = False
+        Friend Copied As Range
         Public Property DataEntryMode As Object = Constants.xlOff
         Public Property EnableCancelKey As XlEnableCancelKey = XlEnableCancelKey.xlInterrupt
         Public Property CalculationInterruptKey As XlCalculationInterruptKey = XlCalculationInterruptKey.xlAnyKey

@@ -230,6 +230,36 @@ Namespace Microsoft.Office.Interop.Excel
                 Formula = value
             End Set
         End Property
+        Public Property FormulaR1C1 As Object
+            Get
+                Dim loCell = XlCell(R1, C1)
+                Return If(loCell.HasFormula, "=" & loCell.FormulaR1C1, Formula)
+            End Get
+            Set(value As Object)
+                For Each loCell In Xl.Cells()
+                    loCell.FormulaR1C1 = CStr(value).TrimStart("="c)
+                Next
+            End Set
+        End Property
+        ''' <summary>Marks the range for PasteSpecial (CutCopyMode xlCopy), as the user's copy does.</summary>
+        Public Sub Copy()
+            Application.Copied = Me
+            Application.CutCopyMode = 1
+        End Sub
+        ''' <summary>Pastes the copied range from this range's first cell: xlPasteValues pastes values only, anything else formulas and values.</summary>
+        Public Sub PasteSpecial(Optional Paste As Object = Nothing, Optional Operation As Object = Nothing, Optional SkipBlanks As Object = Nothing, Optional Transpose As Object = Nothing)
+            Dim loSource = Application.Copied
+            If loSource Is Nothing Then Throw New COMException("PasteSpecial method of Range class failed")
+            For liRow = 0 To loSource.R2 - loSource.R1
+                For liCol = 0 To loSource.C2 - loSource.C1
+                    Dim loFrom = loSource.XlCell(loSource.R1 + liRow, loSource.C1 + liCol), loTo = XlCell(R1 + liRow, C1 + liCol)
+                    If Paste IsNot Nothing AndAlso CInt(Paste) = XlPasteType.xlPasteValues Then SetCell(loTo, CellValue(loFrom)) Else loFrom.CopyTo(loTo)
+                Next
+            Next
+        End Sub
+        ''' <summary>There is no rendering, so column widths stay as they are.</summary>
+        Public Sub AutoFit()
+        End Sub
         Public ReadOnly Property HasFormula As Boolean
             Get
                 Return XlCell(R1, C1).HasFormula

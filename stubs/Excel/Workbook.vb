@@ -122,6 +122,7 @@ Namespace Microsoft.Office.Interop.Excel
         Private ReadOnly mbAddIn As Boolean
         Friend ReadOnly moSheets As Sheets
         Friend moActiveSheet As Object
+        Friend ReadOnly moSelected As New List(Of Worksheet)
         Private ReadOnly moWindow As Window
 
         Friend Sub New(loApp As Application, lsFile As String, Optional lbAddIn As Boolean = False)
@@ -324,8 +325,9 @@ Namespace Microsoft.Office.Interop.Excel
         Private ReadOnly moBook As Workbook
         Friend ReadOnly moList As New List(Of Worksheet)
 
-        Friend Sub New(loBook As Workbook)
+        Friend Sub New(loBook As Workbook, Optional loSheets As IEnumerable(Of Worksheet) = Nothing)
             moBook = loBook
+            If loSheets IsNot Nothing Then moList.AddRange(loSheets)
         End Sub
         Friend Sub Load()
             For Each loXl In moBook.moXl.Worksheets
@@ -355,6 +357,11 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return moList.ToList().GetEnumerator()
         End Function
+        Public WriteOnly Property Visible As Object
+            Set(value As Object)
+                moList.ForEach(Sub(s) s.Visible = value)
+            End Set
+        End Property
 
         Public Function Add(Optional Before As Object = Nothing, Optional After As Object = Nothing, Optional Count As Object = Nothing, Optional Type As Object = Nothing) As Worksheet
             Dim liPos As Integer = moList.Count
@@ -401,6 +408,12 @@ Namespace Microsoft.Office.Interop.Excel
         Default Public ReadOnly Property Item(Index As Object) As Window
             Get
                 Return Me
+            End Get
+        End Property
+        ''' <summary>The selected sheet tabs: the active sheet and any that Select(False) added.</summary>
+        Public ReadOnly Property SelectedSheets As Sheets
+            Get
+                Return New Sheets(moBook, If(moBook.moSelected.Count > 0, moBook.moSelected, New List(Of Worksheet) From {CType(moBook.ActiveSheet, Worksheet)}))
             End Get
         End Property
         Public Sub Activate()

@@ -110,6 +110,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Columns(Optional ColumnIndex As Object = Nothing) As Range
             Get
                 If ColumnIndex Is Nothing Then Return CType(Cells(), Range)
+                If TypeOf ColumnIndex Is String AndAlso CStr(ColumnIndex).Contains(":") Then Return Parse(CStr(ColumnIndex))
                 Dim liCol As Integer = If(TypeOf ColumnIndex Is String, XLHelper.GetColumnNumberFromLetter(CStr(ColumnIndex)), CInt(ColumnIndex))
                 Return New Range(Me, 1, liCol, XLHelper.MaxRowNumber, liCol)
             End Get
@@ -141,11 +142,24 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub Activate()
             moBook.Activate()
             moBook.moActiveSheet = Me
+            If Not moBook.moSelected.Contains(Me) Then moBook.moSelected.Clear() : moBook.moSelected.Add(Me)
             Application.RaiseSheetActivate(Me)
         End Sub
+        ''' <summary>Replace:=False adds the sheet to the selected sheets (as Ctrl+click on its tab); otherwise it becomes the one selected sheet.</summary>
         Public Sub [Select](Optional Replace As Object = Nothing)
+            If Replace IsNot Nothing AndAlso Not CBool(Replace) Then
+                If Not moBook.moSelected.Contains(Me) Then moBook.moSelected.Add(Me)
+                Return
+            End If
+            moBook.moSelected.Clear()
             Activate()
         End Sub
+        Friend Sub SelectObject(loObject As Object)
+            moSelection = loObject
+        End Sub
+        Public ReadOnly Property Tab As New SheetTab()
+        Public ReadOnly Property Buttons As New Buttons(Me)
+        Public ReadOnly Property Hyperlinks As New Hyperlinks()
         Public Sub Calculate()
             Application.RaiseSheetCalculate(Me)
         End Sub
@@ -206,6 +220,94 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub Delete()
             moBook.moSheets.Removed(Me)
             moXl.Delete()
+        End Sub
+    End Class
+
+    ''' <summary>A sheet's tab: only its colour.</summary>
+    Public Class SheetTab
+        Public Property Color As Object
+    End Class
+
+    ''' <summary>The form buttons on a sheet. Click does what the user's click does: it runs the macro that OnAction names.</summary>
+    Public Class Buttons
+        Implements IEnumerable
+        Private ReadOnly moSheet As Worksheet
+        Private ReadOnly moList As New List(Of Button)
+        Friend Sub New(loSheet As Worksheet)
+            moSheet = loSheet
+        End Sub
+        Public Function Add(Left As Object, Top As Object, Width As Object, Height As Object) As Button
+            Dim loButton As New Button(moSheet)
+            moList.Add(loButton)
+            Return loButton
+        End Function
+        Public ReadOnly Property Count As Integer
+            Get
+                Return moList.Count
+            End Get
+        End Property
+        Default Public ReadOnly Property Item(Index As Object) As Button
+            Get
+                Return moList(CInt(Index) - 1)
+            End Get
+        End Property
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return moList.GetEnumerator()
+        End Function
+    End Class
+
+    Public Class Button
+        Private ReadOnly moSheet As Worksheet
+        Friend Sub New(loSheet As Worksheet)
+            moSheet = loSheet
+        End Sub
+        Public Property OnAction As String = ""
+        Public Property Text As String = ""
+        ''' <summary>The caption's characters; here the whole caption, so Characters.Text is the button's text.</summary>
+        Public ReadOnly Property Characters(Optional Start As Object = Nothing, Optional Length As Object = Nothing) As Button
+            Get
+                Return Me
+            End Get
+        End Property
+        Public Sub [Select]()
+            moSheet.SelectObject(Me)
+        End Sub
+        Public Sub Click()
+            moSheet.Application.Run(OnAction)
+        End Sub
+    End Class
+
+    ''' <summary>A sheet's hyperlinks. Follow does what the user's click does: Excel raises SheetFollowHyperlink with the link.</summary>
+    Public Class Hyperlinks
+        Implements IEnumerable
+        Private ReadOnly moList As New List(Of Hyperlink)
+        Public Function Add(Anchor As Object, Address As String, Optional SubAddress As Object = Nothing, Optional ScreenTip As Object = Nothing, Optional TextToDisplay As Object = Nothing) As Hyperlink
+            Dim loLink As New Hyperlink With {.Range = CType(Anchor, Range), .Address = Address, .SubAddress = CStr(If(SubAddress, ""))}
+            loLink.Range.Value() = If(TextToDisplay, Address & loLink.SubAddress)
+            moList.Add(loLink)
+            Return loLink
+        End Function
+        Public ReadOnly Property Count As Integer
+            Get
+                Return moList.Count
+            End Get
+        End Property
+        Default Public ReadOnly Property Item(Index As Object) As Hyperlink
+            Get
+                Return moList(CInt(Index) - 1)
+            End Get
+        End Property
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return moList.GetEnumerator()
+        End Function
+    End Class
+
+    Public Class Hyperlink
+        Public Property Range As Range
+        Public Property Address As String
+        Public Property SubAddress As String
+        Public Sub Follow(Optional NewWindow As Object = Nothing, Optional AddHistory As Object = Nothing, Optional ExtraInfo As Object = Nothing, Optional Method As Object = Nothing, Optional HeaderInfo As Object = Nothing)
+            Range.moSheet.Application.RaiseSheetFollowHyperlink(Range.moSheet, Me)
         End Sub
     End Class
 End Namespace
