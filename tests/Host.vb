@@ -27,6 +27,7 @@ Public NotInheritable Class Host
     Public Shared Sub Start()
         Dialogs.Reset()
         Excel.Quit()
+        Excel.EnableEvents = True ' a new Excel session starts with its events on
         Microsoft.Office.Interop.Excel.Application.Running = Excel
         Home = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
         ' A program that an earlier test started in the background (the opener, a shell command) may still be
