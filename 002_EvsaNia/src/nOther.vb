@@ -358,8 +358,7 @@ L1:
                 poExcelApp.ScreenUpdating = False
                 'Najpierw formuła przerinacza sie na EvsaNiaTemporalFunction:
                 lvPivotCache = lvAkt.Value
-                lvAkt.Formula = Replace(lsActCellFunctionSQL, "GETPIVOTDATA", "EvsaNiaTemporalFunction")
-                lvAkt.Formula = Replace(lsActCellFunctionSQL, "WEŹDANETABELI", "EvsaNiaTemporalFunction")
+                lvAkt.Formula = Replace(Replace(lsActCellFunctionSQL, "GETPIVOTDATA", "EvsaNiaTemporalFunction"), "WEŹDANETABELI", "EvsaNiaTemporalFunction")
                 If lbTest Then MsgBox(lsActCellFunctionSQL)
 
                 'Połączenie i zapytanie z pamięci podręcznej tabeli przestawnej:
