@@ -5,7 +5,9 @@ Imports System.Windows.Forms
 ''' <summary>
 ''' Answers the dialogs that the code under test opens, as a user would: it types the queued text into
 ''' the dialog's text box, then clicks the queued button (by its caption). With nothing queued it clicks
-''' OK, or the dialog's first button. Each dialog is noted in Seen as "title|text", with "|icon" for a message box (Default, Information, Warning, Error, Question).
+''' OK, or the dialog's first button. "{Enter}" and "{Esc}" are pressed in the text box instead, and a link is clicked by its control's
+''' name. Each dialog is noted in Seen as "title|text", with "|icon" for a message box (Default, Information, Warning, Error, Question)
+''' and "|*" for a masked text box.
 ''' </summary>
 Public NotInheritable Class Dialogs
     Private Shared ReadOnly moAnswers As New Queue(Of String())
@@ -60,7 +62,7 @@ Public NotInheritable Class Dialogs
         Dim loField = loForm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
         Dim loAlert = loForm.GetType().GetField("alert_type", BindingFlags.NonPublic Or BindingFlags.Instance)
         If loField IsNot Nothing Then Return CStr(loField.GetValue(loForm)) & "|" & loAlert.GetValue(loForm).ToString()
-        Return String.Join(vbLf, Controls(loForm).OfType(Of Label)().Select(Function(c) c.Text))
+        Return String.Join(vbLf, Controls(loForm).OfType(Of Label)().Select(Function(c) c.Text)) & If(Controls(loForm).OfType(Of TextBox)().Any(Function(t) t.PasswordChar <> Chr(0)), "|*", "")
     End Function
 
     Private Shared Function Controls(loParent As Control) As IEnumerable(Of Control)
@@ -69,6 +71,14 @@ Public NotInheritable Class Dialogs
 
     Private Shared Sub Respond(loForm As Form, lsButton As String, lsText As String)
         If lsText IsNot Nothing Then Controls(loForm).OfType(Of TextBox)().First().Text = lsText
+        Dim loLink = Controls(loForm).OfType(Of LinkLabel)().FirstOrDefault(Function(l) l.Name = lsButton)
+        If loLink IsNot Nothing Then
+            GetType(LinkLabel).GetMethod("OnLinkClicked", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(loLink, {New LinkLabelLinkClickedEventArgs(loLink.Links(0))})
+            Return
+        ElseIf lsButton = "{Enter}" Or lsButton = "{Esc}" Then
+            GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Controls(loForm).OfType(Of TextBox)().First(), {New KeyEventArgs(If(lsButton = "{Esc}", Keys.Escape, Keys.Return))})
+            Return
+        End If
         Dim laButtons = Controls(loForm).OfType(Of Button)().ToList()
         Dim loField = loForm.GetType().GetField("buttons", BindingFlags.NonPublic Or BindingFlags.Instance)
         If loField IsNot Nothing Then laButtons = CType(loField.GetValue(loForm), Button()).Where(Function(b) b IsNot Nothing).ToList()

@@ -34,4 +34,25 @@ Public Class EventTests
         Host.SetVariable("psAlwaysManual", "0")
         Assert.Equal(Microsoft.Office.Interop.Excel.XlCalculation.xlCalculationManual, Host.Excel.Calculation)
     End Sub
+
+    <Fact>
+    Public Sub HelpFormLinksAndInputBoxKeys()
+        Host.Start()
+        Host.OpenBook("template.xlsx").Close()
+        Dim loSheet = Host.OpenBook("links.xlsx").ActiveSheet
+        loSheet.Range("B2").Formula = "=GETDATAAFQL(""SELECT 2"")"
+        loSheet.Range("B2").Select()
+        Dialogs.Answer("lWww")
+        Host.Excel.DoubleClick(loSheet.Range("B2"))
+        Assert.Equal("http://vendor.example/script" & vbLf, Eventually.FileText(Path.Combine(Host.Home, "xdg-open.log")))
+        Dialogs.Answer("lBasicTemplate")
+        Dialogs.Answer("OK", Path.Combine(Host.Home, "template.xlsx"))
+        Host.Excel.DoubleClick(loSheet.Range("B2"))
+        Assert.Equal("template.xlsx", Host.Excel.ActiveWorkbook.Name)
+        Dialogs.Answer("{Enter}", "pressed")
+        Assert.Equal("pressed", Host.EvsaNia.FGetVar("EnterVar"))
+        Dialogs.Answer("{Esc}", "dropped")
+        Assert.StartsWith("#", Host.EvsaNia.FGetVar("Hidden!"))
+        Assert.EndsWith("Hidden!|*", Dialogs.Seen.Last())
+    End Sub
 End Class
