@@ -125,4 +125,14 @@ Public Class MenuTests
         Host.EvsaNia.PasteSpecialOnlyValues()
         Assert.Equal({"2", "6", "6"}, {CStr(loSheet.Range("D1").Value), CStr(loSheet.Range("E1").Value), loSheet.Range("E1").Formula})
     End Sub
+
+    <Fact>
+    Public Sub ClearFieldSumsTurnsOffSubtotalsAndSetsTheTabularLayout()
+        Host.Start()
+        Dim loBook = Host.OpenBook("pivot.xlsx", "A1", "Region", "B1", "Amount", "A2", "North", "B2", "5")
+        Dim loPivot = loBook.PivotCaches.Create(1, "Sheet1!A1:B2").CreatePivotTable("D1", "Sales")
+        Host.EvsaNia.ClearFieldSums()
+        Assert.Equal({False, False}, {loPivot.PivotFields("Region").Subtotals(0), loPivot.PivotFields("Amount").Subtotals(0)})
+        Assert.Equal({1, -1}, {CInt(loPivot.Layout), CInt(loPivot.InGridDropZones)})
+    End Sub
 End Class

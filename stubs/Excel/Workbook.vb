@@ -265,6 +265,11 @@ Namespace Microsoft.Office.Interop.Excel
                 Return New Names(Me, Nothing)
             End Get
         End Property
+        Public ReadOnly Property PivotCaches As PivotCaches
+            Get
+                Return New PivotCaches(Me)
+            End Get
+        End Property
 
         ''' <summary>Refreshes every query table and table query of every sheet.</summary>
         Public Sub RefreshAll()

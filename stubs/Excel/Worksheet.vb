@@ -160,6 +160,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Tab As New SheetTab()
         Public ReadOnly Property Buttons As New Buttons(Me)
         Public ReadOnly Property Hyperlinks As New Hyperlinks()
+        Public ReadOnly Property PivotTables As New PivotTables()
         Public Sub Calculate()
             Application.RaiseSheetCalculate(Me)
         End Sub
