@@ -135,4 +135,25 @@ Public Class MenuTests
         Assert.Equal({False, False}, {loPivot.PivotFields("Region").Subtotals(0), loPivot.PivotFields("Amount").Subtotals(0)})
         Assert.Equal({1, -1}, {CInt(loPivot.Layout), CInt(loPivot.InGridDropZones)})
     End Sub
+
+
+    <Fact>
+    Public Sub GetPivotDataOnAnOdbcPivotBecomesAnOdbcFunctionAndTheWizardGoesToThePivot()
+        Host.Start()
+        Dim lsConnection = Database.Make("sales.db")
+        Dim loSheet = Host.OpenBook("pivot-odbc.xlsx").ActiveSheet
+        Dim loCache = loSheet.Parent.PivotCaches.Create(2)
+        loCache.Connection = "ODBC;" & lsConnection
+        loCache.CommandText = "SELECT region, amount FROM sales"
+        Dim loPivot = loCache.CreatePivotTable("D1", "Sales")
+        loPivot.PivotFields("region").Orientation = 1
+        loPivot.AddDataField(loPivot.PivotFields("amount"), "Sum of amount", -4157)
+        loPivot.RefreshTable()
+        loSheet.Range("H1").Select()
+        loSheet.Range("H1").Formula = "=GETPIVOTDATA(""amount"",$D$1,""region"",""North"")"
+        Assert.Equal("=AFnOdbc(""" & lsConnection & """,""SELECT SUM(`amount`) ""&""FROM (SELECT region ""&"", amount ""&""FROM sales) t ""&""WHERE `region`='North'"")", loSheet.Range("H1").Formula)
+        Dialogs.Answer("OK", "E2")
+        Host.EvsaNia.WizardGetDataOdbcFromPivot()
+        Assert.Equal("={F5}'Sheet1'!$H$1{ENTER}{ENTER}", Host.Excel.SentKeys.Last())
+    End Sub
 End Class

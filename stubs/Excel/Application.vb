@@ -2,6 +2,7 @@
 ' Workbooks are kept through ClosedXML. Early-bound like the interop type; everything it hands out is late-bound.
 Imports System.Runtime.InteropServices
 Imports Microsoft.Office.Core
+Imports System.Text.RegularExpressions
 
 Namespace Microsoft.Office.Interop.Excel
     <ComVisible(True), ProgId("Excel.Application")>
@@ -135,6 +136,56 @@ Namespace Microsoft.Office.Interop.Excel
                 Throw New COMException("Cannot run the macro '" & CStr(Macro) & "'. The macro may not be available in this workbook or all macros may be disabled.")
             End If
             Return CallByName(loBook.Macros, lsMacro, CallType.Method, Args)
+        End Function
+
+        ''' <summary>
+        ''' Excel calls an add-in's worksheet function when a formula that uses it is entered. The arguments are evaluated
+        ''' (text, numbers, TRUE and FALSE, DATE(y,m,d) as a date serial, a reference as its value), and a function that takes
+        ''' one argument gets them all as one array, as the add-in workbook's ParamArray wrapper hands them on.
+        ''' </summary>
+        Friend Sub CallAddInFunction(loCell As Range, lsFormula As String)
+            Dim loMatch = Regex.Match(lsFormula, "^=\s*([A-Za-z_][\w.]*)\((.*)\)\s*$", RegexOptions.Singleline)
+            If Not loMatch.Success Then Return
+            For Each loAddIn In moAddIns.Where(Function(a) a.Macros IsNot Nothing)
+                Dim loMethod = loAddIn.Macros.GetType().GetMethod(loMatch.Groups(1).Value, System.Reflection.BindingFlags.IgnoreCase Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance)
+                If loMethod Is Nothing OrElse loMethod.ReturnType Is GetType(Void) Then Continue For
+                Dim laArgs = SplitArguments(loMatch.Groups(2).Value).Select(Function(a) Argument(loCell.moSheet, a)).ToArray()
+                Dim loCaller = Caller
+                Caller = loCell
+                Try
+                    If loMethod.GetParameters().Length = 1 And laArgs.Length <> 1 Then loMethod.Invoke(loAddIn.Macros, {laArgs}) Else CallByName(loAddIn.Macros, loMethod.Name, CallType.Method, laArgs)
+                Finally
+                    Caller = loCaller
+                End Try
+                Return
+            Next
+        End Sub
+        Private Shared Function SplitArguments(lsText As String) As List(Of String)
+            Dim loArgs As New List(Of String)
+            Dim liDepth = 0, liStart = 0, lbQuoted = False
+            For liPos = 0 To lsText.Length - 1
+                Select Case lsText(liPos)
+                    Case """"c : lbQuoted = Not lbQuoted
+                    Case "("c : If Not lbQuoted Then liDepth += 1
+                    Case ")"c : If Not lbQuoted Then liDepth -= 1
+                    Case ","c
+                        If Not lbQuoted And liDepth = 0 Then
+                            loArgs.Add(lsText.Substring(liStart, liPos - liStart).Trim())
+                            liStart = liPos + 1
+                        End If
+                End Select
+            Next
+            If lsText.Trim() <> "" Then loArgs.Add(lsText.Substring(liStart).Trim())
+            Return loArgs
+        End Function
+        Private Shared Function Argument(loSheet As Worksheet, lsArgument As String) As Object
+            Dim ldNumber As Double
+            Dim loDate = Regex.Match(lsArgument, "^DATE\((\d+),(\d+),(\d+)\)$", RegexOptions.IgnoreCase)
+            If lsArgument.StartsWith("""") Then Return lsArgument.Substring(1, lsArgument.Length - 2).Replace("""""", """")
+            If Double.TryParse(lsArgument, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, ldNumber) Then Return ldNumber
+            If lsArgument.ToUpperInvariant() = "TRUE" Or lsArgument.ToUpperInvariant() = "FALSE" Then Return lsArgument.ToUpperInvariant() = "TRUE"
+            If loDate.Success Then Return New Date(CInt(loDate.Groups(1).Value), CInt(loDate.Groups(2).Value), CInt(loDate.Groups(3).Value)).ToOADate()
+            Return loSheet.Range(lsArgument).Value()
         End Function
 
         Friend Function FindWorkbook(lsName As String) As Workbook

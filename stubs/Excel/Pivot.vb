@@ -1,20 +1,21 @@
-' Stand-in for Excel's pivot tables: a plain model with no layout and no calculation. A pivot cache
-' holds its source (a range, or a connection and command text); a pivot table holds one field for each
-' column of that source, with the orientation, function and subtotals that the code sets.
+' Stand-in for Excel's pivot tables: a plain model with no calculation. A pivot cache holds its source
+' (a range or defined name, or a connection and command text); a pivot table holds one field for each
+' column of that source and the data fields added to it. Its only layout is a copy of the source range
+' at its destination, written when it is refreshed; then Excel's SheetPivotTableUpdate is raised.
 Namespace Microsoft.Office.Interop.Excel
     Public Class PivotCaches
         Private ReadOnly moBook As Workbook
         Friend Sub New(loBook As Workbook)
             moBook = loBook
         End Sub
-        ''' <summary>SourceData is a range address ("Sheet1!A1:B9"), whose first row names the fields.</summary>
         Public Function Create(SourceType As Object, Optional SourceData As Object = Nothing, Optional Version As Object = Nothing) As PivotCache
-            Return New PivotCache(moBook) With {.SourceData = CStr(SourceData)}
+            Return New PivotCache(moBook) With {.SourceData = CStr(If(SourceData, ""))}
         End Function
     End Class
 
     Public Class PivotCache
         Private ReadOnly moBook As Workbook
+        Private ReadOnly moTables As New List(Of PivotTable)
         Friend Sub New(loBook As Workbook)
             moBook = loBook
         End Sub
@@ -22,16 +23,39 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Connection As Object
         Public Property CommandText As Object
         Public ReadOnly Property OLAP As Boolean = False
+
+        ''' <summary>The source's rows, field names first: the source range, or the command run through the ADO stand-in.</summary>
+        Friend Function Rows() As List(Of Object())
+            Dim loRows As New List(Of Object())
+            If Connection IsNot Nothing Then
+                Dim loRecords As New ADODB.Recordset()
+                loRecords.Open(CStr(CommandText), CStr(Connection).Substring(CStr(Connection).IndexOf(";"c) + 1))
+                loRows.Add(loRecords.Names.Cast(Of Object)().ToArray())
+                While Not loRecords.EOF
+                    loRows.Add(loRecords.Current())
+                    loRecords.MoveNext()
+                End While
+                Return loRows
+            End If
+            Dim loSource = CType(moBook.ActiveSheet, Worksheet).Range(SourceData)
+            For liRow = loSource.R1 To loSource.R2
+                loRows.Add(Enumerable.Range(loSource.C1, loSource.C2 - loSource.C1 + 1).Select(Function(c) Range.CellValue(loSource.moSheet.moXl.Cell(liRow, c))).ToArray())
+            Next
+            Return loRows
+        End Function
+
         Public Sub Refresh()
+            moTables.ForEach(Sub(t) t.RefreshTable())
         End Sub
+
         Public Function CreatePivotTable(TableDestination As Object, Optional TableName As Object = Nothing) As PivotTable
             Dim loTarget As Range = If(TypeOf TableDestination Is Range, CType(TableDestination, Range), CType(moBook.ActiveSheet, Worksheet).Range(TableDestination))
-            Dim loSource = CType(moBook.ActiveSheet, Worksheet).Range(SourceData)
             Dim loPivot As New PivotTable(Me, loTarget) With {.Name = CStr(If(TableName, "PivotTable" & (loTarget.moSheet.PivotTables.Count + 1)))}
-            For liCol = loSource.C1 To loSource.C2
-                loPivot.moFields.Add(New PivotField With {.Name = CStr(CType(loSource.moSheet.Cells(loSource.R1, liCol), Range).Value())})
+            For Each loName In Rows()(0)
+                loPivot.moFields.Add(New PivotField With {.Name = CStr(loName), .Position = loPivot.moFields.Count + 1})
             Next
             loTarget.moSheet.PivotTables.moList.Add(loPivot)
+            moTables.Add(loPivot)
             Return loPivot
         End Function
     End Class
@@ -58,12 +82,23 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class PivotTable
         Private ReadOnly moCache As PivotCache
         Friend ReadOnly moFields As New List(Of PivotField)
+        Private ReadOnly moDataFields As New List(Of PivotField)
+        Private moTableRange As Range
         Friend Sub New(loCache As PivotCache, loTarget As Range)
             moCache = loCache
-            TableRange1 = loTarget
+            moTableRange = loTarget
         End Sub
         Public Property Name As String
+        Public ReadOnly Property Parent As Worksheet
+            Get
+                Return moTableRange.moSheet
+            End Get
+        End Property
         Public ReadOnly Property TableRange1 As Range
+            Get
+                Return moTableRange
+            End Get
+        End Property
         Public Property InGridDropZones As Boolean
         ''' <summary>The row layout that RowAxisLayout set last (xlCompactRow until then).</summary>
         Public Property Layout As XlLayoutRowType = XlLayoutRowType.xlCompactRow
@@ -77,16 +112,80 @@ Namespace Microsoft.Office.Interop.Excel
                 Return moFields(CInt(Index) - 1)
             End Get
         End Property
+        ''' <summary>The "Values" field, whose items are the data fields.</summary>
+        Public ReadOnly Property DataPivotField As PivotField
+            Get
+                Return New PivotField With {.Name = "Values", .Orientation = If(moDataFields.Count > 1, XlPivotFieldOrientation.xlColumnField, XlPivotFieldOrientation.xlHidden),
+                                            .Items = moDataFields.Select(Function(f) New PivotItem With {.Name = f.Name, .Position = moDataFields.IndexOf(f) + 1, .LabelRange = New PivotItemLabel With {.PivotField = f}}).ToList()}
+            End Get
+        End Property
+        Public Function AddDataField(Field As Object, Optional Caption As Object = Nothing, Optional [Function] As Object = Nothing) As PivotField
+            Dim loField As New PivotField With {.Name = CStr(If(Caption, "Sum of " & CType(Field, PivotField).Name)), .Orientation = XlPivotFieldOrientation.xlDataField,
+                                                .Function = CType(If([Function], XlConsolidationFunction.xlSum), XlConsolidationFunction), .Position = moDataFields.Count + 1}
+            moDataFields.Add(loField)
+            Return loField
+        End Function
         Public Sub RowAxisLayout(RowLayout As XlLayoutRowType)
             Layout = RowLayout
         End Sub
+        ''' <summary>Writes the source rows at the destination, as the pivot's plain layout, and raises SheetPivotTableUpdate.</summary>
+        Public Function RefreshTable() As Boolean
+            moTableRange.Cell(1, 1).Resize(moTableRange.R2 - moTableRange.R1 + 1, moTableRange.C2 - moTableRange.C1 + 1).ClearContents()
+            Dim loRows = moCache.Rows()
+            Dim laValues(loRows.Count - 1, loRows(0).Length - 1) As Object
+            For liRow = 0 To loRows.Count - 1
+                For liCol = 0 To loRows(0).Length - 1
+                    laValues(liRow, liCol) = loRows(liRow)(liCol)
+                Next
+            Next
+            moTableRange = moTableRange.Cell(1, 1).Resize(loRows.Count, loRows(0).Length)
+            moTableRange.Value() = laValues
+            moTableRange.moSheet.Application.RaiseSheetPivotTableUpdate(moTableRange.moSheet, Me)
+            Return True
+        End Function
     End Class
 
     Public Class PivotField
         Public Property Name As String
+        Public Property Position As Integer
         Public Property Orientation As XlPivotFieldOrientation = XlPivotFieldOrientation.xlHidden
         Public Property [Function] As XlConsolidationFunction = XlConsolidationFunction.xlSum
+        Public Property DataType As XlPivotFieldDataType = XlPivotFieldDataType.xlText
+        Public Property EnableMultiplePageItems As Boolean
         ''' <summary>Twelve flags, Automatic first; Excel starts with the automatic subtotal on.</summary>
         Public Property Subtotals As Object = New Boolean() {True, False, False, False, False, False, False, False, False, False, False, False}
+        Public ReadOnly Property Value As String
+            Get
+                Return Name
+            End Get
+        End Property
+        Private msPage As String = "(All)"
+        ''' <summary>A page field's selected item, "(All)" until one is set by its name.</summary>
+        Public Property CurrentPage As Object
+            Get
+                Return New PivotItem With {.Name = msPage}
+            End Get
+            Set(value As Object)
+                msPage = CStr(value)
+            End Set
+        End Property
+        Friend Items As New List(Of PivotItem)
+        Public ReadOnly Property PivotItems(Optional Index As Object = Nothing) As Object
+            Get
+                If Index Is Nothing Then Return Items
+                Return Items.First(Function(i) i.Name = CStr(Index) OrElse i.Position.ToString() = CStr(Index))
+            End Get
+        End Property
+    End Class
+
+    Public Class PivotItem
+        Public Property Name As String
+        Public Property Position As Integer
+        Public Property LabelRange As PivotItemLabel
+    End Class
+
+    ''' <summary>An item's label cell: only the field that it belongs to.</summary>
+    Public Class PivotItemLabel
+        Public Property PivotField As PivotField
     End Class
 End Namespace

@@ -195,6 +195,7 @@ Namespace Microsoft.Office.Interop.Excel
                             SetCell(XlCell(liRow, liCol), value)
                         Next
                     Next
+                    If TypeOf value Is String AndAlso CStr(value).StartsWith("=") Then Application.CallAddInFunction(Me, CStr(value))
                 End If
                 Application.RaiseSheetChange(moSheet, Me)
             End Set
@@ -469,6 +470,15 @@ Namespace Microsoft.Office.Interop.Excel
             End While
             Return liRow
         End Function
+
+        ''' <summary>The pivot table whose cells hold this cell.</summary>
+        Public ReadOnly Property PivotTable As PivotTable
+            Get
+                Dim loPivot = moSheet.PivotTables.moList.FirstOrDefault(Function(p) p.TableRange1.Intersect(Me) IsNot Nothing)
+                If loPivot Is Nothing Then Throw New COMException("Unable to get the PivotTable property of the Range class")
+                Return loPivot
+            End Get
+        End Property
 
         ''' <summary>The table (ListObject) that holds this cell, if any.</summary>
         Public ReadOnly Property ListObject As ListObject
