@@ -55,4 +55,29 @@ Public Class EventTests
         Assert.StartsWith("#", Host.EvsaNia.FGetVar("Hidden!"))
         Assert.EndsWith("Hidden!|*", Dialogs.Seen.Last())
     End Sub
+
+
+    <Fact>
+    Public Sub CloudQuerySheetUpdatesFromThePivotUpdateEventAndFromItsStart()
+        Host.Start()
+        Dim lsConnection = Database.Make("cloud.db")
+        Dim loBook = Host.OpenBook("AFINCLOUDQUERY_sales.xlsx", "A10", "region", "B10", "amount", "C10", "day", "A11", "(?)", "B11", "(?)", "C11", "(?)")
+        Dim loData = loBook.ActiveSheet
+        loData.Name = "ACQ_DataSheet"
+        loData.Range("A2").Value = lsConnection
+        loData.Range("A3").Value = "sales"
+        loData.Range("A10").CurrentRegion.Name = "PivotSource"
+        Dim loPivotSheet = loBook.Sheets.Add()
+        loPivotSheet.Name = "ACQ_PivotTable"
+        Dim loPivot = loBook.PivotCaches.Create(1, "PivotSource").CreatePivotTable("A3", "ACQ_PivotTable")
+        loPivot.PivotFields("region").Orientation = 1
+        loPivot.AddDataField(loPivot.PivotFields("amount"), "Sum of amount", -4157)
+        Dialogs.Answer("Yes")
+        loPivot.RefreshTable()
+        Assert.Equal("EvsaNia - SelbezaCloudQuery|I have to refresh data..." & vbCr & vbCr & "Continue?|Question", Dialogs.Seen.Last())
+        Assert.Equal({"North", "10.5", "(?)", "South", "20"}, Host.Cells(loData, "A11", "B11", "C11", "A12", "B12"))
+        Database.Query(lsConnection, "INSERT INTO sales VALUES ('North', 1, NULL)")
+        Host.EvsaNia.PStartScript0("ByUser=1")
+        Assert.Equal({"11.5", "11.5", "=ACQ_DataSheet!$A$10:$C$13"}, {Host.Cells(loData, "B11")(0), Host.Cells(loPivotSheet, "B4")(0), loBook.Names("PivotSource").RefersTo})
+    End Sub
 End Class

@@ -6,7 +6,7 @@ Module mSelbezaCloudQuery
         On Error GoTo L0
 
         If (UCase(loArg.Name) = "ACQ_PIVOTTABLE") And _
-           (UCase(Left(loArg.parent.Name, 15)) = "AFINCLOUDQUERY_") Then
+           (UCase(Left(loArg.parent.parent.Name, 15)) = "AFINCLOUDQUERY_") Then
             If FDetermineNullValues() Then
                 If MsgBox("I have to refresh data..." & vbCr & vbCr & "Continue?", vbYesNo + vbQuestion, _
                                 psApplSelbezaName & " - SelbezaCloudQuery") = vbYes Then

@@ -1,7 +1,7 @@
 ' Stand-in for Excel's pivot tables: a plain model with no calculation. A pivot cache holds its source
 ' (a range or defined name, or a connection and command text); a pivot table holds one field for each
-' column of that source and the data fields added to it. Its only layout is a copy of the source range
-' at its destination, written when it is refreshed; then Excel's SheetPivotTableUpdate is raised.
+' column of that source and the data fields added to it. Its only layout, written at its destination when
+' it is refreshed, is the source rows of the fields in use, not summed; then SheetPivotTableUpdate is raised.
 Namespace Microsoft.Office.Interop.Excel
     Public Class PivotCaches
         Private ReadOnly moBook As Workbook
@@ -120,7 +120,7 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
         Public Function AddDataField(Field As Object, Optional Caption As Object = Nothing, Optional [Function] As Object = Nothing) As PivotField
-            Dim loField As New PivotField With {.Name = CStr(If(Caption, "Sum of " & CType(Field, PivotField).Name)), .Orientation = XlPivotFieldOrientation.xlDataField,
+            Dim loField As New PivotField With {.Name = CStr(If(Caption, "Sum of " & CType(Field, PivotField).Name)), .SourceName = CType(Field, PivotField).Name, .Orientation = XlPivotFieldOrientation.xlDataField,
                                                 .Function = CType(If([Function], XlConsolidationFunction.xlSum), XlConsolidationFunction), .Position = moDataFields.Count + 1}
             moDataFields.Add(loField)
             Return loField
@@ -128,17 +128,22 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub RowAxisLayout(RowLayout As XlLayoutRowType)
             Layout = RowLayout
         End Sub
-        ''' <summary>Writes the source rows at the destination, as the pivot's plain layout, and raises SheetPivotTableUpdate.</summary>
+        ''' <summary>Writes the plain layout at the destination: the row, column and page fields and the data fields' sources, one source row a line.</summary>
         Public Function RefreshTable() As Boolean
-            moTableRange.Cell(1, 1).Resize(moTableRange.R2 - moTableRange.R1 + 1, moTableRange.C2 - moTableRange.C1 + 1).ClearContents()
+            moTableRange.ClearContents()
             Dim loRows = moCache.Rows()
-            Dim laValues(loRows.Count - 1, loRows(0).Length - 1) As Object
-            For liRow = 0 To loRows.Count - 1
-                For liCol = 0 To loRows(0).Length - 1
-                    laValues(liRow, liCol) = loRows(liRow)(liCol)
+            Dim loNames = loRows(0).Select(Function(n) CStr(n)).ToList()
+            Dim loColumns = moFields.Where(Function(f) f.Orientation <> XlPivotFieldOrientation.xlHidden).Select(Function(f) New KeyValuePair(Of String, Integer)(f.Name, loNames.IndexOf(f.Name))).
+                Concat(moDataFields.Select(Function(f) New KeyValuePair(Of String, Integer)(f.Name, loNames.IndexOf(f.SourceName)))).ToList()
+            If loColumns.Count = 0 Then Return True
+            Dim laValues(loRows.Count - 1, loColumns.Count - 1) As Object
+            For liCol = 0 To loColumns.Count - 1
+                laValues(0, liCol) = loColumns(liCol).Key
+                For liRow = 1 To loRows.Count - 1
+                    laValues(liRow, liCol) = loRows(liRow)(loColumns(liCol).Value)
                 Next
             Next
-            moTableRange = moTableRange.Cell(1, 1).Resize(loRows.Count, loRows(0).Length)
+            moTableRange = moTableRange.Cell(1, 1).Resize(loRows.Count, loColumns.Count)
             moTableRange.Value() = laValues
             moTableRange.moSheet.Application.RaiseSheetPivotTableUpdate(moTableRange.moSheet, Me)
             Return True
@@ -147,6 +152,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class PivotField
         Public Property Name As String
+        Public Property SourceName As String
         Public Property Position As Integer
         Public Property Orientation As XlPivotFieldOrientation = XlPivotFieldOrientation.xlHidden
         Public Property [Function] As XlConsolidationFunction = XlConsolidationFunction.xlSum
