@@ -96,6 +96,11 @@ Public Class MenuTests
         loOther.Activate()
         Host.EvsaNia.pHideGroupOfSheets()
         Assert.Contains("To nie jest grupa.", Dialogs.Seen.Last())
+        loBook.Sheets.Add(Type:=-4109).Select()
+        loSecond.Select(False)
+        Host.EvsaNia.pMakeGroupOfSheets()
+        Assert.Contains("Nie stworzono grupy arkuszy.", Dialogs.Seen.Last())
+        Assert.Equal(4, loBook.Sheets.Count)
         loBook.Sheets(1).Select()
         loSecond.Select(False)
         Host.EvsaNia.pMakeGroupOfSheets()
@@ -113,7 +118,7 @@ Public Class MenuTests
         Assert.Equal({0, 0}, {loBook.Sheets("Sheet1").Visible, loSecond.Visible})
         Dialogs.Answer("Yes")
         loGroup.Buttons(3).Click()
-        Assert.Equal({"-1", "-1", "3"}, {CStr(loBook.Sheets("Sheet1").Visible), CStr(loSecond.Visible), CStr(loBook.Sheets.Count)})
+        Assert.Equal({"-1", "-1", "4"}, {CStr(loBook.Sheets("Sheet1").Visible), CStr(loSecond.Visible), CStr(loBook.Sheets.Count)})
     End Sub
 
     <Fact>

@@ -49,6 +49,7 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
     Public Enum XlSheetType
         xlWorksheet = -4167
+        xlChart = -4109
     End Enum
     Public Enum XlEnableCancelKey
         xlDisabled = 0

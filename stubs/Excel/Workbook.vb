@@ -376,7 +376,7 @@ Namespace Microsoft.Office.Interop.Excel
             While moList.Any(Function(s) s.Name.Equals("Sheet" & liNo, StringComparison.OrdinalIgnoreCase))
                 liNo += 1
             End While
-            Dim loSheet As New Worksheet(moBook, moBook.moXl.AddWorksheet("Sheet" & liNo, liPos + 1))
+            Dim loSheet As New Worksheet(moBook, moBook.moXl.AddWorksheet("Sheet" & liNo, liPos + 1)) With {.Type = CType(If(Type, XlSheetType.xlWorksheet), XlSheetType)}
             moList.Insert(liPos, loSheet)
             loSheet.Activate()
             Return loSheet

@@ -35,7 +35,8 @@ Namespace Microsoft.Office.Interop.Excel
                 Return moBook.moSheets.moList.IndexOf(Me) + 1
             End Get
         End Property
-        Public ReadOnly Property Type As XlSheetType = XlSheetType.xlWorksheet
+        ''' <summary>A chart sheet (Sheets.Add with Type:=xlChart) is an empty sheet of that type here.</summary>
+        Public Property Type As XlSheetType = XlSheetType.xlWorksheet
         ''' <summary>-1 visible, 0 hidden, 2 very hidden, as Excel's XlSheetVisibility.</summary>
         Public Property Visible As Object
             Get
