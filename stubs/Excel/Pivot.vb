@@ -61,22 +61,7 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class PivotTables
-        Implements IEnumerable
-        Friend ReadOnly moList As New List(Of PivotTable)
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(Index As Object) As PivotTable
-            Get
-                If TypeOf Index Is String Then Return moList.First(Function(p) p.Name = CStr(Index))
-                Return moList(CInt(Index) - 1)
-            End Get
-        End Property
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.GetEnumerator()
-        End Function
+        Inherits SheetObjects
     End Class
 
     Public Class PivotTable

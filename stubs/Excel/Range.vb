@@ -474,7 +474,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>The pivot table whose cells hold this cell.</summary>
         Public ReadOnly Property PivotTable As PivotTable
             Get
-                Dim loPivot = moSheet.PivotTables.moList.FirstOrDefault(Function(p) p.TableRange1.Intersect(Me) IsNot Nothing)
+                Dim loPivot = moSheet.PivotTables.moList.Cast(Of PivotTable)().FirstOrDefault(Function(p) p.TableRange1.Intersect(Me) IsNot Nothing)
                 If loPivot Is Nothing Then Throw New COMException("Unable to get the PivotTable property of the Range class")
                 Return loPivot
             End Get

@@ -4,7 +4,7 @@
 Imports AngleSharp.Html.Parser
 
 Namespace Microsoft.Office.Interop.Excel
-    ''' <summary>What a sheet holds of one kind: Count, Item from 1, and For Each.</summary>
+    ''' <summary>What a sheet holds of one kind: Count, Item from 1 or by name, and For Each.</summary>
     Public MustInherit Class SheetObjects
         Implements IEnumerable
         Friend ReadOnly moList As New List(Of Object)
@@ -15,6 +15,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
         Default Public ReadOnly Property Item(Index As Object) As Object
             Get
+                If TypeOf Index Is String Then Return moList.First(Function(o) CStr(CallByName(o, "Name", CallType.Get)) = CStr(Index))
                 Return moList(CInt(Index) - 1)
             End Get
         End Property

@@ -232,9 +232,8 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>The form buttons on a sheet. Click does what the user's click does: it runs the macro that OnAction names.</summary>
     Public Class Buttons
-        Implements IEnumerable
+        Inherits SheetObjects
         Private ReadOnly moSheet As Worksheet
-        Private ReadOnly moList As New List(Of Button)
         Friend Sub New(loSheet As Worksheet)
             moSheet = loSheet
         End Sub
@@ -242,19 +241,6 @@ Namespace Microsoft.Office.Interop.Excel
             Dim loButton As New Button(moSheet)
             moList.Add(loButton)
             Return loButton
-        End Function
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(Index As Object) As Button
-            Get
-                Return moList(CInt(Index) - 1)
-            End Get
-        End Property
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.GetEnumerator()
         End Function
     End Class
 
@@ -281,26 +267,12 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>A sheet's hyperlinks. Follow does what the user's click does: Excel raises SheetFollowHyperlink with the link.</summary>
     Public Class Hyperlinks
-        Implements IEnumerable
-        Private ReadOnly moList As New List(Of Hyperlink)
+        Inherits SheetObjects
         Public Function Add(Anchor As Object, Address As String, Optional SubAddress As Object = Nothing, Optional ScreenTip As Object = Nothing, Optional TextToDisplay As Object = Nothing) As Hyperlink
             Dim loLink As New Hyperlink With {.Range = CType(Anchor, Range), .Address = Address, .SubAddress = CStr(If(SubAddress, ""))}
             loLink.Range.Value() = If(TextToDisplay, Address & loLink.SubAddress)
             moList.Add(loLink)
             Return loLink
-        End Function
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(Index As Object) As Hyperlink
-            Get
-                Return moList(CInt(Index) - 1)
-            End Get
-        End Property
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return moList.GetEnumerator()
         End Function
     End Class
 
