@@ -149,14 +149,16 @@ Public Class MenuTests
         Dim loSheet = Host.OpenBook("pivot-odbc.xlsx").ActiveSheet
         Dim loCache = loSheet.Parent.PivotCaches.Create(2)
         loCache.Connection = "ODBC;" & lsConnection
-        loCache.CommandText = "SELECT region, amount FROM sales"
+        loCache.CommandText = "SELECT region, amount, day FROM sales"
         Dim loPivot = loCache.CreatePivotTable("D1", "Sales")
         loPivot.PivotFields("region").Orientation = 1
+        loPivot.PivotFields("day").Orientation = 3
+        loPivot.PivotFields("day").CurrentPage = "2024-01-05"
         loPivot.AddDataField(loPivot.PivotFields("amount"), "Sum of amount", -4157)
         loPivot.RefreshTable()
         loSheet.Range("H1").Select()
         loSheet.Range("H1").Formula = "=GETPIVOTDATA(""amount"",$D$1,""region"",""North"")"
-        Assert.Equal("=AFnOdbc(""" & lsConnection & """,""SELECT SUM(`amount`) ""&""FROM (SELECT region ""&"", amount ""&""FROM sales) t ""&""WHERE `region`='North'"")", loSheet.Range("H1").Formula)
+        Assert.Equal("=AFnOdbc(""" & lsConnection & """,""SELECT SUM(`amount`) ""&""FROM (SELECT region ""&"", amount ""&"", day ""&""FROM sales) t ""&""WHERE `region`='North' ""&""AND `day`='2024-01-05'"")", loSheet.Range("H1").Formula)
         Dialogs.Answer("OK", "E2")
         Host.EvsaNia.WizardGetDataOdbcFromPivot()
         Assert.Equal("={F5}'Sheet1'!$H$1{ENTER}{ENTER}", Host.Excel.SentKeys.Last())
