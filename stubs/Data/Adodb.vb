@@ -90,6 +90,10 @@ Namespace ADODB
         Friend Function Current() As Object()
             Return moRows(miPosition)
         End Function
+        ''' <summary>All the rows, the field names first.</summary>
+        Friend Function Table() As List(Of Object())
+            Return {moNames.Cast(Of Object)().ToArray()}.Concat(moRows).ToList()
+        End Function
         Public ReadOnly Property EOF As Boolean
             Get
                 Return miPosition >= moRows.Count

@@ -130,12 +130,17 @@ Namespace Microsoft.Office.Interop.Excel
                 loBook = FindWorkbook(lsBook)
                 If loBook Is Nothing AndAlso IO.File.Exists(lsBook) Then loBook = moWorkbooks.Open(lsBook)
             Else
-                loBook = moWorkbooks.Cast(Of Workbook)().Concat(moAddIns).FirstOrDefault(Function(w) w.Macros IsNot Nothing AndAlso w.Macros.GetType().GetMethod(lsMacro, System.Reflection.BindingFlags.IgnoreCase Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance) IsNot Nothing)
+                loBook = moWorkbooks.Cast(Of Workbook)().Concat(moAddIns).FirstOrDefault(Function(w) MacroOf(w, lsMacro) IsNot Nothing)
             End If
             If loBook Is Nothing OrElse loBook.Macros Is Nothing Then
                 Throw New COMException("Cannot run the macro '" & CStr(Macro) & "'. The macro may not be available in this workbook or all macros may be disabled.")
             End If
             Return CallByName(loBook.Macros, lsMacro, CallType.Method, Args)
+        End Function
+        ''' <summary>The procedure of that name (any case) that serves the workbook's macros, if any.</summary>
+        Private Shared Function MacroOf(loBook As Workbook, lsMacro As String) As System.Reflection.MethodInfo
+            If loBook.Macros Is Nothing Then Return Nothing
+            Return loBook.Macros.GetType().GetMethod(lsMacro, System.Reflection.BindingFlags.IgnoreCase Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance)
         End Function
 
         ''' <summary>
@@ -146,8 +151,8 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub CallAddInFunction(loCell As Range, lsFormula As String)
             Dim loMatch = Regex.Match(lsFormula, "^=\s*([A-Za-z_][\w.]*)\((.*)\)\s*$", RegexOptions.Singleline)
             If Not loMatch.Success Then Return
-            For Each loAddIn In moAddIns.Where(Function(a) a.Macros IsNot Nothing)
-                Dim loMethod = loAddIn.Macros.GetType().GetMethod(loMatch.Groups(1).Value, System.Reflection.BindingFlags.IgnoreCase Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance)
+            For Each loAddIn In moAddIns
+                Dim loMethod = MacroOf(loAddIn, loMatch.Groups(1).Value)
                 If loMethod Is Nothing OrElse loMethod.ReturnType Is GetType(Void) Then Continue For
                 Dim laArgs = SplitArguments(loMatch.Groups(2).Value).Select(Function(a) Argument(loCell.moSheet, a)).ToArray()
                 Dim loCaller = Caller

@@ -26,17 +26,12 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>The source's rows, field names first: the source range, or the command run through the ADO stand-in.</summary>
         Friend Function Rows() As List(Of Object())
-            Dim loRows As New List(Of Object())
             If Connection IsNot Nothing Then
                 Dim loRecords As New ADODB.Recordset()
                 loRecords.Open(CStr(CommandText), CStr(Connection).Substring(CStr(Connection).IndexOf(";"c) + 1))
-                loRows.Add(loRecords.Names.Cast(Of Object)().ToArray())
-                While Not loRecords.EOF
-                    loRows.Add(loRecords.Current())
-                    loRecords.MoveNext()
-                End While
-                Return loRows
+                Return loRecords.Table()
             End If
+            Dim loRows As New List(Of Object())
             Dim loSource = CType(moBook.ActiveSheet, Worksheet).Range(SourceData)
             For liRow = loSource.R1 To loSource.R2
                 loRows.Add(Enumerable.Range(loSource.C1, loSource.C2 - loSource.C1 + 1).Select(Function(c) Range.CellValue(loSource.moSheet.moXl.Cell(liRow, c))).ToArray())

@@ -147,13 +147,7 @@ Namespace Microsoft.Office.Interop.Excel
             ' The ADO stand-in runs it through ODBC; it makes an OLE DB string whose provider is MSDASQL an ODBC one.
             Dim loRecords As New ADODB.Recordset()
             loRecords.Open(lsSql, lsSource)
-            Dim loRows As New List(Of Object())
-            If FieldNames Then loRows.Add(loRecords.Names.Cast(Of Object)().ToArray())
-            While Not loRecords.EOF
-                loRows.Add(loRecords.Current())
-                loRecords.MoveNext()
-            End While
-            Return loRows
+            Return loRecords.Table().Skip(If(FieldNames, 0, 1)).ToList()
         End Function
 
         Private Function WebTablesOf(lsUrl As String) As List(Of Object())
