@@ -58,6 +58,22 @@ Public Class ExcelObjectsTests
     End Sub
 
     <Fact>
+    Public Sub RefreshAllWithAShtRefreshesThatSheetsTablesAndQueries()
+        Host.Start()
+        Dim lsDb = "ODBC;" & Database.Make("refresh.db")
+        Dim loBook = Host.MakeScript("refresh.xlsx", {EO, "refresh.xlsx", "RefreshAll", "Sht=Data"})
+        Dim loData = loBook.Sheets.Add()
+        loData.Name = "Data"
+        loData.ListObjects.Add(0, lsDb, Destination:=loData.Range("A1")).QueryTable.CommandText = "SELECT region FROM sales"
+        loData.QueryTables.Add(lsDb, loData.Range("E1"), "SELECT COUNT(*) AS n FROM sales")
+        loBook.Sheets("Sheet1").Activate()
+        Rnd(-1) : Randomize(2)
+        Host.EvsaNia.PStartScript0("ByUser=1")
+        Assert.Equal({"region", "North", "n", "3"}, Host.Cells(loData, "A1", "A2", "E1", "E2"))
+        Assert.Equal("00", Left(Status(loBook, 11), 2))
+    End Sub
+
+    <Fact>
     Public Sub ConvertToXlsxTakesCsvAndXml()
         Host.Start()
         Dim lsCsv = Path.Combine(Host.Home, "data.csv"), lsXml = Path.Combine(Host.Home, "data.xml")

@@ -27,15 +27,17 @@ Public Class ScriptEngineTests
     End Sub
 
     <Fact>
-    Public Sub EndStopsTheScriptAndSavesWithSaveChanges()
+    Public Sub EndStopsTheScriptThenSavesWithSaveChangesAndClosesWithAutoClose()
         Host.Start()
-        Dim loBook = Host.MakeScript("end-row.xlsx", {SM, "", "Start"}, {"EvsaNiaEnd"}, {SM, "", "Message", "Format=4;Text=after"})
+        Host.MakeScript("end-row.xlsx", {SM, "", "Start"}, {"EvsaNiaEnd"}, {SM, "", "Message", "Format=4;Text=after"})
         Rnd(-1) : Randomize(2)
-        Host.EvsaNia.PStartScript0("ByUser=1;SaveChanges=1")
-        Assert.Matches("^ \d\d:\d\d\.\d+$", loBook.ActiveSheet.Range("E12").Value)
-        Assert.Null(loBook.ActiveSheet.Range("E13").Value)
-        loBook.Close(False)
-        Assert.NotNull(Host.Excel.Workbooks.Open(Path.Combine(Host.Home, "end-row.xlsx")).ActiveSheet.Range("E11").Value)
+        Host.EvsaNia.PStartScript0("ByUser=1;SaveChanges=1;AutoClose=1")
+        Assert.DoesNotContain("end-row.xlsx", CType(Host.Excel.Workbooks, IEnumerable).Cast(Of Object).Select(Function(b) CStr(b.Name)))
+        Assert.DoesNotContain(Dialogs.Seen, Function(s) s.Contains("#0PSS"))
+        Dim loSheet = Host.Excel.Workbooks.Open(Path.Combine(Host.Home, "end-row.xlsx")).ActiveSheet
+        Assert.NotNull(loSheet.Range("E11").Value)
+        Assert.Matches("^ \d\d:\d\d\.\d+$", loSheet.Range("E12").Value)
+        Assert.Null(loSheet.Range("E13").Value)
     End Sub
 
     <Fact>

@@ -48,7 +48,9 @@ Public Class ScriptManagerTests
         loOther.Save()
         loOther.Close()
         Dim lsOther = Path.Combine(Host.Home, "other.xlsx")
-        Host.RunScript("caller.xlsx", 2, {SM, lsOther, "StartScript", "LoopSht=Sheet1"}, {SM, lsOther, "StartScript", "LoopSht=Sheet1;ListSht=List;ParCol1=C12"})
+        Dim loCaller = Host.RunScript("caller.xlsx", 2, {SM, lsOther, "StartScript", "LoopSht=Sheet1"}, {SM, lsOther, "StartScript", "LoopSht=Sheet1;ListSht=List;ParCol1=C12"},
+                                      {"Selbeza.ExcelObjects", "", "SetAValue", "Sht=Sheet1;Rng=H1;Value=back"})
+        Assert.Equal("back", loCaller.Sheets("Sheet1").Range("H1").Value)
         Assert.Equal({"| placeholder | ", "| First | ", "| Second | "}, File.ReadAllLines(lsLog).Select(Function(l) l.Substring(l.LastIndexOf("| ", l.Length - 3))))
     End Sub
 

@@ -40,7 +40,8 @@ Public Class VbaAndLibraryTests
             {"Selbeza.Vba", lsMacros, "Table", "Arg1=1;Arg2=2;PasteTo=Out!E1;UnPivot=1;Clear=0"},
             {"Selbeza.Vba", lsMacros, "Hello", ">=Out!J1;AddLabels=1;Clear=0"},
             {"Selbeza.Vba", lsMacros, "Hello", "PasteTo=Labels!C5+"},
-            {"Selbeza.Vba", lsMacros, "Hello", "PasteTo=Sheet1!B20"})
+            {"Selbeza.Vba", lsMacros, "Hello", "PasteTo=Sheet1!B20"},
+            {"Selbeza.Vba", lsMacros, "Hello", "Clear=0"})
         loBook.Sheets.Add().Name = "Labels"
         loBook.Sheets("Labels").Range("C5:D7").Value = "old"
         loBook.Sheets("Sheet1").Activate()
@@ -52,14 +53,20 @@ Public Class VbaAndLibraryTests
         Assert.Equal({"F1", "hello"}, {loOut.Range("J1").Value, loOut.Range("J2").Value})
         Assert.Equal({"hello", Nothing, Nothing}, {loBook.Sheets("Labels").Range("C5").Value, loBook.Sheets("Labels").Range("D5").Value, loBook.Sheets("Labels").Range("C6").Value})
         Assert.Null(loBook.Sheets("Sheet1").Range("B20").Value)
+        Assert.StartsWith("#Wklejanie wartości w kolumny 'A:F'", loBook.Sheets("Sheet1").Range("E15").Value)
+        Assert.StartsWith("#Wartość funkcji użytkownika nie została wklejona", loBook.Sheets("Sheet1").Range("E16").Value)
+        Assert.Equal(3, loBook.Sheets.Count)
     End Sub
 
     <Fact>
     Public Sub LibraryRowCallsPublicFunctionAndPastesItsResult()
         Host.Start()
-        Dim loBook = Host.RunScript("lib.xlsx", 2, {"Tally Library", "apples", "count", "Arg1=3;PasteTo=Out!H2"}, {"Tally Library", "pears", "note", ""}, {"Missing Library", "x", "y", ""})
+        Dim loBook = Host.RunScript("lib.xlsx", 2, {"Tally Library", "apples", "count", "Arg1=3;PasteTo=Out!H2"}, {"Tally Library", "pears", "note", ""}, {"Missing Library", "x", "y", ""},
+                                    {"Tally Library", "plums", "table", "Arg1=5;PasteTo=Table!A1"}, {"Tally Library", "figs", "table", "PasteTo=Sheet1!B20"})
         Dim loSheet = loBook.Sheets("Sheet1")
         Assert.Equal("apples:count:3", loBook.Sheets("Out").Range("H2").Value)
+        Assert.Equal({"plums", "5"}, Host.Cells(loBook.Sheets("Table"), "A1", "B1"))
+        Assert.StartsWith("#Wklejanie wartości w kolumny 'A:F'", loSheet.Range("E15").Value)
         Assert.Equal("Done pears", loSheet.Range("E12").Value)
         Assert.StartsWith("#1FLC: Biblioteka Missing.dll nie jest", loSheet.Range("E13").Value)
     End Sub
@@ -70,6 +77,7 @@ Namespace Global.Tally
     Public Class Tally
         Public Function PublicFunction(lsObject As String, lsCommand As String, lsArgument As String) As Object
             If lsCommand = "note" Then Return "#Done " & lsObject
+            If lsCommand = "table" Then Return New Object(,) {{lsObject, lsArgument}}
             Return lsObject & ":" & lsCommand & ":" & lsArgument
         End Function
     End Class

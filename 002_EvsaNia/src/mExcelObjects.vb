@@ -268,9 +268,12 @@ Module mExcelObjects
                         ' Background refresh is turned off so each query finishes before the
                         ' refresh call returns and before the script's next step.
                         poQueryTable.QueryTable.BackgroundQuery = False
+                        poQueryTable.QueryTable.Refresh()
                     Next
 
-                    poExcelApp.Workbooks(lsArgument1).Worksheets(lsArgument2).refresh()
+                    For Each poQueryTable In poExcelApp.Workbooks(lsArgument1).Worksheets(lsArgument2).QueryTables
+                        poQueryTable.Refresh(False)
+                    Next
 
                 Else
 

@@ -34,18 +34,18 @@ Module mForeignLibrary
 
         ' A result starting with "#" is an info message: "#Done" gives psInfoText "Done" (at most
         ' 1000 characters). It is still pasted when an address is given.
-        If Left(lvResult, 1) = "#" Then
+        If Not IsArray(lvResult) AndAlso Left(lvResult, 1) = "#" Then
             psInfoText = Mid(lvResult, 2, 1000)
         End If
 
+        '**** Conclusion
+        ' PArrayDataIntoASheet replaces "OK" with its own text when it refuses or fails.
+        psErrorText = "OK"
         ' With no address, the result is not written to any sheet.
         If lsStorageAddress <> "" Then
             Call PArrayDataIntoASheet(lvResult, "PasteTo=" & lsStorageAddress)
         End If
 
-
-        '**** Conclusion
-        psErrorText = "OK"
         ' This stops the code from falling into the error handlers below.
         Exit Sub
 

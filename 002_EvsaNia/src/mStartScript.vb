@@ -88,6 +88,8 @@ Sub PStartScript(ByRef loScriptSheet As Object, Optional ByVal lsParameters As S
     Dim lvFile As String
     Dim lsMomentEnd As Date
     Dim lbTrace As Boolean = False
+    ' The sheet of the script that started this one (StartScript), given back when this run ends.
+    Dim loOuterScriptSheet As Object = poEvsaNiaWorksheet
 
     If lbTrace Then MsgBox("pStartScript.Start")
     'Remove \n from parameters
@@ -205,14 +207,7 @@ Sub PStartScript(ByRef loScriptSheet As Object, Optional ByVal lsParameters As S
                 lbExecute = True
             ElseIf (UCase(loCommandColumnA) = "SELBEZA.SCRIPTMANAGER" And UCase(loCommandColumnC) = "END") Or UCase(loCommandColumnA) = "EVSANIAEND" Then
                 ' Extend the Script range and end it
-                If FGetParValue("SaveChanges", lsParameters, ";") = "1" Then
-                    ' Saving happens before AutoClose, because close(False) discards any unsaved
-                    ' changes.
-                    loScriptSheet.parent.save()
-                End If
-                If FGetParValue("AutoClose", lsParameters, ";") = "1" Then
-                    loScriptSheet.parent.close(False)
-                End If
+                ' SaveChanges and AutoClose apply once the run has written its statuses (below the loop).
                 psErrorText = "OK"
                 lbExecute = True
                 ' liLineEnd is not advanced after END, so the summary cell written after the loop
@@ -423,6 +418,16 @@ NextLine:
             poExcelApp.ActiveWorkbook.Sheets(psMasterScriptSheetName).Activate()
         End If
     End If
+    If lbFinish Then
+        If FGetParValue("SaveChanges", lsParameters, ";") = "1" Then
+            ' Saving happens before AutoClose, because close(False) discards any unsaved
+            ' changes.
+            loScriptSheet.parent.save()
+        End If
+        If FGetParValue("AutoClose", lsParameters, ";") = "1" Then
+            loScriptSheet.parent.close(False)
+        End If
+    End If
     GoTo FinishSheet
 Err2:
     MsgBox("#0PSS: " & Err.Description, vbCritical, psApplSelbezaName)
@@ -433,7 +438,7 @@ Err3:
     PMsgBoxFormShow(FMB(), psApplSelbezaName)
     Exit Sub
 FinishSheet:
-    poEvsaNiaWorksheet = Nothing
+    poEvsaNiaWorksheet = loOuterScriptSheet
     loScriptSheet = Nothing
     lvAllFiles = Nothing
     ltPartialTimeValue = Nothing

@@ -171,12 +171,14 @@ Module mVba
         lsAddLabels = "AddLabels=" & FGetParValue("AddLabels", lsParameters4Vba, ";")
         lsUnpivot = "UnPivot=" & FGetParValue("UnPivot", lsParameters4Vba, ";")
         lsName = "Name=" & FGetParValue("Name", lsParameters4Vba, ";")
-        If lsPasteTo = "" Then
+        If lsPasteTo = "PasteTo=" Then
             psEN = "#The UDF function value has not been pasted. 'PasteTo=' parameter not specified. "
             psPL = "#Wartość funkcji użytkownika nie została wklejona do arkusza. Nie został podany parametr 'PasteTo='. "
             psErrorText = FMB()
             Exit Sub
         End If
+        ' PArrayDataIntoASheet replaces "OK" with its own text when it refuses or fails.
+        psErrorText = "OK"
         ' Only array results get Transpose and UnPivot. A scalar result that is an empty string
         ' writes nothing.
         If IsArray(lv1) Then
@@ -190,8 +192,7 @@ Module mVba
 
         End If
         If lbDebugEnabled Then MsgBox("mVba.End")
-        psErrorText = "OK"
-        ' Success jumps past the handlers so psErrorText stays "OK".
+        ' Success jumps past the handlers so psErrorText stays as the paste left it.
         GoTo L4
 
 L0:
