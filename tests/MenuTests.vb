@@ -65,11 +65,11 @@ Public Class MenuTests
         Assert.Equal("template.xlsx", Host.Excel.ActiveWorkbook.Name)
         Host.EvsaNia.POpenEvsaNiaDB()
         Assert.Contains("Niezdefiniowany parametr 'EvsaNiaDB'", Dialogs.Seen.Last())
-        File.Copy(Path.Combine(Host.Home, "template.xlsx"), Path.Combine(Host.Home, "EvsaNia", "EvsaNiaDB.xlsx"))
+        File.Copy(Path.Combine(Host.Home, "template.xlsx"), Path.Combine(Host.Home, "EvsaNia", "EvsaNiaDb.xlsx"))
         Dialogs.Answer("Yes")
         Host.EvsaNia.PResetEvsaNiaUserVariables()
         Host.EvsaNia.POpenEvsaNiaDB()
-        Assert.Equal("EvsaNiaDB.xlsx", Host.Excel.ActiveWorkbook.Name)
+        Assert.Equal("EvsaNiaDb.xlsx", Host.Excel.ActiveWorkbook.Name)
     End Sub
 
     <Fact>
@@ -162,5 +162,9 @@ Public Class MenuTests
         Dialogs.Answer("OK", "E2")
         Host.EvsaNia.WizardGetDataOdbcFromPivot()
         Assert.Equal("={F5}'Sheet1'!$H$1{ENTER}{ENTER}", Host.Excel.SentKeys.Last())
+        loSheet.Range("J1").Select()
+        loSheet.Range("J1").Formula = "=GETPIVOTDATA(""amount"",$A$20)"
+        Assert.Equal("EvsaNia|#GPDTGDO0:Unable to get the PivotTable property of the Range class|Warning", Dialogs.Seen.Last())
+        Assert.Equal("", loSheet.Range("J1").Formula)
     End Sub
 End Class

@@ -52,8 +52,8 @@ Public Class ShellOfficeTests
         Dim lsDoc = Docx("doc.docx")
         Assert.Equal(vbLf & "First line" & vbLf & "Second line" & vbLf & "a" & vbLf & "b" & vbLf & "c" & vbLf & "d", Host.EvsaNia.FGetWordText(lsDoc))
         Dim laTable = Host.EvsaNia.FGetWordTable(lsDoc, 1)
-        Assert.Equal({"a" & vbCr, "b" & vbCr, "c" & vbCr, "d" & vbCr}, {laTable(0, 0), laTable(0, 1), laTable(1, 0), laTable(1, 1)})
-        Assert.Equal("d" & vbCr, Host.EvsaNia.FGetWordTable(lsDoc, 1, 2, 2))
+        Assert.Equal({"a", "b", "c", "d"}, {laTable(0, 0), laTable(0, 1), laTable(1, 0), laTable(1, 1)})
+        Assert.Equal("d", Host.EvsaNia.FGetWordTable(lsDoc, 1, 2, 2))
         Assert.StartsWith("First line" & vbLf & "Second line" & vbLf, Host.EvsaNia.FGetDataText(lsDoc, "^\n", "", "", ""))
     End Sub
 End Class

@@ -8,10 +8,9 @@ Public Class SqlTests
         Dim lsDb = Database.Make("q.db")
         Dim loBook = Host.RunScript("sql-query.xlsx", 2,
             {SQ, lsDb, "SELECT region, amount FROM sales ORDER BY region", "Method=N;PasteTo=[sql-query.xlsx]Net!B2;Name=NetSales"},
-            {SQ, lsDb, "SELECT region, amount FROM sales ORDER BY region", "PasteTo=[sql-query.xlsx]Macro!B2;Name=MacroSales"})
-        For Each lsSheet In {"Net", "Macro"}
-            Assert.Equal({"region", "amount", "North", "10.5", "West", ""}, Host.Cells(loBook.Sheets(lsSheet), "B2", "C2", "B3", "C3", "B5", "C5"))
-        Next
+            {SQ, lsDb, "SELECT region, amount FROM sales ORDER BY region", "PasteTo=[sql-query.xlsx]Macro!B2+;Name=MacroSales"})
+        Assert.Equal({"region", "amount", "North", "10.5", "West", "."}, Host.Cells(loBook.Sheets("Net"), "B2", "C2", "B3", "C3", "B5", "C5"))
+        Assert.Equal({"region", "amount", "North", "10.5", "West", ""}, Host.Cells(loBook.Sheets("Macro"), "B2", "C2", "B3", "C3", "B5", "C5"))
         Assert.Equal("$B$2:$C$5", loBook.Names("NetSales").RefersToRange.Address)
         Assert.Equal("$B$2:$C$5", loBook.Names("MacroSales").RefersToRange.Address)
         Assert.Equal({"EvsaNia Info: $Net added.", "EvsaNia Info: $Macro added."}, Host.Cells(loBook.Sheets("Sheet1"), "E11", "E12"))

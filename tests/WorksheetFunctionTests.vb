@@ -77,6 +77,7 @@ Public Class WorksheetFunctionTests
             Assert.Equal({"x", "z"}, Column(Host.EvsaNia.FGetHtmlTable(lsUrl, 2, 1), 0))
             Assert.Equal({"9", "8"}, Column(Host.EvsaNia.FGetHtmlTable(lsUrl, 2, 2), 1))
             Assert.Equal("z", Host.EvsaNia.FGetHtmlTable(lsUrl, 2, 1, "", 1, 1))
+            Assert.Equal("#", Host.EvsaNia.FGetHtmlTable(lsUrl, 2, 2, "z(:)#", 1, 1))
             Assert.Equal("svc", Host.EvsaNia.FGetHtmlTable("!http://page.example/x", 1, 1)(0, 0))
             Assert.Contains("GET http://tables.example:" & New Uri(loProxy.Url).Port & "/ws/gethtmltable.php?key=YOUR_API_KEY&inx=1&url=http://page.example/x ", loProxy.Requests)
             Assert.Equal("t=2, r=2, c=2", Host.EvsaNia.FGetHtmlTableIE2(lsUrl))
@@ -110,10 +111,9 @@ Public Class WorksheetFunctionTests
         Assert.Equal("#null", laUnion(3, 2))
         Dim laUnpivot = Host.EvsaNia.FUnpivot(loSheet.Range("A1:C3"), 1)
         Assert.Equal({"k1", "Jan", "1"}, {laUnpivot(1, 0), laUnpivot(1, 1), CStr(laUnpivot(1, 2))})
-        Assert.Equal({"T", "r1", "Feb", "2"}, Enumerable.Range(0, 4).Select(Function(c) CStr(Host.EvsaNia.FUnpivot2(New Object(,) {{"T", "Jan", "Feb"}, {"r1", 1, 2}})(2, c))))
-        Dim laTransposed = Host.EvsaNia.FTranspose(New Object(,) {{1, 2, 3}})
-        Assert.Equal({2, 0}, {UBound(laTransposed, 1), UBound(laTransposed, 2)})
-        Assert.StartsWith("#0:", Host.EvsaNia.FTranspose("no table"))
+        Dim laTransposed = Host.EvsaNia.FTranspose(loSheet.Range("A1:C1"))
+        Assert.Equal({3, 1, "Jan"}, {UBound(laTransposed, 1), UBound(laTransposed, 2), laTransposed(2, 1)})
+        Assert.StartsWith("#0:", Host.EvsaNia.FTranspose(loSheet.Range("A1")))
     End Sub
 
     <Fact>
@@ -142,6 +142,9 @@ Public Class WorksheetFunctionTests
         Assert.Equal("File saved. (5)", Host.EvsaNia.FPutDataText(lsOut, "hello"))
         Assert.Equal("hello", File.ReadAllText(lsOut, Text.Encoding.Unicode))
         Assert.Equal({"0", "pdt5", "pdt6"}, Dialogs.Seen.Skip(1).Select(Function(s) s.Split("|"c)(1)))
+        Dim loLines = Host.OpenBook("put.xlsx", "A1", "one", "A2", "two", "A3", "three").ActiveSheet.Range("A1:A3")
+        Assert.Equal("File saved. (11)", Host.EvsaNia.FPutDataText(lsOut, loLines))
+        Assert.Equal("onetwothree", File.ReadAllText(lsOut, Text.Encoding.Unicode))
     End Sub
 
     <Fact>

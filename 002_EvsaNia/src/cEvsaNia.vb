@@ -101,12 +101,8 @@ Public Class cEvsaNia
         Return mFunctions.FUnpivot(loTableRange, liFixedColumns)
     End Function
 
-    Public Function FUnpivot2(ByVal laArrayIn As Object) As Object
-        Return mFunctions.FUnpivot2(laArrayIn)
-    End Function
-
     Public Function FTranspose(ByVal laArrayIn As Object) As Object
-        Return mFunctions.FTranspose(laArrayIn)
+        Return mFunctions.FTranspose(laArrayIn.Value)
     End Function
 
     Public Function FVal2Str(ByVal ldValue As Double, Optional ByVal lsLanguage As String = "EN", Optional ByVal lsCurrency As String = "EUR", Optional ByVal lsCents As String = "/100",

@@ -138,8 +138,9 @@ Finally_:
         lo2FW = loFile.opentextfile(lsPath, 2, 1, -1)       ' tristate opens file in unicode
         lvText = loTextOrTableOrRange
 
-        If IsNothing(loTextOrTableOrRange.ToString) Then
-            If Not IsNothing(loTextOrTableOrRange) Then
+        ' Text and numbers are IConvertible; a range or an array is not.
+        If Not TypeOf loTextOrTableOrRange Is IConvertible Then
+            If Not IsArray(loTextOrTableOrRange) Then
                 MsgBox("pdt1")
                 lvText = loTextOrTableOrRange.Value
             Else
@@ -209,7 +210,7 @@ Finally_:
             Case 1
                 lvTbl = FGetHtmlTableHtmlFile(lsUrl, liTableNo, lsPatternsToReplace, llRowNo, llColNo)
             Case 2
-                lvTbl = FGetHtmlTableIe3(lsUrl, liTableNo, lsPatternsToReplace, llRowNo, llColNo)
+                lvTbl = FGetHtmlTableIe3(lsUrl, liTableNo, lsPatternsToReplace, 0, 0) ' the cell is picked below, as in mode 1
             Case Else
                 psEN = "Argument 'liMode' specified incorrectly."
                 psPL = "Nieprawidłowo podany argument 'liMode'."

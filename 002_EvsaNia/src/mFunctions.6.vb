@@ -62,6 +62,7 @@ Partial Module mFunctions
 					' Loop through each TD in objTR
 					For Each objColumn In objTR.getElementsByTagName("td")
 						larHTMLCells(lngRowCount, lngColumnCount) = objColumn.innertext
+						If lsPatternsToRemove <> "" Then larHTMLCells(lngRowCount, lngColumnCount) = FRegexpPatternsToReplace(objColumn.innertext, lsPatternsToRemove)
 						lngColumnCount = lngColumnCount + 1
 					Next
 					' The widest row sets the output width. Cells missing from shorter rows stay

@@ -447,7 +447,7 @@ Exit_:
                 For lnDataCountOut = 0 To (loDataSet.Tables(0).Rows.Count - 1)
                     lp = _
                         loDataSet.Tables(0).Rows(lnDataCountOut).ItemArray(lnI)
-                    If IsNothing(lp) = True Then
+                    If IsNothing(lp) = True Or IsDBNull(lp) Then
                         lsOutArray(lnDataCountOut, lnI) = "."
                     Else
                         lsOutArray(lnDataCountOut, lnI) = lp
@@ -605,7 +605,7 @@ Exit_:
             If IsNothing(poEvsaNiaWorksheet) = True Then
                 lrWorksheet.activate()
             ElseIf ((lrWorksheet.name = poEvsaNiaWorksheet.name) And
-                    (lrWorkbook.name = poEvsaNiaWorksheet.parent.name)) And
+                    (lrWorkbook.name = poEvsaNiaWorksheet.parent.name)) AndAlso
                     (lrWorksheet.range(lsRangeName).row > 10) Then
                 psEN = _
                     "#2IASV: Pasting values into the active program sheet of '" & psApplSelbezaName & "' is blocked."

@@ -96,10 +96,10 @@ L3:
                 ReDim laWdTable(liRowsCount - 1, liColsCount - 1)
                 For liRowN As Long = 1 To liRowsCount
                     For liColN As Integer = 1 To liColsCount
-                        ' Word cell text ends with Chr(7), the end-of-cell mark, which is removed
-                        ' here.
+                        ' Word cell text ends with Chr(13) & Chr(7), the end-of-cell mark, which is
+                        ' removed here.
                         laWdTable(liRowN - 1, liColN - 1) =
-                            Replace(.cell(liRowN, liColN).Range.Text, Chr(7), "")
+                            Replace(.cell(liRowN, liColN).Range.Text, Chr(13) & Chr(7), "")
                     Next
                 Next
             End With

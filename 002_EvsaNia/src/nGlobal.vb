@@ -138,7 +138,7 @@ Public Module nGlobal
         bGotDatabase = FSetEvsaNiaDB() ' Returns False if no EvsaNiaDB file or a problem loading it or updating listObjects
 
         If bGotDatabase = True Then
-            psEvsaNiaDB = psEvsaNiaDocumentsFolder & "\EvsaNiaDB.xlsx"
+            psEvsaNiaDB = psEvsaNiaDocumentsFolder & "\EvsaNiaDb.xlsx"
         End If 'else see FOdczytPlikuIni
 
         Dim bContinue As Boolean = True
@@ -323,7 +323,7 @@ lErr2:
             Next
         End If
 
-        psEvsaNiaDB = psEvsaNiaDocumentsFolder & "\EvsaNiaDB.xlsx"
+        psEvsaNiaDB = psEvsaNiaDocumentsFolder & "\EvsaNiaDb.xlsx"
 
         Return 1
 

@@ -593,8 +593,8 @@ L1:
         End If
         GoTo L12
 L9:
-        On Error GoTo L12
         If Err.Number <> 0 Then MsgBox("#GPDTGDO0:" & Err.Description, vbExclamation + vbOKOnly, psApplSelbezaName)
+        On Error GoTo L12
         ' Runs for every failure, including a No answer to the missing-field question, so a
         ' half-converted EvsaNiaTemporalFunction formula does not stay in the cell.
         lvAkt.clearContents()   'gdyby nie mogła wstawić
