@@ -5,7 +5,7 @@
 '   Example WORKBOOK [JOB [ARGUMENT...]]
 ' JOB is a cEvsaNia member, such as PStartScript0. A worksheet function is written TARGET=NAME, such as
 ' B2:C4=FGetVar: TARGET is Application.Caller and the result goes into those cells as Excel puts it.
-' An ARGUMENT written @A1:C3 is that range of the active sheet.
+' An ARGUMENT written @A1:C3 is that range of the active sheet; @A1:B3,D1:E4 is an array of such ranges.
 Imports Microsoft.Office.Interop
 
 Module Program
@@ -26,14 +26,23 @@ Module Program
                 lsJob = lsJob.Substring(lsJob.IndexOf("="c) + 1)
                 loExcel.Caller = loTarget
             End If
-            Dim laArgs = args.Skip(2).Select(Function(a) If(a.StartsWith("@"), loBook.ActiveSheet.Range(a.Substring(1)), CObj(a))).ToArray()
+            Dim laArgs = args.Skip(2).Select(Function(a) Argument(loBook.ActiveSheet, a)).ToArray()
             Dim loResult = CallByName(loAddIn.Macros, lsJob, CallType.Method, laArgs)
             If loTarget IsNot Nothing Then PutIntoCells(loTarget, loResult)
             Console.WriteLine(Show(loResult))
         End If
-        loBook.Save()
+        ' A job may have closed the workbook (AutoClose=1, PPublication).
+        If CType(loExcel.Workbooks, IEnumerable).Cast(Of Object).Contains(loBook) Then loBook.Save()
         loAddIn.Macros.PEndSelbeza()
         Return 0
+    End Function
+
+    ''' <summary>A range of the sheet for @A1:C3, an array of ranges for @A1:B3,D1:E4 (as a ParamArray hands them on), else the text.</summary>
+    Function Argument(loSheet As Object, lsArg As String) As Object
+        If Not lsArg.StartsWith("@") Then Return lsArg
+        Dim laAreas = lsArg.Substring(1).Split(","c)
+        If laAreas.Length = 1 Then Return loSheet.Range(laAreas(0))
+        Return laAreas.Select(Function(a) loSheet.Range(a)).ToArray()
     End Function
 
     ''' <summary>As Excel fills an array formula: an array from its first element on, #N/A where it ends, a single value in every cell.</summary>
