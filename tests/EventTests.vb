@@ -5,7 +5,6 @@ Public Class EventTests
         Host.Start()
         Dim loSheet = Host.OpenBook("afql.xlsx").ActiveSheet
         loSheet.Range("B2").Formula = "=AFnAFQL(""SELECT 1"")"
-        loSheet.Range("B2").Select()
         Host.Excel.DoubleClick(loSheet.Range("B2"))
         Assert.Contains(Dialogs.Seen, Function(s) s.Contains("=AFnAFQL(""SELECT 1"")"))
         loSheet.Range("B3").Select()

@@ -33,8 +33,10 @@ Public Class ExcelObjectsTests
             {EO, "sheets.xlsx", "AddASheet", "Sht=Gone;After=Sheet1"},
             {EO, "sheets.xlsx", "AddASheet", "Sht=Dropped"},
             {EO, "sheets.xlsx", "DeleteASheet", "Sht=Dropped"},
-            {EO, "sheets.xlsx", "DeleteAllSheetsExceptAF"})
+            {EO, "sheets.xlsx", "DeleteAllSheetsExceptAF"},
+            {EO, "sheet-script.xlsx", "AddASheet", "Sht=Cover"})
         Assert.Equal({"AF_Keep"}, CType(loTarget.Sheets, IEnumerable).Cast(Of Object).Select(Function(s) CStr(s.Name)))
+        Assert.Equal({"Cover", "Sheet1"}, CType(loBook.Sheets, IEnumerable).Cast(Of Object).Select(Function(s) CStr(s.Name)))
         Assert.Equal(4, loBook.Sheets("Sheet1").Range("E15").Interior.ColorIndex)
     End Sub
 
@@ -42,18 +44,20 @@ Public Class ExcelObjectsTests
     Public Sub PrintWritesThePdfAndTheSheetCopyAndSetsThePrintArea()
         Host.Start()
         Dim lsPdf = Path.Combine(Host.Home, "report.pdf"), lsXlsx = Path.Combine(Host.Home, "report.xlsx")
-        Dim loBook = Host.MakeScript("print.xlsx", {EO, "", "Print", "Sht=Report;Fmt=PDF;FullName=" & lsPdf}, {EO, "", "Print", "Sht=Report;Fmt=XLSX;FullName=" & lsXlsx},
-                                     {EO, "", "SetPrintArea", "Sht=Report;Rng=A1:B2"}, {EO, "", "Calculate", "Sht=Report"}, {EO, "print.xlsx", "RefreshAll"})
+        Dim loBook = Host.MakeScript("print.xlsx", {EO, "", "SetPrintArea", "Sht=Report;Rng=A1:B2"}, {EO, "", "Print", "Sht=Report;Fmt=PDF;FullName=" & lsPdf},
+                                     {EO, "", "Print", "Sht=Report;Fmt=XLSX;FullName=" & lsXlsx}, {EO, "", "Calculate", "Sht=Report"}, {EO, "print.xlsx", "RefreshAll"})
         loBook.Sheets.Add(After:=loBook.Sheets(1))
         loBook.ActiveSheet.Name = "Report"
         loBook.ActiveSheet.Range("A1").Value = "Total sales"
+        loBook.ActiveSheet.Range("C3").Value = "outside"
         loBook.Sheets("Sheet1").Activate()
         Rnd(-1) : Randomize(2)
         Host.EvsaNia.PStartScript0("ByUser=1")
         Assert.StartsWith("%PDF-1.4", File.ReadAllText(lsPdf))
-        Assert.Contains("(Total sales)", File.ReadAllText(lsPdf))
-        Assert.Equal("Total sales", Host.Excel.Workbooks.Open(lsXlsx).Sheets("Report").Range("A1").Value)
-        Assert.Equal("A1:B2", loBook.Sheets("Report").PageSetup.PrintArea)
+        Assert.Contains("(Total sales", File.ReadAllText(lsPdf))
+        Assert.DoesNotContain("outside", File.ReadAllText(lsPdf))
+        Dim loCopy = Host.Excel.Workbooks.Open(lsXlsx).Sheets("Report")
+        Assert.Equal({"Total sales", "A1:B2"}, {loCopy.Range("A1").Value, loCopy.PageSetup.PrintArea})
         Assert.Equal({"00", "00", "00", "00", "00"}, Enumerable.Range(11, 5).Select(Function(r) Left(Status(loBook, r), 2)))
     End Sub
 

@@ -122,6 +122,26 @@ Public Class MenuTests
     End Sub
 
     <Fact>
+    Public Sub GroupOfAnOpenedBookTakesItsActiveSheetAndIsSavedWithItsLinksAndTabColour()
+        Host.Start()
+        Dim lsFile = Path.Combine(Host.Home, "group-saved.xlsx")
+        Dim loBook = Host.OpenBook("group-saved.xlsx")
+        loBook.Sheets.Add(After:=loBook.Sheets(1))
+        loBook.Save()
+        loBook.Close()
+        loBook = Host.Excel.Workbooks.Open(lsFile)
+        loBook.Sheets(2).Select(False)
+        Host.EvsaNia.pMakeGroupOfSheets()
+        Dim lsGroup As String = Host.Excel.ActiveSheet.Name
+        loBook.Save()
+        loBook.Close()
+        Dim loGroup = Host.Excel.Workbooks.Open(lsFile).Sheets(lsGroup)
+        Assert.Equal({"Sheet1", "Sheet2"}, Host.Cells(loGroup, "B6", "B7"))
+        Assert.Equal({"Sheet1!A1", "Sheet2!A1"}, {loGroup.Hyperlinks(1).SubAddress, loGroup.Hyperlinks(2).SubAddress})
+        Assert.Equal(10498160, loGroup.Tab.Color)
+    End Sub
+
+    <Fact>
     Public Sub PasteSpecialPastesTheCopiedValuesOnly()
         Host.Start()
         Dim loSheet = Host.OpenBook("paste.xlsx", "A1", "2", "B1", "=A1*3").ActiveSheet
@@ -152,13 +172,13 @@ Public Class MenuTests
         loCache.CommandText = "SELECT region, amount, day FROM sales"
         Dim loPivot = loCache.CreatePivotTable("D1", "Sales")
         loPivot.PivotFields("region").Orientation = 1
-        loPivot.PivotFields("day").Orientation = 3
-        loPivot.PivotFields("day").CurrentPage = "2024-01-05"
+        loPivot.PivotFields("amount").Orientation = 3
+        loPivot.PivotFields("amount").CurrentPage = "10.5"
         loPivot.AddDataField(loPivot.PivotFields("amount"), "Sum of amount", -4157)
         loPivot.RefreshTable()
         loSheet.Range("H1").Select()
         loSheet.Range("H1").Formula = "=GETPIVOTDATA(""amount"",$D$1,""region"",""North"")"
-        Assert.Equal("=AFnOdbc(""" & lsConnection & """,""SELECT SUM(`amount`) ""&""FROM (SELECT region ""&"", amount ""&"", day ""&""FROM sales) t ""&""WHERE `region`='North' ""&""AND `day`='2024-01-05'"")", loSheet.Range("H1").Formula)
+        Assert.Equal("=AFnOdbc(""" & lsConnection & """,""SELECT SUM(`amount`) ""&""FROM (SELECT region ""&"", amount ""&"", day ""&""FROM sales) t ""&""WHERE `region`='North' ""&""AND `amount`=10.5"")", loSheet.Range("H1").Formula)
         Dialogs.Answer("OK", "E2")
         Host.EvsaNia.WizardGetDataOdbcFromPivot()
         Assert.Equal("={F5}'Sheet1'!$H$1{ENTER}{ENTER}", Host.Excel.SentKeys.Last())

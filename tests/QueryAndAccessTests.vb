@@ -70,7 +70,7 @@ Public Class QueryAndAccessTests
         Host.Start()
         Host.OpenBook("catalog.xlsx", "A1", "Name", "B1", "Amount", "B2", "3").Close()
         Dim laColumns = Host.EvsaNia.ListOfColumnsOleDb(Path.Combine(Host.Home, "catalog.xlsx"))
-        Assert.Equal({"Sheet1$", "Name", "text", "Sheet1$", "Amount", "text"}, {laColumns(1, 0), laColumns(1, 1), laColumns(1, 2), laColumns(2, 0), laColumns(2, 1), laColumns(2, 2)})
+        Assert.Equal({"Sheet1$", "Name", "text", "Sheet1$", "Amount", "number"}, {laColumns(1, 0), laColumns(1, 1), laColumns(1, 2), laColumns(2, 0), laColumns(2, 1), laColumns(2, 2)})
         Assert.StartsWith("#Err:", Host.EvsaNia.ListOfTablesOleDb(Path.Combine(Host.Home, "none.accdb")))
     End Sub
 

@@ -41,7 +41,7 @@ Namespace ADOX
             Get
                 If msSource.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase) Or msSource.EndsWith(".xlsm", StringComparison.OrdinalIgnoreCase) Then
                     Using loBook As New ClosedXML.Excel.XLWorkbook(msSource)
-                        Return loBook.Worksheets.Select(Function(s) New Table(s.Name & "$", s.FirstRowUsed()?.CellsUsed().Select(Function(c) New Column(c.GetString(), If(c.DataType = ClosedXML.Excel.XLDataType.Number, 5, 202))).ToList())).ToList()
+                        Return loBook.Worksheets.Select(Function(s) New Table(s.Name & "$", s.FirstRowUsed()?.CellsUsed().Select(Function(c) New Column(c.GetString(), If(c.CellBelow().DataType = ClosedXML.Excel.XLDataType.Number, 5, 202))).ToList())).ToList()
                     End Using
                 End If
                 Dim loTables As New List(Of Table)

@@ -291,6 +291,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
         Public Function DoubleClick(loTarget As Range) As Boolean
             Dim lbCancel As Boolean = False
+            loTarget.Select() ' the double-clicked cell becomes the active cell first
             If EnableEvents Then RaiseEvent SheetBeforeDoubleClick(loTarget.Worksheet, loTarget, lbCancel)
             Return lbCancel
         End Function

@@ -3,18 +3,31 @@ Imports System.Text
 
 Namespace Microsoft.Office.Interop.Excel
     Public Class PageSetup
-        Public Property PrintArea As String = ""
+        Private ReadOnly moXl As ClosedXML.Excel.IXLWorksheet
+        Friend Sub New(loXl As ClosedXML.Excel.IXLWorksheet)
+            moXl = loXl
+        End Sub
+        ''' <summary>Kept in the sheet's own page setup, so that the workbook saves it.</summary>
+        Public Property PrintArea As String
+            Get
+                Return String.Join(",", moXl.PageSetup.PrintAreas.Select(Function(a) a.RangeAddress.ToStringRelative()))
+            End Get
+            Set(value As String)
+                moXl.PageSetup.PrintAreas.Clear()
+                If value <> "" Then moXl.PageSetup.PrintAreas.Add(value)
+            End Set
+        End Property
         Public Property Orientation As Object = 1
     End Class
 
     Partial Friend NotInheritable Class PlainExport
-        ''' <summary>One page a sheet, the sheet's name on top and its used cells below, in Helvetica.</summary>
-        Friend Shared Sub WritePdf(lsFile As String, laSheets As IEnumerable(Of Worksheet))
+        ''' <summary>One page a sheet, the sheet's name on top and its used cells (its print area, unless ignored) below, in Helvetica.</summary>
+        Friend Shared Sub WritePdf(lsFile As String, laSheets As IEnumerable(Of Worksheet), loIgnorePrintAreas As Object)
             Dim loObjects As New List(Of String) From {"<< /Type /Catalog /Pages 2 0 R >>", Nothing, "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>"}
             Dim loKids As New List(Of String)
             For Each loSheet In laSheets
                 Dim loText As New StringBuilder("BT /F1 10 Tf 40 800 Td 12 TL")
-                For Each lsLine In {loSheet.Name, ""}.Concat(loSheet.TextLines())
+                For Each lsLine In {loSheet.Name, ""}.Concat(loSheet.TextLines(loIgnorePrintAreas Is Nothing OrElse Not CBool(loIgnorePrintAreas)))
                     loText.Append(" (" & lsLine.Replace("\", "\\").Replace("(", "\(").Replace(")", "\)").Replace(vbTab, "    ") & ") '")
                 Next
                 loText.Append(" ET")

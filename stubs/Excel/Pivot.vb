@@ -46,8 +46,12 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function CreatePivotTable(TableDestination As Object, Optional TableName As Object = Nothing) As PivotTable
             Dim loTarget As Range = If(TypeOf TableDestination Is Range, CType(TableDestination, Range), CType(moBook.ActiveSheet, Worksheet).Range(TableDestination))
             Dim loPivot As New PivotTable(Me, loTarget) With {.Name = CStr(If(TableName, "PivotTable" & (loTarget.moSheet.PivotTables.Count + 1)))}
-            For Each loName In Rows()(0)
-                loPivot.moFields.Add(New PivotField With {.Name = CStr(loName), .Position = loPivot.moFields.Count + 1})
+            Dim loRows = Rows()
+            For liCol = 0 To loRows(0).Length - 1
+                Dim loValues = loRows.Skip(1).Select(Function(r) r(liCol)).Where(Function(v) v IsNot Nothing AndAlso Not TypeOf v Is DBNull).ToList()
+                Dim liType = If(loValues.Count > 0 AndAlso loValues.All(Function(v) TypeOf v Is Date), XlPivotFieldDataType.xlDate,
+                             If(loValues.Count > 0 AndAlso loValues.All(Function(v) Not TypeOf v Is String AndAlso IsNumeric(v)), XlPivotFieldDataType.xlNumber, XlPivotFieldDataType.xlText))
+                loPivot.moFields.Add(New PivotField With {.Name = CStr(loRows(0)(liCol)), .Position = liCol + 1, .DataType = liType})
             Next
             loTarget.moSheet.PivotTables.moList.Add(loPivot)
             moTables.Add(loPivot)
@@ -136,6 +140,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Position As Integer
         Public Property Orientation As XlPivotFieldOrientation = XlPivotFieldOrientation.xlHidden
         Public Property [Function] As XlConsolidationFunction = XlConsolidationFunction.xlSum
+        ''' <summary>The type of the field's values in the cache: xlDate or xlNumber where all are, else xlText.</summary>
         Public Property DataType As XlPivotFieldDataType = XlPivotFieldDataType.xlText
         Public Property EnableMultiplePageItems As Boolean
         ''' <summary>Twelve flags, Automatic first; Excel starts with the automatic subtotal on.</summary>

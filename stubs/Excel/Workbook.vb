@@ -143,6 +143,7 @@ Namespace Microsoft.Office.Interop.Excel
             End If
             moSheets.Load()
             moActiveSheet = moSheets.Item(1)
+            moSelected.Add(moSheets.Item(1))
         End Sub
 
         Friend Sub SetName(lsName As String, lsPath As String)
@@ -283,7 +284,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub ExportAsFixedFormat(Type As Object, Optional Filename As Object = Nothing, Optional Quality As Object = Nothing, Optional IncludeDocProperties As Object = Nothing,
                                        Optional IgnorePrintAreas As Object = Nothing, Optional From As Object = Nothing, Optional [To] As Object = Nothing,
                                        Optional OpenAfterPublish As Object = Nothing, Optional FixedFormatExtClassPtr As Object = Nothing)
-            PlainExport.WritePdf(CStr(Filename), moSheets.moList)
+            PlainExport.WritePdf(CStr(Filename), moSheets.moList, IgnorePrintAreas)
         End Sub
 
         ''' <summary>One row a line, empty lines included, as Excel opens a CSV file.</summary>
@@ -369,7 +370,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Public Function Add(Optional Before As Object = Nothing, Optional After As Object = Nothing, Optional Count As Object = Nothing, Optional Type As Object = Nothing) As Worksheet
-            Dim liPos As Integer = moList.Count
+            Dim liPos As Integer = Math.Max(0, moList.IndexOf(TryCast(moBook.ActiveSheet, Worksheet)))
             If Before IsNot Nothing Then liPos = moList.IndexOf(CType(Before, Worksheet))
             If After IsNot Nothing Then liPos = moList.IndexOf(CType(After, Worksheet)) + 1
             Dim liNo As Integer = moList.Count + 1

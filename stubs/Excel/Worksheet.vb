@@ -11,6 +11,9 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub New(loBook As Workbook, loXl As IXLWorksheet)
             moBook = loBook
             moXl = loXl
+            PageSetup = New PageSetup(loXl)
+            Tab = New SheetTab(loXl)
+            Hyperlinks = New Hyperlinks(Me)
         End Sub
         Public ReadOnly Property Application As Application
             Get
@@ -158,14 +161,14 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub SelectObject(loObject As Object)
             moSelection = loObject
         End Sub
-        Public ReadOnly Property Tab As New SheetTab()
+        Public ReadOnly Property Tab As SheetTab
         Public ReadOnly Property Buttons As New Buttons(Me)
-        Public ReadOnly Property Hyperlinks As New Hyperlinks()
+        Public ReadOnly Property Hyperlinks As Hyperlinks
         Public ReadOnly Property PivotTables As New PivotTables()
         Public Sub Calculate()
             Application.RaiseSheetCalculate(Me)
         End Sub
-        Public ReadOnly Property PageSetup As New PageSetup
+        Public ReadOnly Property PageSetup As PageSetup
         Public ReadOnly Property Names As Names
             Get
                 Return New Names(moBook, Me)
@@ -189,7 +192,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub ExportAsFixedFormat(Type As Object, Optional Filename As Object = Nothing, Optional Quality As Object = Nothing, Optional IncludeDocProperties As Object = Nothing,
                                        Optional IgnorePrintAreas As Object = Nothing, Optional From As Object = Nothing, Optional [To] As Object = Nothing,
                                        Optional OpenAfterPublish As Object = Nothing, Optional FixedFormatExtClassPtr As Object = Nothing)
-            PlainExport.WritePdf(CStr(Filename), {Me})
+            PlainExport.WritePdf(CStr(Filename), {Me}, IgnorePrintAreas)
         End Sub
 
         ''' <summary>Pastes the clipboard's text at the active cell: HTML tables as cells, other text by lines and tabs.</summary>
@@ -209,9 +212,9 @@ Namespace Microsoft.Office.Interop.Excel
             Next
         End Sub
 
-        Friend Function TextLines() As List(Of String)
+        Friend Function TextLines(Optional lbPrintArea As Boolean = False) As List(Of String)
             Dim loLines As New List(Of String)
-            Dim loUsed = moXl.RangeUsed()
+            Dim loUsed = If(lbPrintArea AndAlso moXl.PageSetup.PrintAreas.Any(), moXl.PageSetup.PrintAreas.First(), moXl.RangeUsed())
             If loUsed Is Nothing Then Return loLines
             For Each loRow In loUsed.Rows()
                 loLines.Add(String.Join(vbTab, loRow.Cells().Select(Function(c) c.GetFormattedString())))
@@ -225,9 +228,23 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
     End Class
 
-    ''' <summary>A sheet's tab: only its colour.</summary>
+    ''' <summary>A sheet's tab: only its colour (Excel's BGR number), kept in the sheet so that the workbook saves it.</summary>
     Public Class SheetTab
+        Private ReadOnly moXl As IXLWorksheet
+        Friend Sub New(loXl As IXLWorksheet)
+            moXl = loXl
+        End Sub
         Public Property Color As Object
+            Get
+                If Not moXl.TabColor.HasValue Then Return False
+                Dim loColor = moXl.TabColor.Color
+                Return CInt(loColor.R) + CInt(loColor.G) * 256 + CInt(loColor.B) * 65536
+            End Get
+            Set(value As Object)
+                Dim liColor = CInt(value)
+                moXl.TabColor = XLColor.FromArgb(liColor And 255, (liColor >> 8) And 255, (liColor >> 16) And 255)
+            End Set
+        End Property
     End Class
 
     ''' <summary>The form buttons on a sheet. Click does what the user's click does: it runs the macro that OnAction names.</summary>
@@ -268,9 +285,17 @@ Namespace Microsoft.Office.Interop.Excel
     ''' <summary>A sheet's hyperlinks. Follow does what the user's click does: Excel raises SheetFollowHyperlink with the link.</summary>
     Public Class Hyperlinks
         Inherits SheetObjects
+        ''' <summary>The links that the sheet was saved with.</summary>
+        Friend Sub New(loSheet As Worksheet)
+            For Each loXlLink In loSheet.moXl.Hyperlinks
+                moList.Add(New Hyperlink With {.Range = loSheet.Range(loXlLink.Cell.Address.ToStringRelative()), .Address = If(loXlLink.IsExternal, loXlLink.ExternalAddress.ToString(), ""), .SubAddress = If(loXlLink.InternalAddress, "")})
+            Next
+        End Sub
+        ''' <summary>The link is kept on its cell too, so that the workbook saves it.</summary>
         Public Function Add(Anchor As Object, Address As String, Optional SubAddress As Object = Nothing, Optional ScreenTip As Object = Nothing, Optional TextToDisplay As Object = Nothing) As Hyperlink
             Dim loLink As New Hyperlink With {.Range = CType(Anchor, Range), .Address = Address, .SubAddress = CStr(If(SubAddress, ""))}
             loLink.Range.Value() = If(TextToDisplay, Address & loLink.SubAddress)
+            loLink.Range.moSheet.moXl.Cell(loLink.Range.R1, loLink.Range.C1).SetHyperlink(If(Address = "", New XLHyperlink(loLink.SubAddress), New XLHyperlink(New Uri(Address, UriKind.RelativeOrAbsolute))))
             moList.Add(loLink)
             Return loLink
         End Function
