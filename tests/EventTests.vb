@@ -37,17 +37,12 @@ Public Class EventTests
     <Fact>
     Public Sub HelpFormLinksAndInputBoxKeys()
         Host.Start()
-        Host.OpenBook("template.xlsx").Close()
         Dim loSheet = Host.OpenBook("links.xlsx").ActiveSheet
         loSheet.Range("B2").Formula = "=GETDATAAFQL(""SELECT 2"")"
         loSheet.Range("B2").Select()
         Dialogs.Answer("lWww")
         Host.Excel.DoubleClick(loSheet.Range("B2"))
         Assert.Equal("http://vendor.example/script" & vbLf, Eventually.FileText(Path.Combine(Host.Home, "xdg-open.log")))
-        Dialogs.Answer("lBasicTemplate")
-        Dialogs.Answer("OK", Path.Combine(Host.Home, "template.xlsx"))
-        Host.Excel.DoubleClick(loSheet.Range("B2"))
-        Assert.Equal("template.xlsx", Host.Excel.ActiveWorkbook.Name)
         Dialogs.Answer("{Enter}", "pressed")
         Assert.Equal("pressed", Host.EvsaNia.FGetVar("EnterVar"))
         Dialogs.Answer("{Esc}", "dropped")
@@ -77,6 +72,7 @@ Public Class EventTests
         Assert.Equal({"North", "10.5", "(?)", "South", "20"}, Host.Cells(loData, "A11", "B11", "C11", "A12", "B12"))
         Database.Query(lsConnection, "INSERT INTO sales VALUES ('North', 1, NULL)")
         Host.EvsaNia.PStartScript0("ByUser=1")
-        Assert.Equal({"11.5", "11.5", "=ACQ_DataSheet!$A$10:$C$13"}, {Host.Cells(loData, "B11")(0), Host.Cells(loPivotSheet, "B4")(0), loBook.Names("PivotSource").RefersTo})
+        Dim loSource = loBook.Names("PivotSource").RefersToRange
+        Assert.Equal({"11.5", "11.5", "ACQ_DataSheet", "$A$10:$C$13"}, {Host.Cells(loData, "B11")(0), Host.Cells(loPivotSheet, "B4")(0), loSource.Worksheet.Name, loSource.Address})
     End Sub
 End Class

@@ -36,10 +36,16 @@ Public Class MenuTests
     <Fact>
     Public Sub HelpCalculationAndManualMode()
         Host.Start()
-        Host.OpenBook("calc.xlsx")
+        Dim loBook = Host.OpenBook("calc.xlsx")
         Host.EvsaNia.PHelp()
         Assert.Contains("http://help.example/addin", Eventually.FileText(Path.Combine(Host.Home, "xdg-open.log")))
+        loBook.Sheets.Add()
+        Dim loCalculated As New List(Of Object)
+        Dim loHandler As Microsoft.Office.Interop.Excel.Application.SheetCalculateEventHandler = Sub(s) loCalculated.Add(s)
+        AddHandler Host.Excel.SheetCalculate, loHandler
         Host.EvsaNia.PCalc()
+        RemoveHandler Host.Excel.SheetCalculate, loHandler
+        Assert.Same(loBook.ActiveSheet, Assert.Single(loCalculated))
         Host.EvsaNia.PSetCalculationManual()
         Assert.Equal(Microsoft.Office.Interop.Excel.XlCalculation.xlCalculationManual, Host.Excel.Calculation)
         Assert.False(Host.Excel.CalculateBeforeSave)
@@ -82,8 +88,6 @@ Public Class MenuTests
         loBook.ActiveSheet.Range("A15").Font.Italic = True
         Host.EvsaNia.PStartScript0("ByUser=1")
         Assert.Equal(5, Eventually.FileText(Path.Combine(Host.Home, "xdg-open.log"), "scriptsite").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
-        Host.EvsaNia.AF_Msgbox()
-        Assert.StartsWith("EvsaNia|Ala 4 " & vbCr & "ma ", Dialogs.Seen.Last())
     End Sub
 
     <Fact>

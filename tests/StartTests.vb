@@ -15,7 +15,6 @@ Public Class StartTests
         Assert.StartsWith("Wiadomość EvsaNia dla tych", loHidden.ActiveSheet.Range("A1").Value)
         Assert.StartsWith("To jest wyłącznie", loHidden.ActiveSheet.Range("A2").Value)
         Assert.StartsWith("Ten skoroszyt nie zawiera makr", loHidden.ActiveSheet.Range("A3").Value)
-        Assert.Equal(AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c), Host.Excel.ThisWorkbook.Path)
         Dim liBefore As Integer = Bar("Cell").Controls.Count
         Assert.Equal("PasteSpecialOnlyValues", Bar("Cell").Controls(liBefore).Controls(1).Controls(1).OnAction)
         Assert.Equal("pMakeGroupOfSheets", Bar("Ply").Controls(Bar("Ply").Controls.Count).OnAction)

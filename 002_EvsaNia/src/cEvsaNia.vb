@@ -224,10 +224,6 @@ Public Class cEvsaNia
         nGlobal.PSetCalculationManual()
     End Sub
 
-    Public Sub AF_Msgbox()
-        mStartScript.AF_Msgbox()
-    End Sub
-
     Public Function EvsaNiaTemporalFunction(ByVal loArgsArray As Object) As Object
         Return nOther.FEvsaNiaTemporalFunction(loArgsArray)
     End Function

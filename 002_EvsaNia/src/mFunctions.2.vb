@@ -320,17 +320,17 @@ Err_Handler:
         s = Regex.Replace(s, "(?:^|:|,)(?:\s*\[)+", "")
         Return Regex.IsMatch(s, "^[\],:{}\s]*\z")
     End Function
-    Private poObjectx86 As Object
+    Private moObjectx86 As Object
     ''' <summary>
     ''' Makes the object once and keeps it for the next calls, for where CreateObject could not make
     ''' it at the call; lbRelease lets it go and returns Nothing.
     ''' </summary>
     Public Function CreateObjectx86(ByVal lsProgId As String, Optional ByVal lbRelease As Boolean = False) As Object
         If lbRelease Then
-            poObjectx86 = Nothing
+            moObjectx86 = Nothing
             Return Nothing
         End If
-        If poObjectx86 Is Nothing Then poObjectx86 = CreateObject(lsProgId)
-        Return poObjectx86
+        If moObjectx86 Is Nothing Then moObjectx86 = CreateObject(lsProgId)
+        Return moObjectx86
     End Function
 End Module

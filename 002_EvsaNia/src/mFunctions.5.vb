@@ -406,7 +406,7 @@ ErrorHandler:
 
     ''' <summary>
     ''' Converts a table as the parameters say, with the words of PArrayDataIntoASheet:
-    ''' UnPivot=1 (before Transpose), Transpose=1 and AddLabels=1 (a row of F1, F2... on top).
+    ''' UnPivot=1, else Transpose=1 (UnPivot wins when both are set), then AddLabels=1 (a row of F1, F2... on top).
     ''' </summary>
     Function FConvertTable(ByVal lvTable As Object, ByVal lsWhatToDo As String)
         Dim lbTranspose As Boolean = False

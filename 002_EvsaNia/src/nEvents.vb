@@ -81,15 +81,13 @@ ErrorHandler:
     End Sub
     '################################################################################
     Public Sub PWorkbookOpenEventHandler(ByVal loWb As Object)
-        'Nie działa.
-        'Przydałoby się ale nie wiem jak ustawić na to punkt zaczepienia.
+        ' Hooked in mDeclarations; there is nothing to do here yet.
         On Error Resume Next 'obsłużone
         Exit Sub
     End Sub
     '################################################################################
     Public Sub PWorkbookActivateEventHandler(ByVal loWb As Object)
-        'Nie działa.
-        'Przydałoby się ale nie wiem jak ustawić na to punkt zaczepienia.
+        ' Hooked in mDeclarations; there is nothing to do here yet.
         On Error Resume Next 'obsłużone
         Exit Sub
     End Sub

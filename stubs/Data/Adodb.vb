@@ -99,21 +99,8 @@ Namespace ADODB
                 Return miPosition >= moRows.Count
             End Get
         End Property
-        Public ReadOnly Property BOF As Boolean
-            Get
-                Return moRows.Count = 0
-            End Get
-        End Property
-        Public ReadOnly Property RecordCount As Integer
-            Get
-                Return moRows.Count
-            End Get
-        End Property
         Public Sub MoveNext()
             miPosition += 1
-        End Sub
-        Public Sub MoveFirst()
-            miPosition = 0
         End Sub
 
         ''' <summary>The rows from the current one on, as a 0-based array of (field, record).</summary>

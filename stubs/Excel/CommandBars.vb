@@ -56,9 +56,7 @@ Namespace Microsoft.Office.Core
         Public Property OnAction As String = ""
         Public Property BeginGroup As Boolean
         Public Property Tag As String = ""
-        Public Property FaceId As Integer
         Public Property Visible As Boolean = True
-        Public Property Enabled As Boolean = True
     End Class
 
     ''' <summary>A popup: a control that holds its own controls.</summary>
@@ -72,11 +70,9 @@ Namespace Microsoft.Office.Core
     ''' <summary>Office's FileDialog as a plain text prompt: Show gives -1 with the typed path in SelectedItems, 0 on Cancel.</summary>
     Public Class FileDialog
         Public Property Title As String = "Browse"
-        Public Property AllowMultiSelect As Boolean
-        Public Property InitialFileName As String = ""
         Public ReadOnly Property SelectedItems As New Collection
         Public Function Show() As Integer
-            Dim lsAnswer As String = Interaction.InputBox(Title, Title, InitialFileName)
+            Dim lsAnswer As String = Interaction.InputBox(Title, Title)
             If lsAnswer = "" Then Return 0
             SelectedItems.Clear()
             SelectedItems.Add(lsAnswer)

@@ -5,9 +5,6 @@ Namespace Microsoft.Office.Core
         msoControlPopup = 10
     End Enum
     Public Enum MsoFileDialogType
-        msoFileDialogOpen = 1
-        msoFileDialogSaveAs = 2
-        msoFileDialogFilePicker = 3
         msoFileDialogFolderPicker = 4
     End Enum
 End Namespace
@@ -16,10 +13,8 @@ Namespace Microsoft.Office.Interop.Excel
     Public Enum XlCalculation
         xlCalculationAutomatic = -4105
         xlCalculationManual = -4135
-        xlCalculationSemiautomatic = 2
     End Enum
     Public Enum XlPasteType
-        xlPasteAll = -4104
         xlPasteValues = -4163
     End Enum
     Public Enum XlPasteSpecialOperation
@@ -28,7 +23,6 @@ Namespace Microsoft.Office.Interop.Excel
     Public Enum XlLayoutRowType
         xlCompactRow = 0
         xlTabularRow = 1
-        xlOutlineRow = 2
     End Enum
     Public Enum XlConsolidationFunction
         xlAverage = -4106
@@ -37,7 +31,6 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
     Public Enum XlPivotFieldOrientation
         xlHidden = 0
-        xlRowField = 1
         xlColumnField = 2
         xlPageField = 3
         xlDataField = 4
@@ -49,24 +42,19 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
     Public Enum XlSheetType
         xlWorksheet = -4167
-        xlChart = -4109
     End Enum
     Public Enum XlEnableCancelKey
         xlDisabled = 0
         xlInterrupt = 1
-        xlErrorHandler = 2
     End Enum
     Public Enum XlCalculationInterruptKey
         xlNoKey = 0
-        xlEscKey = 1
         xlAnyKey = 2
     End Enum
     Public Enum XlFixedFormatType
         xlTypePDF = 0
-        xlTypeXPS = 1
     End Enum
     Public Enum Constants
-        xlOn = 1
         xlOff = -4146
     End Enum
 End Namespace

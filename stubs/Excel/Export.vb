@@ -17,7 +17,6 @@ Namespace Microsoft.Office.Interop.Excel
                 If value <> "" Then moXl.PageSetup.PrintAreas.Add(value)
             End Set
         End Property
-        Public Property Orientation As Object = 1
     End Class
 
     Partial Friend NotInheritable Class PlainExport

@@ -47,11 +47,12 @@ Namespace Microsoft.Office.Interop.Excel
             Dim loTarget As Range = If(TypeOf TableDestination Is Range, CType(TableDestination, Range), CType(moBook.ActiveSheet, Worksheet).Range(TableDestination))
             Dim loPivot As New PivotTable(Me, loTarget) With {.Name = CStr(If(TableName, "PivotTable" & (loTarget.moSheet.PivotTables.Count + 1)))}
             Dim loRows = Rows()
-            For liCol = 0 To loRows(0).Length - 1
+            For Each loName In loRows(0)
+                Dim liCol = loPivot.moFields.Count
                 Dim loValues = loRows.Skip(1).Select(Function(r) r(liCol)).Where(Function(v) v IsNot Nothing AndAlso Not TypeOf v Is DBNull).ToList()
                 Dim liType = If(loValues.Count > 0 AndAlso loValues.All(Function(v) TypeOf v Is Date), XlPivotFieldDataType.xlDate,
                              If(loValues.Count > 0 AndAlso loValues.All(Function(v) Not TypeOf v Is String AndAlso IsNumeric(v)), XlPivotFieldDataType.xlNumber, XlPivotFieldDataType.xlText))
-                loPivot.moFields.Add(New PivotField With {.Name = CStr(loRows(0)(liCol)), .Position = liCol + 1, .DataType = liType})
+                loPivot.moFields.Add(New PivotField With {.Name = CStr(loName), .Position = liCol + 1, .DataType = liType})
             Next
             loTarget.moSheet.PivotTables.moList.Add(loPivot)
             moTables.Add(loPivot)

@@ -223,14 +223,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Me.Value() = value
             End Set
         End Property
-        Public Property FormulaLocal As Object
-            Get
-                Return Formula
-            End Get
-            Set(value As Object)
-                Formula = value
-            End Set
-        End Property
         Public Property FormulaR1C1 As Object
             Get
                 Dim loCell = XlCell(R1, C1)
@@ -261,11 +253,6 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>There is no rendering, so column widths stay as they are.</summary>
         Public Sub AutoFit()
         End Sub
-        Public ReadOnly Property HasFormula As Boolean
-            Get
-                Return XlCell(R1, C1).HasFormula
-            End Get
-        End Property
 
         Private Function LastUsedRow() As Integer
             Dim loUsed = moSheet.moXl.LastRowUsed(XLCellsUsedOptions.All)

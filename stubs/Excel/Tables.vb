@@ -249,11 +249,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return New Range(loSheet, loXlRange.FirstRow().RowNumber(), loXlRange.FirstColumn().ColumnNumber(), loXlRange.LastRow().RowNumber(), loXlRange.LastColumn().ColumnNumber())
             End Get
         End Property
-        Public ReadOnly Property RefersTo As String
-            Get
-                Return "=" & RefersToRange.Address(External:=False).Insert(0, RefersToRange.Worksheet.Name & "!")
-            End Get
-        End Property
         Public Sub Delete()
             If moSheet Is Nothing Then moBook.moXl.DefinedNames.Delete(moXl.Name) Else moSheet.moXl.DefinedNames.Delete(moXl.Name)
         End Sub

@@ -119,7 +119,6 @@ Namespace Microsoft.Office.Interop.Excel
         Friend moXl As XLWorkbook
         Private msName As String
         Private msPath As String
-        Private ReadOnly mbAddIn As Boolean
         Friend ReadOnly moSheets As Sheets
         Friend moActiveSheet As Object
         Friend ReadOnly moSelected As New List(Of Worksheet)
@@ -127,7 +126,6 @@ Namespace Microsoft.Office.Interop.Excel
 
         Friend Sub New(loApp As Application, lsFile As String, Optional lbAddIn As Boolean = False)
             moApp = loApp
-            mbAddIn = lbAddIn
             moWindow = New Window(Me)
             moSheets = New Sheets(Me)
             If lbAddIn Then Return
@@ -177,11 +175,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property FullName As String
             Get
                 Return If(msPath = "", msName, IO.Path.Combine(msPath, msName))
-            End Get
-        End Property
-        Public ReadOnly Property IsAddin As Boolean
-            Get
-                Return mbAddIn
             End Get
         End Property
         Public Property Saved As Boolean

@@ -22,9 +22,6 @@ Namespace Scripting
         Public Function FileExists(FileSpec As String) As Boolean
             Return IO.File.Exists(Local(FileSpec))
         End Function
-        Public Function FolderExists(FolderSpec As String) As Boolean
-            Return Directory.Exists(Local(FolderSpec))
-        End Function
         Public Sub DeleteFile(FileSpec As String, Optional Force As Boolean = False)
             If Not IO.File.Exists(Local(FileSpec)) Then Throw New FileNotFoundException("File not found", FileSpec)
             IO.File.Delete(Local(FileSpec))

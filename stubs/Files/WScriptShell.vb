@@ -6,7 +6,7 @@ Namespace IWshRuntimeLibrary
     <ComVisible(True), ProgId("WScript.Shell")>
     Public Class WshShell
         Friend Shared Function Start(lsCommand As String, lbRedirect As Boolean) As Diagnostics.Process
-            Dim loStart As New ProcessStartInfo("/bin/sh") With {.UseShellExecute = False, .RedirectStandardOutput = lbRedirect, .RedirectStandardError = lbRedirect}
+            Dim loStart As New ProcessStartInfo("/bin/sh") With {.UseShellExecute = False, .RedirectStandardOutput = lbRedirect}
             loStart.Arguments = "-c """ & lsCommand.Replace("\", "\\").Replace("""", "\""") & """"
             Return Diagnostics.Process.Start(loStart)
         End Function
@@ -28,7 +28,6 @@ Namespace IWshRuntimeLibrary
         Friend Sub New(loProcess As Diagnostics.Process)
             moProcess = loProcess
             StdOut = New Scripting.TextStream(loProcess.StandardOutput)
-            StdErr = New Scripting.TextStream(loProcess.StandardError)
         End Sub
         ''' <summary>0 while the command runs, 1 once it has ended.</summary>
         Public ReadOnly Property Status As Integer
@@ -36,22 +35,12 @@ Namespace IWshRuntimeLibrary
                 Return If(moProcess.HasExited, 1, 0)
             End Get
         End Property
-        Public ReadOnly Property ExitCode As Integer
-            Get
-                Return moProcess.ExitCode
-            End Get
-        End Property
         Public ReadOnly Property StdOut As Scripting.TextStream
-        Public ReadOnly Property StdErr As Scripting.TextStream
     End Class
 End Namespace
 
 Namespace Shell32
     <ComVisible(True), ProgId("Shell.Application")>
     Public Class Shell
-        Public Function ShellExecute(File As String, Optional vArgs As Object = "", Optional vDir As Object = "", Optional vOperation As Object = "", Optional vShow As Object = Nothing) As Object
-            IWshRuntimeLibrary.WshShell.Start(File & " " & CStr(vArgs), False)
-            Return Nothing
-        End Function
     End Class
 End Namespace

@@ -19,13 +19,9 @@ Namespace Outlook
     Public Class MailItem
         Public Property [To] As String = ""
         Public Property CC As String = ""
-        Public Property BCC As String = ""
         Public Property Subject As String = ""
         Public Property Body As String = ""
-        Public Property HTMLBody As String = ""
         Public ReadOnly Property Attachments As New Attachments
-        Public Sub Display(Optional Modal As Object = Nothing)
-        End Sub
         Public Sub Send()
             IO.Directory.CreateDirectory(Application.Outbox)
             Dim lsFile = IO.Path.Combine(Application.Outbox, Date.Now.ToString("yyyyMMdd-HHmmss-fffffff") & ".eml")
@@ -34,7 +30,7 @@ Namespace Outlook
             For Each lsAttachment In Attachments.Files
                 loMail.Append("X-Attachment: " & lsAttachment & vbCrLf)
             Next
-            loMail.Append(vbCrLf & If(Body = "", HTMLBody, Body))
+            loMail.Append(vbCrLf & Body)
             IO.File.WriteAllText(lsFile, loMail.ToString())
         End Sub
     End Class

@@ -62,11 +62,6 @@ Namespace MSHTML
                 Return If(moElement.GetAttribute("name"), "")
             End Get
         End Property
-        Public ReadOnly Property className As String
-            Get
-                Return If(moElement.ClassName, "")
-            End Get
-        End Property
         Public ReadOnly Property type As String
             Get
                 Return If(moElement.GetAttribute("type"), "")
@@ -117,9 +112,6 @@ Namespace MSHTML
                 Return moElement.OuterHtml
             End Get
         End Property
-        Public Function getAttribute(strAttributeName As String) As Object
-            Return moElement.GetAttribute(strAttributeName)
-        End Function
         Public Function getElementsByTagName(v As String) As HtmlCollection
             Return moDocument.Wrap(moElement.GetElementsByTagName(v))
         End Function
@@ -171,11 +163,6 @@ Namespace MSHTML
                 Return New HtmlElement(Me, moDocument.Body)
             End Get
         End Property
-        Public ReadOnly Property documentElement As HtmlElement
-            Get
-                Return New HtmlElement(Me, moDocument.DocumentElement)
-            End Get
-        End Property
         Public ReadOnly Property title As String
             Get
                 Return moDocument.Title
@@ -196,13 +183,6 @@ Namespace MSHTML
         End Function
         Public Function getElementsByClassName(v As String) As HtmlCollection
             Return Wrap(moDocument.GetElementsByClassName(v))
-        End Function
-        Public Function getElementsByName(v As String) As HtmlCollection
-            Return Wrap(moDocument.All.Where(Function(e) e.GetAttribute("name") = v))
-        End Function
-        Public Function getElementById(v As String) As HtmlElement
-            Dim loElement = moDocument.GetElementById(v)
-            Return If(loElement Is Nothing, Nothing, New HtmlElement(Me, loElement))
         End Function
 
         ''' <summary>Sends the form's named fields (and the clicked button) to its action by its method, and shows the answer.</summary>
@@ -268,9 +248,6 @@ Namespace SHDocVw
             LocationURL = URL
             moDocument.Load(lsHtml)
             ReadyState = 4
-        End Sub
-        Public Sub Navigate2(URL As String, Optional Flags As Object = Nothing, Optional TargetFrameName As Object = Nothing, Optional PostData As Object = Nothing, Optional Headers As Object = Nothing)
-            Navigate(URL, Flags, TargetFrameName, PostData, Headers)
         End Sub
         Public Sub Quit()
             Running.Remove(Me)

@@ -15,9 +15,6 @@ Namespace MSScriptControl
         Public Sub AddCode(Code As String)
             moEngine.Execute(Code)
         End Sub
-        Public Sub ExecuteStatement(Statement As String)
-            moEngine.Execute(Statement)
-        End Sub
         ''' <summary>Calls the global function with the arguments; its value as .NET gives it (numbers as Double).</summary>
         Public Function Run(ProcedureName As String, ParamArray Parameters() As Object) As Object
             Return moEngine.Invoke(ProcedureName, Parameters).ToObject()

@@ -14,7 +14,6 @@ Namespace MSXML2
             End Get
         End Property
         Public Property status As Integer
-        Public Property statusText As String = ""
         Public Property responseText As String = ""
 
         Public Sub open(bstrMethod As String, bstrUrl As String, Optional varAsync As Object = Nothing, Optional bstrUser As Object = Nothing, Optional bstrPassword As Object = Nothing)
@@ -51,10 +50,7 @@ Namespace MSXML2
                 responseText = loReader.ReadToEnd()
             End Using
             status = CInt(loResponse.StatusCode)
-            statusText = loResponse.StatusDescription
             loResponse.Close()
-        End Sub
-        Public Sub WaitForResponse(Optional Timeout As Object = Nothing)
         End Sub
     End Class
 
@@ -68,10 +64,5 @@ Namespace WinHttp
     <ComVisible(True), ProgId("WinHttp.WinHttpRequest.5.1")>
     Public Class WinHttpRequest
         Inherits MSXML2.XMLHTTP
-        Public ReadOnly Property ResponseBody As Byte()
-            Get
-                Return Text.Encoding.UTF8.GetBytes(responseText)
-            End Get
-        End Property
     End Class
 End Namespace
