@@ -75,4 +75,27 @@ Public Class EventTests
         Dim loSource = loBook.Names("PivotSource").RefersToRange
         Assert.Equal({"11.5", "11.5", "ACQ_DataSheet", "$A$10:$C$13"}, {Host.Cells(loData, "B11")(0), Host.Cells(loPivotSheet, "B4")(0), loSource.Worksheet.Name, loSource.Address})
     End Sub
+
+    <Fact>
+    Public Sub CloudQueryAveragesAColumnWithASpaceAndTakesAMaximum()
+        Host.Start()
+        Dim lsConnection = Database.Make("stock.db")
+        Database.Query(lsConnection, "CREATE TABLE stock (item TEXT, ""unit price"" REAL, qty INTEGER)")
+        Database.Query(lsConnection, "INSERT INTO stock VALUES ('a', 2, 1), ('a', 4, 5), ('b', 10, 3)")
+        Dim loBook = Host.OpenBook("AFINCLOUDQUERY_stock.xlsx", "A10", "item", "B10", "unit price", "C10", "qty", "A11", "(?)", "B11", "(?)", "C11", "(?)")
+        Dim loData = loBook.ActiveSheet
+        loData.Name = "ACQ_DataSheet"
+        loData.Range("A2").Value = lsConnection
+        loData.Range("A3").Value = "stock"
+        loData.Range("A10").CurrentRegion.Name = "PivotSource"
+        Dim loPivotSheet = loBook.Sheets.Add()
+        loPivotSheet.Name = "ACQ_PivotTable"
+        Dim loPivot = loBook.PivotCaches.Create(1, "PivotSource").CreatePivotTable("A3", "ACQ_PivotTable")
+        loPivot.PivotFields("item").Orientation = 1
+        loPivot.AddDataField(loPivot.PivotFields("unit price"), "Average of unit price", -4106)
+        loPivot.AddDataField(loPivot.PivotFields("qty"), "Max of qty", -4136)
+        Dialogs.Answer("Yes")
+        loPivot.RefreshTable()
+        Assert.Equal({"item", "unit price", "qty", "a", "3", "5", "b", "10", "3"}, Host.Cells(loData, "A10", "B10", "C10", "A11", "B11", "C11", "A12", "B12", "C12"))
+    End Sub
 End Class

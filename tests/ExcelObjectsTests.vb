@@ -18,8 +18,11 @@ Public Class ExcelObjectsTests
             {"Selbeza.Excel", "copy.csv", "CloseAWorkbook", "Save=0"},
             {EO, "copy.csv", "OpenAWorkbook", "Path=" & lsBooks},
             {EO, "copy.csv", "SaveAWorkbook"},
-            {EO, "copy.csv", "CloseAWorkbook"})
+            {EO, "copy.csv", "CloseAWorkbook"},
+            {EO, "no-path.xlsx", "CreateAndSaveAs"})
         Assert.Equal({"00", "00", "00", "00", "00", "00", "00"}, Enumerable.Range(11, 7).Select(Function(r) Left(Status(loBook, r), 2)))
+        Assert.Equal("#Unknown object!", Status(loBook, 18))
+        Assert.False(File.Exists("/no-path.xlsx"))
         Assert.Equal({",", ",42"}, File.ReadAllLines(Path.Combine(lsBooks, "copy.csv")))
         Assert.True(File.Exists(Path.Combine(lsBooks, "made.xlsx")))
     End Sub

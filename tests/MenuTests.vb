@@ -58,6 +58,7 @@ Public Class MenuTests
         Host.EvsaNia.PDataStructureCollapse()
         Host.EvsaNia.PDataStructureExpand()
         Assert.Equal({"%UH2", "%UJ"}, Host.Excel.SentKeys.Skip(Host.Excel.SentKeys.Count - 2))
+        Assert.True(Host.Excel.EnableEvents)
         Assert.Equal(False, Host.Excel.StatusBar)
     End Sub
 
@@ -95,6 +96,7 @@ Public Class MenuTests
         Host.Start()
         Dim loBook = Host.OpenBook("group.xlsx", "A1", "one")
         Dim loSecond = loBook.Sheets.Add(After:=loBook.Sheets(1))
+        loSecond.Name = "My Sheet"
         loSecond.Range("B2").Value = "two"
         Dim loOther = loBook.Sheets.Add(After:=loSecond)
         loOther.Activate()
@@ -110,11 +112,11 @@ Public Class MenuTests
         Host.EvsaNia.pMakeGroupOfSheets()
         Dim loGroup = Host.Excel.ActiveSheet
         Assert.Matches("^GR_\d{8}_\d{6}$", loGroup.Name)
-        Assert.Equal({"ID", "Worksheet", "Hyperlink", "A1", "1", "Sheet1", "Sheet1!A1", "2", "Sheet2"}, Host.Cells(loGroup, "A5", "B5", "C5", "D5", "A6", "B6", "C6", "A7", "B7"))
+        Assert.Equal({"ID", "Worksheet", "Hyperlink", "A1", "1", "Sheet1", "Sheet1!A1", "2", "My Sheet"}, Host.Cells(loGroup, "A5", "B5", "C5", "D5", "A6", "B6", "C6", "A7", "B7"))
         Assert.Equal({0, 0, 1}, {loBook.Sheets("Sheet1").Visible, loSecond.Visible, loGroup.Index})
         Assert.Equal({">>>", "<<<", "X"}, {loGroup.Buttons(1).Text, loGroup.Buttons(2).Text, loGroup.Buttons(3).Text})
         loGroup.Hyperlinks(2).Follow()
-        Assert.Equal({"-1", "Sheet2", "$A$1"}, {CStr(loSecond.Visible), Host.Excel.ActiveSheet.Name, Host.Excel.ActiveCell.Address})
+        Assert.Equal({"-1", "My Sheet", "$A$1"}, {CStr(loSecond.Visible), Host.Excel.ActiveSheet.Name, Host.Excel.ActiveCell.Address})
         loGroup.Activate()
         loGroup.Buttons(1).Click()
         Assert.Equal(-1, loBook.Sheets("Sheet1").Visible)
@@ -141,7 +143,7 @@ Public Class MenuTests
         loBook.Close()
         Dim loGroup = Host.Excel.Workbooks.Open(lsFile).Sheets(lsGroup)
         Assert.Equal({"Sheet1", "Sheet2"}, Host.Cells(loGroup, "B6", "B7"))
-        Assert.Equal({"Sheet1!A1", "Sheet2!A1"}, {loGroup.Hyperlinks(1).SubAddress, loGroup.Hyperlinks(2).SubAddress})
+        Assert.Equal({"'Sheet1'!A1", "'Sheet2'!A1"}, {loGroup.Hyperlinks(1).SubAddress, loGroup.Hyperlinks(2).SubAddress})
         Assert.Equal(10498160, loGroup.Tab.Color)
     End Sub
 
@@ -173,7 +175,7 @@ Public Class MenuTests
         Dim loSheet = Host.OpenBook("pivot-odbc.xlsx").ActiveSheet
         Dim loCache = loSheet.Parent.PivotCaches.Create(2)
         loCache.Connection = "ODBC;" & lsConnection
-        loCache.CommandText = "SELECT region, amount, day FROM sales"
+        loCache.CommandText = "select region, amount, day" & vbLf & "from sales"
         Dim loPivot = loCache.CreatePivotTable("D1", "Sales")
         loPivot.PivotFields("region").Orientation = 1
         loPivot.PivotFields("amount").Orientation = 3
@@ -182,13 +184,13 @@ Public Class MenuTests
         loPivot.RefreshTable()
         loSheet.Range("H1").Select()
         loSheet.Range("H1").Formula = "=GETPIVOTDATA(""amount"",$D$1,""region"",""North"")"
-        Assert.Equal("=AFnOdbc(""" & lsConnection & """,""SELECT SUM(`amount`) ""&""FROM (SELECT region ""&"", amount ""&"", day ""&""FROM sales) t ""&""WHERE `region`='North' ""&""AND `amount`=10.5"")", loSheet.Range("H1").Formula)
+        Assert.Equal("=AFnOdbc(""" & lsConnection & """,""SELECT SUM(`amount`) ""&""FROM (select region ""&"", amount ""&"", day ""&""FROM sales) t ""&""WHERE `region`='North' ""&""AND `amount`=10.5"")", loSheet.Range("H1").Formula)
         Dialogs.Answer("OK", "E2")
         Host.EvsaNia.WizardGetDataOdbcFromPivot()
         Assert.Equal("={F5}'Sheet1'!$H$1{ENTER}{ENTER}", Host.Excel.SentKeys.Last())
         loSheet.Range("J1").Select()
         loSheet.Range("J1").Formula = "=GETPIVOTDATA(""amount"",$A$20)"
         Assert.Equal("EvsaNia|#GPDTGDO0:Unable to get the PivotTable property of the Range class|Warning", Dialogs.Seen.Last())
-        Assert.Equal("", loSheet.Range("J1").Formula)
+        Assert.Equal("=GETPIVOTDATA(""amount"",$A$20)", loSheet.Range("J1").Formula)
     End Sub
 End Class

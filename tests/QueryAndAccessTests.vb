@@ -24,13 +24,16 @@ Public Class QueryAndAccessTests
         Host.Start()
         Using loServer As New WebServer()
             loServer.Pages("/rates") = "<html><body><table><tr><td>skip</td></tr></table><table><tr><th>code</th><th>rate</th></tr><tr><td>EUR</td><td>4.3</td></tr></table></body></html>"
-            Dim loBook = Host.MakeScript("url.xlsx", {QY, "URL;" & loServer.Url & "rates", "x", "PasteTo=Web!A1;TableNo=2;PostText=day=1"})
+            Dim loBook = Host.MakeScript("url.xlsx", {QY, "URL;" & loServer.Url & "rates", "x", "PasteTo=Web!A1;TableNo=2;PostText=day=1"}, {QY, "URL;" & loServer.Url & "rates", "x", "TableNo=2"})
             loBook.Sheets.Add().Name = "Web"
             loBook.Sheets("Sheet1").Activate()
             Rnd(-1) : Randomize(2)
             Host.EvsaNia.PStartScript0("ByUser=1")
             Assert.Equal({"code", "rate", "EUR", "4.3", ""}, Host.Cells(loBook.Sheets("Web"), "A1", "B1", "A2", "B2", "A3"))
-            Assert.Equal("POST /rates day=1", loServer.Requests.Single())
+            Assert.Equal("POST /rates day=1", loServer.Requests.First())
+            Assert.Equal({"code", "EUR"}, Host.Cells(loBook.Sheets("Sheet1"), "A1", "A2"))
+            Assert.Equal("Selbeza.Query", loBook.Sheets("Sheet1").Range("A11").Value)
+            Assert.DoesNotContain("#", CStr(loBook.Sheets("Sheet1").Range("E12").Value))
         End Using
     End Sub
 
@@ -54,8 +57,10 @@ Public Class QueryAndAccessTests
         Dim lsDb1 = Host.Home & "\one.accdb", lsDb2 = Host.Home & "\two.accdb", lsXml = Path.Combine(Host.Home, "people.xml")
         File.WriteAllText(lsXml, "<data><people><name>Ann</name><age>30</age></people><people><name>Bob</name><age>41</age></people></data>")
         Dim loBook = Host.RunScript("access.xlsx", 2, {"Selbeza.Access", lsDb1, "CreateFile"}, {"Selbeza.Access", lsDb2, "Create File", "Method=2"},
-                                    {"Selbeza.Access", lsDb1, "ImportXml", "XmlFile=" & lsXml}, {"Selbeza.Access", lsDb1, "Compact"})
+                                    {"Selbeza.Access", lsDb1, "ImportXml", "XmlFile=" & lsXml}, {"Selbeza.Access", lsDb1, "Compact"}, {"Selbeza.Access", lsXml, "CreateFile"})
         Assert.Equal({"00", "00", "00", "00"}, Host.Cells(loBook.ActiveSheet, "E11", "E12", "E13", "E14").Select(Function(s) Left(s, 2)))
+        Assert.Equal("#CDF1:Nie utworzono pliku bazy danych.", loBook.ActiveSheet.Range("E15").Value)
+        Assert.StartsWith("<data>", File.ReadAllText(lsXml))
         Assert.True(File.Exists(Path.Combine(Host.Home, "two.accdb")))
         Assert.False(File.Exists(Path.Combine(Host.Home, "one_Compacted.accdb")))
         Assert.Equal({"Ann|30", "Bob|41"}, Database.Query("Driver=SQLite3;Database=" & Path.Combine(Host.Home, "one.accdb"), "SELECT name, age FROM people ORDER BY name"))
@@ -72,6 +77,9 @@ Public Class QueryAndAccessTests
         Dim laColumns = Host.EvsaNia.ListOfColumnsOleDb(Path.Combine(Host.Home, "catalog.xlsx"))
         Assert.Equal({"Sheet1$", "Name", "text", "Sheet1$", "Amount", "number"}, {laColumns(1, 0), laColumns(1, 1), laColumns(1, 2), laColumns(2, 0), laColumns(2, 1), laColumns(2, 2)})
         Assert.StartsWith("#Err:", Host.EvsaNia.ListOfTablesOleDb(Path.Combine(Host.Home, "none.accdb")))
+        File.WriteAllText(Path.Combine(Host.Home, "sales.csv"), "region,amount" & vbLf & "North,1")
+        laColumns = Host.EvsaNia.ListOfColumnsOleDb(Path.Combine(Host.Home, "sales.csv"))
+        Assert.Equal({"sales#csv", "region", "sales#csv", "amount"}, {laColumns(1, 0), laColumns(1, 1), laColumns(2, 0), laColumns(2, 1)})
     End Sub
 
     <Fact>
@@ -94,6 +102,8 @@ Public Class QueryAndAccessTests
         Dim lsDb = Database.Make("fn2.db")
         Assert.Equal("West", Host.EvsaNia.FGetDataOdbcNet(lsDb, "SELECT region FROM sales ORDER BY region"))
         Assert.StartsWith("#0:", Host.EvsaNia.FGetDataOdbcNet(lsDb, "SELECT nothing FROM nowhere"))
+        Dim loOpenFiles = Diagnostics.Process.Start(New ProcessStartInfo("/bin/ls", "-l /proc/" & Diagnostics.Process.GetCurrentProcess().Id & "/fd") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Assert.DoesNotContain("fn2.db", loOpenFiles.StandardOutput.ReadToEnd()) ' both connections were closed
         Dim laRows = Host.EvsaNia.FGetDataOdbc(lsDb, "SELECT region, amount FROM sales ORDER BY region")
         Assert.Equal({"North", "10.5", "South"}, {laRows(0, 0), laRows(0, 1), laRows(1, 0)}.Select(Function(v) CStr(v)))
         Assert.StartsWith("#0:", Host.EvsaNia.FGetDataOledbNet("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=x.accdb", "SELECT 1"))
@@ -110,6 +120,8 @@ Public Class QueryAndAccessTests
         Dialogs.Answer("OK", "Sheet1!A20")
         Host.EvsaNia.GetDefFromQuery()
         Assert.Equal({"selbeza.sql", lsConnection, "SELECT region FROM sales", "PasteTo=SheetNameForDataHere"}, Host.Cells(loBook.Sheets("Sheet1"), "A20", "B20", "C20", "D20"))
+        Dialogs.Answer("Cancel")
+        Host.EvsaNia.GetDefFromQuery()
         loBook.Sheets("Data").Activate()
         Dialogs.Answer("OK", "Data!H2")
         Host.EvsaNia.WizardGetDataOdbc()

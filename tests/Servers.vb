@@ -83,20 +83,23 @@ Public NotInheritable Class Database
     End Function
 End Class
 
-''' <summary>A loopback FTP server (Debian's pyftpdlib) with user "u", password "p", writing under Root.</summary>
+''' <summary>A loopback FTP server (Debian's pyftpdlib) with user "u", password "p", writing under Root; its login takes liLoginSeconds.</summary>
 Public NotInheritable Class FtpServer
     Implements IDisposable
     Private ReadOnly moProcess As Diagnostics.Process
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "evsania-ftp-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Port As Integer
 
-    Public Sub New()
+    Public Sub New(Optional liLoginSeconds As Integer = 0)
         Directory.CreateDirectory(Path.Combine(Root, "up"))
         Dim loProbe As New Sockets.TcpListener(IPAddress.Loopback, 0)
         loProbe.Start()
         Port = CType(loProbe.LocalEndpoint, IPEndPoint).Port
         loProbe.Stop()
-        moProcess = Diagnostics.Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & Port & " -w -d " & Root & " -u u -P p") With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
+        Dim lsServer = "import time;from pyftpdlib.authorizers import DummyAuthorizer;from pyftpdlib.handlers import FTPHandler;from pyftpdlib.servers import FTPServer;" &
+            "H=type('H',(FTPHandler,),{'ftp_PASS':lambda s,l:(time.sleep(" & liLoginSeconds & "),FTPHandler.ftp_PASS(s,l))[1]});H.authorizer=DummyAuthorizer();" &
+            "H.authorizer.add_user('u','p','" & Root & "',perm='elradfmwMT');FTPServer(('127.0.0.1'," & Port & "),H).serve_forever()"
+        moProcess = Diagnostics.Process.Start(New ProcessStartInfo("/usr/bin/python3", "-c """ & lsServer & """") With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
         For liTry = 1 To 50
             Try
                 Using loClient As New Sockets.TcpClient("127.0.0.1", Port)

@@ -16,17 +16,19 @@ Public Class ShellOfficeTests
         Host.Start()
         Dim lsOut = Path.Combine(Host.Home, "shell")
         Dim loBook = Host.RunScript("shell.xlsx", 2, {"Selbeza.Shell", "", "echo one > " & lsOut & "1.txt"}, {"Selbeza.Shell", "", "echo two > " & lsOut & "2.txt", "Mode=2"},
-                                    {"Selbeza.Shell", "", "sh -c 'echo three > " & lsOut & "3.txt'", "NoCmd=1"}, {"Selbeza.Shell", "", "echo x", "Mode=7"})
+                                    {"Selbeza.Shell", "", "sh -c 'echo three > " & lsOut & "3.txt'", "NoCmd=1"}, {"Selbeza.Shell", "", "echo x", "Mode=7"}, {"Selbeza.Shell", "", "seq 1 200000", "Mode=2"})
         Assert.Equal("one" & vbLf, File.ReadAllText(lsOut & "1.txt"))
         Assert.Equal("two" & vbLf, File.ReadAllText(lsOut & "2.txt"))
         Assert.Equal("three" & vbLf, File.ReadAllText(lsOut & "3.txt"))
         Assert.Equal("#Tryb nieokreślony", loBook.ActiveSheet.Range("E14").Value)
+        Assert.DoesNotContain("#", CStr(loBook.ActiveSheet.Range("E15").Value))
     End Sub
 
     <Fact>
     Public Sub GetFromShellGivesTheOutputLinesAndRefusesUnsafeCommands()
         Host.Start()
         Assert.Equal("hello world", Host.EvsaNia.FGetFromShell("echo hello world"))
+        Assert.Equal("", Host.EvsaNia.FGetFromShell("true"))
         Assert.Equal("Niebezpieczne komendy Shella są zablokowane.", Host.EvsaNia.FGetFromShell("format c:"))
     End Sub
 

@@ -34,10 +34,11 @@ Public Class SqlTests
     Public Sub SaveAsXmlWritesTheRowsWithSortableDates()
         Host.Start()
         Dim lsDb = Database.Make("xml.db"), lsXml = Path.Combine(Host.Home, "sales.xml")
-        Host.RunScript("sql-xml.xlsx", 2, {SQ, lsDb, "SELECT region, day FROM sales WHERE day IS NOT NULL ORDER BY region", "SaveAsXml=" & lsXml})
+        Host.RunScript("sql-xml.xlsx", 2, {SQ, lsDb, "SELECT region, day, region || ' & co' AS ""trade name"" FROM sales WHERE day IS NOT NULL ORDER BY region", "SaveAsXml=" & lsXml})
         Dim lsText = File.ReadAllText(lsXml, Text.Encoding.Unicode)
-        Assert.Contains("<row rid=""1"" region=""North"" day=""2024-01-05T00:00:00""/>", lsText)
-        Assert.Contains("<row rid=""2"" region=""South"" day=""2024-02-29T00:00:00""/>", lsText)
+        Assert.Contains("<row rid=""1"" region=""North"" day=""2024-01-05T00:00:00"" trade_x0020_name=""North &amp; co""/>", lsText)
+        Assert.Contains("<row rid=""2"" region=""South"" day=""2024-02-29T00:00:00"" trade_x0020_name=""South &amp; co""/>", lsText)
+        Assert.Equal("North & co", Xml.Linq.XDocument.Load(lsXml).Root.Element("row").Attribute("trade_x0020_name").Value)
     End Sub
 
     <Fact>
@@ -48,11 +49,13 @@ Public Class SqlTests
             {SQ, lsDb, "SELECT region FROM sales", "Method=N;PasteTo=Sheet1!B20"},
             {SQ, "Driver=NoSuchDriver;Database=x", "SELECT 1", "Method=N;PasteTo=Out!A1"},
             {SQ, lsDb, "SELECT region FROM sales", "Method=N;PasteTo="},
-            {SQ, lsDb, "INSERT INTO nothing VALUES (1)", "Method=N"})
+            {SQ, lsDb, "INSERT INTO nothing VALUES (1)", "Method=N"},
+            {SQ, lsDb, "SELECT region FROM sales", "Method=N;PasteTo=Sheet1!H1"})
         Assert.StartsWith("#2IASN: Wklejanie wartości do aktywnego arkusza", loBook.ActiveSheet.Range("E11").Value)
         Assert.StartsWith("#0IASN:", loBook.ActiveSheet.Range("E12").Value)
         Assert.StartsWith("#0ESN:", loBook.ActiveSheet.Range("E14").Value)
         Assert.Null(loBook.ActiveSheet.Range("B20").Value)
+        Assert.Equal({"region", "Selbeza.SQL", "SELECT region FROM sales"}, Host.Cells(loBook.ActiveSheet, "H1", "A11", "C15"))
     End Sub
 
     <Fact>

@@ -40,6 +40,12 @@ Public Class WorksheetFunctionTests
         Assert.Equal(2.0, Host.EvsaNia.FGetDataJson(lsJson, "a[1].b"))
         Assert.Equal(lsJson, Host.EvsaNia.FGetDataJson(lsJson, "a:"))
         Assert.StartsWith("#FGDJ0:", Host.EvsaNia.FGetDataJson(lsJson, "a[5].b.c"))
+        Assert.StartsWith("#FGDJ0:", Host.EvsaNia.FGetDataJson("{""n"": 1 + 1}", "n"))
+        Dim laValues = Host.EvsaNia.FGetDataJson("{""t"":""12:30"",""u"":""http://x.example/p"",""l"":[1,2]}", "1")
+        Assert.Equal({"t", """12:30""", "u", """http://x.example/p""", "l", "2"}, {laValues(0, 0), laValues(1, 0), laValues(0, 1), laValues(1, 1), laValues(0, 2), laValues(2, 2)})
+        Assert.Equal({"l", "7"}, Column(Host.EvsaNia.FGetDataJson("{""l"":[7]}", "1"), 0))
+        Dim lsLong = "{""a"":[" & String.Join(",", Enumerable.Range(1, 800).Select(Function(i) "{""b"":" & i & ",""c"":""" & New String("x"c, 30) & """}")) & "]}"
+        Assert.Equal("800", CStr(Host.EvsaNia.FGetDataJson(lsLong, "1")(800, 0)))
     End Sub
 
     <Fact>
@@ -82,6 +88,9 @@ Public Class WorksheetFunctionTests
             Assert.Contains("GET http://tables.example:" & New Uri(loProxy.Url).Port & "/ws/gethtmltable.php?key=YOUR_API_KEY&inx=1&url=http://page.example/x ", loProxy.Requests)
             Assert.Equal("t=2, r=2, c=2", Host.EvsaNia.FGetHtmlTableIE2(lsUrl))
             Assert.Equal("Nieprawidłowo podany argument 'liMode'.", Host.EvsaNia.FGetHtmlTable(lsUrl, 1, 3))
+            Dim liBrowsers = SHDocVw.InternetExplorer.Running.Count
+            Assert.StartsWith("#FGHT0!:", Host.EvsaNia.FGetHtmlTable(loProxy.Url & "missing", 1, 2))
+            Assert.Equal(liBrowsers, SHDocVw.InternetExplorer.Running.Count)
         End Using
     End Sub
 
@@ -93,12 +102,12 @@ Public Class WorksheetFunctionTests
             loProxy.Pages("/ws/translate.php") = "Hallo"
             Assert.Equal(4.3, Host.EvsaNia.FGetRateNbp("eur", "2024-01-05"))
             Assert.StartsWith("#0:", Host.EvsaNia.FGetRateNbp("usd", "2024-01-05"))
-            Assert.Equal("Hallo", Host.EvsaNia.FGetTranslation("hello", "en", "de", 0))
-            Assert.Contains(loProxy.Requests, Function(r) r.Contains("/ws/translate.php?key=YOUR_API_KEY&text=hello&from=en&to=de"))
+            Assert.Equal("Hallo", Host.EvsaNia.FGetTranslation("salt & pepper", "en", "de", 0))
+            Assert.Contains(loProxy.Requests, Function(r) r.Contains("/ws/translate.php?key=YOUR_API_KEY&text=salt+%26+pepper&from=en&to=de"))
             Assert.StartsWith("#0:", Host.EvsaNia.FGetTranslation("hello", "en", "de", 1))
         End Using
-        Dim laSheet = Host.EvsaNia.FGetDataGSheets("{""table"":{""cols"":[{""label"":""day""},{""label"":""n""}],""rows"":[{""c"":[{""v"":""Date(2024,0,5,13,7,9)""},{""v"":3}]}]}}")
-        Assert.Equal({"day", "n", "2024-01-05 13:07:09", "3"}, {laSheet(0, 0), laSheet(0, 1), laSheet(1, 0), CStr(laSheet(1, 1))})
+        Dim laSheet = Host.EvsaNia.FGetDataGSheets("{""table"":{""cols"":[{""label"":""day""},{""label"":""n""}],""rows"":[{""c"":[{""v"":""Date(2024,0,5,13,7,9)""},{""v"":3}]},{""c"":[{""v"":""Date(2024,1,29)""},{""v"":4}]}]}}")
+        Assert.Equal({"day", "n", "2024-01-05 13:07:09", "3", "2024-02-29 00:00:00"}, {laSheet(0, 0), laSheet(0, 1), laSheet(1, 0), CStr(laSheet(1, 1)), laSheet(2, 0)})
     End Sub
 
     <Fact>
@@ -112,7 +121,7 @@ Public Class WorksheetFunctionTests
         Dim laUnpivot = Host.EvsaNia.FUnpivot(loSheet.Range("A1:C3"), 1)
         Assert.Equal({"k1", "Jan", "1"}, {laUnpivot(1, 0), laUnpivot(1, 1), CStr(laUnpivot(1, 2))})
         Dim laTransposed = Host.EvsaNia.FTranspose(loSheet.Range("A1:C1"))
-        Assert.Equal({3, 1, "Jan"}, {UBound(laTransposed, 1), UBound(laTransposed, 2), laTransposed(2, 1)})
+        Assert.Equal({2, 0, "Jan"}, {UBound(laTransposed, 1), UBound(laTransposed, 2), laTransposed(1, 0)})
         Assert.StartsWith("#0:", Host.EvsaNia.FTranspose(loSheet.Range("A1")))
     End Sub
 
@@ -141,7 +150,8 @@ Public Class WorksheetFunctionTests
         Dim lsOut = Path.Combine(lsFolder, "out.txt")
         Assert.Equal("File saved. (5)", Host.EvsaNia.FPutDataText(lsOut, "hello"))
         Assert.Equal("hello", File.ReadAllText(lsOut, Text.Encoding.Unicode))
-        Assert.Equal({"0", "pdt5", "pdt6"}, Dialogs.Seen.Skip(1).Select(Function(s) s.Split("|"c)(1)))
+        Assert.Equal(1, Dialogs.Seen.Count)
+        Assert.StartsWith("Could not find a part of the path", Host.EvsaNia.FPutDataText(Path.Combine(lsFolder, "none", "out.txt"), "hello"))
         Dim loLines = Host.OpenBook("put.xlsx", "A1", "one", "A2", "two", "A3", "three").ActiveSheet.Range("A1:A3")
         Assert.Equal("File saved. (11)", Host.EvsaNia.FPutDataText(lsOut, loLines))
         Assert.Equal("onetwothree", File.ReadAllText(lsOut, Text.Encoding.Unicode))
@@ -164,7 +174,9 @@ Public Class WorksheetFunctionTests
         Assert.Equal({"first", "second"}, {loVar.FGetVar("AskAgain?"), loVar.FGetVar("AskAgain?")})
         Dialogs.Answer("OK", "secret")
         Assert.Equal("secret", loVar.FGetVar("Password!"))
-        Assert.Equal(5, Dialogs.Seen.Count)
+        Dialogs.Answer("OK", "tail")
+        Assert.Equal({"tail", "tail"}, {loVar.FGetVar("VarOnce"), loVar.FGetVar("VarOnce")})
+        Assert.Equal(6, Dialogs.Seen.Count)
         Assert.Equal("#Lista parametrów użytkownika została zresetowana.", loVar.FGetVar("#RESET#"))
         Dialogs.Answer("Cancel")
         Assert.Equal("#Brak wartości dla zmiennej  'UserVarOnce'.", loVar.FGetVar("UserVarOnce"))

@@ -56,6 +56,7 @@ Module mAccess
         End If
         Exit Sub
 L0:
+        psErrorText = "#0AC:" & Err.Description
         Exit Sub
     End Sub
 
@@ -63,9 +64,9 @@ L0:
         Dim Debuging As Boolean = False
         Dim oADOX, oADO
         On Error GoTo L0
-        ' An existing file at this path is deleted, so the catalog always creates a fresh
-        ' database.
-        If Dir(lsDbFullName) <> "" Then Kill(lsDbFullName)
+        ' An existing database file at this path is deleted, so the catalog always creates a fresh
+        ' database; a file of another kind is kept, and no database is created (L1).
+        If Dir(lsDbFullName) <> "" And (UCase(Microsoft.VisualBasic.Right(lsDbFullName, 4)) = ".MDB" Or UCase(Microsoft.VisualBasic.Right(lsDbFullName, 6)) = ".ACCDB") Then Kill(lsDbFullName)
         oADOX = CreateObject("ADOX.Catalog")
         oADO = ""
         If UCase(Microsoft.VisualBasic.Right(lsDbFullName, 4)) = ".MDB" Then
@@ -106,6 +107,7 @@ L2:
         GoTo L1
 L0:
         psErrorText = "#0CDF2:" & Err.Description
+        If Not IsNothing(oAccess) Then oAccess.Quit()
 L1:
         oADO = Nothing : oAccess = Nothing
         Exit Sub

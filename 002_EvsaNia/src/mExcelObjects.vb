@@ -80,8 +80,8 @@ Module mExcelObjects
             lsArgument1 = FGetParValue("Path", lsParameters, ";")
 
             ' Adds the separator so the path and the file name in lsObject join into one full
-            ' name.
-            If Right(lsArgument1, 1) <> "\" Then lsArgument1 = lsArgument1 & "\"
+            ' name; with no Path the command does nothing.
+            If lsArgument1 <> "" And Right(lsArgument1, 1) <> "\" Then lsArgument1 = lsArgument1 & "\"
 
 
             If lsArgument1 <> "" Then
@@ -113,7 +113,7 @@ Module mExcelObjects
 
             lsArgument1 = FGetParValue("Path", lsParameters, ";")
 
-            If Right(lsArgument1, 1) <> "\" Then lsArgument1 = lsArgument1 & "\"
+            If lsArgument1 <> "" And Right(lsArgument1, 1) <> "\" Then lsArgument1 = lsArgument1 & "\"
 
             If lsArgument1 <> "" Then
 
@@ -490,8 +490,11 @@ ErrorHandler:
 
 ErrorHandler:
 
-        ' On failure the error text is returned as the value itself, prefixed with "#0:".
+        ' On failure the error text is returned as the value itself, prefixed with "#0:", and the
+        ' hidden instance is closed too.
         FGetExcelValue = "#0:" & Err.Description
+        If Not IsNothing(objWbk) Then objWbk.Close(False)
+        If Not IsNothing(objExcel) Then objExcel.Quit()
 
 
 SkipErrorHandlerUsage:

@@ -27,9 +27,10 @@ Module mForeignLibrary
             poSampleObj = CreateObject(lsForeignLibraryName & "." & lsForeignLibraryName)
         End If
 
+        ' An error of the library's own function is not a missing library.
+        On Error GoTo L1
         lvResult = poSampleObj.PublicFunction(lsObjectToProcess, lsCommand, lsParameters)
 
-        On Error GoTo L1
         poSampleObj = Nothing
 
         ' A result starting with "#" is an info message: "#Done" gives psInfoText "Done" (at most

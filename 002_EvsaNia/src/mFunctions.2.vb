@@ -30,8 +30,12 @@ Partial Module mFunctions
         Next i1
         If lbTest = True Then MsgBox(lsAllPars)
         i2 = Len(lsParStr)
-        ' The match ignores case, and only the first occurrence is examined.
+        ' The match ignores case. An occurrence that ends a longer name, such as "Sht=" in "MySht=",
+        ' is passed over for the next one.
         lnFound = InStr(1, lsAllPars, lsParStr & "=", vbTextCompare)
+        Do While lnFound > 1 AndAlso Mid(lsAllPars, lnFound - 1, 1) <> lsSeparator AndAlso Asc(Mid(lsAllPars, lnFound - 1, 1)) > 10
+            lnFound = InStr(lnFound + 1, lsAllPars, lsParStr & "=", vbTextCompare)
+        Loop
         If lnFound = 0 Then Return ""
         lnFound2 = InStr(lnFound, lsAllPars, lsSeparator, vbBinaryCompare)
         If Mid(lsAllPars, lnFound + i2, 1) = "=" And Mid(lsAllPars, lnFound - 1, 1) = lsSeparator Then
@@ -179,6 +183,7 @@ L0:
                 Else
                     sResponse2 = reader.ReadToEnd
                 End If
+                reader.Close()
             Else
                 sResponse2 = lsUrl
             End If
@@ -243,6 +248,7 @@ L0:
                     ' example, Date(Y,0,5,13,7,9) gives Y-01-05 13:07:09.
                     If UCase(Left(lsVOJ, 5)) = "DATE(" Then
                         laDateTime = Split(Mid(lsVOJ, 6, Len(lsVOJ) - 6), ",")
+                        ReDim Preserve laDateTime(5) ' a date alone has no time parts: 00:00:00
                         lsValue = Right("0000" & laDateTime(0), 4) & "-" & Right("00" & (laDateTime(1) + 1), 2) & "-" & Right("00" & laDateTime(2), 2) & " " _
                         & Right("00" & laDateTime(3), 2) & ":" & Right("00" & laDateTime(4), 2) & ":" & Right("00" & laDateTime(5), 2)
                         lsVOJ = lsValue
@@ -259,6 +265,7 @@ L0:
                     lsVOJ = laData2(lnRow, lnCol)
                     If UCase(Left(lsVOJ, 5)) = "DATE(" Then
                         laDateTime = Split(Mid(lsVOJ, 6, Len(lsVOJ) - 6), ",")
+                        ReDim Preserve laDateTime(5) ' a date alone has no time parts: 00:00:00
                         lsValue = Right("0000" & laDateTime(0), 4) & "-" & Right("00" & (laDateTime(1) + 1), 2) & "-" & Right("00" & laDateTime(2), 2) & " " _
                         & Right("00" & laDateTime(3), 2) & ":" & Right("00" & laDateTime(4), 2) & ":" & Right("00" & laDateTime(5), 2)
                         lsVOJ = lsValue

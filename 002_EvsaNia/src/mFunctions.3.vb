@@ -13,11 +13,12 @@ Partial Module mFunctions
 
         UrlSt = myUrl
 
-        If InStr(1, myUrl, "http://", CompareMethod.Text) > 0 _
+        ' An address or a file is read; JSON text given directly may hold addresses of its own.
+        If InStr(1, myUrl, "http://", CompareMethod.Text) = 1 _
            Or
-           InStr(1, myUrl, "https://", CompareMethod.Text) > 0 _
+           InStr(1, myUrl, "https://", CompareMethod.Text) = 1 _
            Or
-           InStr(1, myUrl, "file:///", CompareMethod.Text) > 0 _
+           InStr(1, myUrl, "file:///", CompareMethod.Text) = 1 _
            Or
            My.Computer.FileSystem.FileExists(myUrl) Then
 
@@ -27,6 +28,7 @@ Partial Module mFunctions
             Else
                 SourceStr = reader.ReadToEnd()
             End If
+            reader.Close()
         Else
             SourceStr = myUrl
         End If
@@ -48,6 +50,8 @@ Partial Module mFunctions
             objs = CreateObject("scriptcontrol")
             objs.UseSafeSubset = True
             objs.Language = "JScript"
+            ' Only text made of JSON tokens reaches the JScript Eval.
+            If Not FIsJsonText(obji) Then Err.Raise(5)
             objs.Eval("var obj=(" + obji + ")")
             objs.AddCode("function myFun1(){return obj." + myReturn + ";}")
 
@@ -92,17 +96,17 @@ L0:
 
             lResult2 = ""
             llS = InStr(llindex + 1, lsJson, "{")
-            If llS = 0 Then llS = 32500
+            If llS = 0 Then llS = Integer.MaxValue
             llD = InStr(llindex + 1, lsJson, "}")
-            If llD = 0 Then llD = 32500
+            If llD = 0 Then llD = Integer.MaxValue
             llv = InStr(llindex + 1, lsJson, "[")
-            If llv = 0 Then llv = 32500
+            If llv = 0 Then llv = Integer.MaxValue
             lli = InStr(llindex + 1, lsJson, "]")
-            If lli = 0 Then lli = 32500
+            If lli = 0 Then lli = Integer.MaxValue
             llb = InStr(llindex + 1, lsJson, ",")
-            If llb = 0 Then llb = 32500
+            If llb = 0 Then llb = Integer.MaxValue
 
-            If (llS + llD + llv + lli + llb) / 5 = 32500 Then Exit Do  'Termina Parseo
+            If (llS + llD + llv + lli + llb) / 5 = Integer.MaxValue Then Exit Do  'Termina Parseo
 
             If llS < llD And llS < llv And llS < lli And llS < llb Then 'Hay un Objeto
 
@@ -115,7 +119,7 @@ L0:
                 vl = LTrim(RTrim(Mid(lsJson, llindex + 1, llD - llindex - 1)))
 
                 If InStr(1, vl, ":") > 0 Then
-                    lResult2 = Split(vl, ":")
+                    lResult2 = Split(vl, ":", 2)
                     If Len(lResult(0, llcol)) = 0 Then
                         lResult(0, llcol) = ltitulo & IIf(Len(ltitulo) > 0, ".", "") & Replace(lResult2(0), Chr(34), "")
                     End If
@@ -133,7 +137,7 @@ L0:
 
                 If InStr(1, vl, ":") > 0 Then
 
-                    lResult2 = Split(vl, ":")
+                    lResult2 = Split(vl, ":", 2)
 
                     lKeys(ba) = Replace(ltitulo & IIf(Len(ltitulo) > 0, ".", "") & Replace(lResult2(0), Chr(34), ""), " ", "")
                     lSKeys(ba) = llcol
@@ -155,7 +159,7 @@ L0:
                 If Len(vl) > 0 Then
                     If InStr(1, vl, ":") > 0 Then 'Hay un Par Atributo - Valor
 
-                        lResult2 = Split(vl, ":")
+                        lResult2 = Split(vl, ":", 2)
 
                         If Len(lResult(0, llcol)) = 0 Then
                             lResult(0, llcol) = Replace(ltitulo & IIf(Len(ltitulo) > 0, ".", "") & Replace(lResult2(0), Chr(34), ""), " ", "")
@@ -166,7 +170,7 @@ L0:
                     Else
                         llc = llc + 1
                         If Len(lResult(0, llcol)) = 0 Then
-                            lResult(0, llcol) = Replace(ltitulo & IIf(Len(ltitulo) > 0, ".", "") & Replace(lResult2(0), Chr(34), ""), " ", "")
+                            lResult(0, llcol) = lKeys(ba) ' a plain value has no key of its own, as in the "," branch
                         End If
                         lResult(llc, llcol) = vl
                         llcol = lSKeys(ba) - 1
@@ -187,7 +191,7 @@ L0:
 
                 If Len(vl) > 0 Then
                     If InStr(1, vl, ":") > 0 Then
-                        lResult2 = Split(vl, ":")
+                        lResult2 = Split(vl, ":", 2)
                         If Len(lResult(0, llcol)) = 0 Then
                             lResult(0, llcol) = Replace(ltitulo & IIf(Len(ltitulo) > 0, ".", "") & Replace(lResult2(0), Chr(34), ""), " ", "")
                         End If

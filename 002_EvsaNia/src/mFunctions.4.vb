@@ -225,13 +225,13 @@ L0:     ' On error
         On Error GoTo L0
         '
         If liMode = 0 Then
-            strURL = "http://vendor.example/ws/translate.php?key=YOUR_API_KEY&text=" & lsText & "&from=" & lsLangFrom & "&to=" & lsLangTo
+            strURL = "http://vendor.example/ws/translate.php?key=YOUR_API_KEY&text=" & FUrlEncode(lsText) & "&from=" & lsLangFrom & "&to=" & lsLangTo
             ' The whole response body is returned unchanged.
             objStreamReader = New System.IO.StreamReader(MyWebClient.OpenRead(strURL))
             Myresult = objStreamReader.ReadToEnd()
             FGetTranslation = Myresult
         Else
-            strURL = "https://translate.google.com/m?sl=" & lsLangFrom & "&tl=" & lsLangTo & "&hl=en&ie=UTF-8&q=" & lsText
+            strURL = "https://translate.google.com/m?sl=" & lsLangFrom & "&tl=" & lsLangTo & "&hl=en&ie=UTF-8&q=" & FUrlEncode(lsText)
             http = CreateObject("MSXML2.ServerXMLHTTP")  ' C1=ok, OK EN-US
             http.Open("GET", strURL, False)
             http.setRequestHeader("User-Agent", "Mozilla/5.0 (compatible:MSIE 6.0; Windows NT 10.0))")
@@ -257,6 +257,8 @@ L0:
         ' Errors come back as "#0:" text rather than raising to the sheet.
         FGetTranslation = "#0:" & Err.Description
 LEnd:
+        If Not IsNothing(objStreamReader) Then objStreamReader.Close()
+        MyWebClient.Dispose()
         s_htm = Nothing
         http = Nothing
         Exit Function

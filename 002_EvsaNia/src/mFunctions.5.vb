@@ -126,8 +126,9 @@ Finally_:
         Dim llCharCnt As Long, llLinCnt As Long
         llCharCnt = 0
 
+        Dim lbDebug As Boolean = False
         On Error GoTo ErrorHandler
-        MsgBox(0)
+        If lbDebug Then MsgBox(0)
 
         loFile = CreateObject("Scripting.FileSystemObject")
 
@@ -141,34 +142,34 @@ Finally_:
         ' Text and numbers are IConvertible; a range or an array is not.
         If Not TypeOf loTextOrTableOrRange Is IConvertible Then
             If Not IsArray(loTextOrTableOrRange) Then
-                MsgBox("pdt1")
+                If lbDebug Then MsgBox("pdt1")
                 lvText = loTextOrTableOrRange.Value
             Else
-                MsgBox("pdt2")
+                If lbDebug Then MsgBox("pdt2")
                 lvText = loTextOrTableOrRange
             End If
 
             ' Only the first column is written, starting at LBound, and lines are written one
             ' after another with no separator added.
             If UBound(lvText, 1) > 1 Then
-                MsgBox("pdt3")
+                If lbDebug Then MsgBox("pdt3")
                 For llLinCnt = LBound(lvText, 1) To UBound(lvText, 1)
                     lo2FW.write(lvText(llLinCnt, 1))            ' writes the line according to the defined enclosure
                     llCharCnt = llCharCnt + Len(lvText(llLinCnt, 1))
                 Next
                 FPutDataText = "File saved. (" & llCharCnt & ")"
             Else
-                MsgBox("pdt4")
+                If lbDebug Then MsgBox("pdt4")
                 lo2FW.write(loTextOrTableOrRange)
                 FPutDataText = "File saved. (" & Len(loTextOrTableOrRange) & ")"
             End If
         Else
-            MsgBox("pdt5")
+            If lbDebug Then MsgBox("pdt5")
             If Not IsNothing(loTextOrTableOrRange) Then
-                MsgBox("pdt6")
+                If lbDebug Then MsgBox("pdt6")
                 lvText = loTextOrTableOrRange.ToString
             Else
-                MsgBox("pdt7")
+                If lbDebug Then MsgBox("pdt7")
                 lvText = loTextOrTableOrRange
             End If
             lo2FW.write(lvText)
@@ -178,8 +179,8 @@ Finally_:
 ErrorHandler:
         FPutDataText = Err.Description
 Finally_:
-        ' Error 53 is "File not found"; in that case lo2FW was never opened, so Close is skipped.
-        If Err.Number <> 53 Then
+        ' When the file could not be opened (a missing folder, a locked file), Close is skipped.
+        If Not IsNothing(lo2FW) Then
             lo2FW.Close()   ' closing the file I opened to write at la source
         End If
         lo2FW = Nothing

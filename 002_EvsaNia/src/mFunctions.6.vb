@@ -30,11 +30,12 @@ Partial Module mFunctions
 		Dim lngMaxRowCount As Long, lngMaxColumnCount As Long
 		Dim lngWaitCount As Long
 		' This fixed buffer caps the table at 10001 rows by 101 columns. A larger table raises an
-		' index error here, and this function has no handler for it.
+		' index error, which closes the browser and goes on to the caller.
 		Dim larHTMLCells(10000, 100) As Object
 		Dim larOutputArray As Object
 		Dim llRowCounter As Long, llColCounter As Long
 
+		On Error GoTo L0
 		objIE = CreateObject("InternetExplorer.Application")
 		objIE.Visible = False
 
@@ -44,7 +45,7 @@ Partial Module mFunctions
 		lngRowCount = 0
 		lngColumnCount = 0
 		' Pause until page completely loads
-		Do While objIE.readyState AndAlso lngWaitCount < 10000
+		Do While objIE.readyState <> 4 AndAlso lngWaitCount < 10000 ' 4: complete
 			lngWaitCount = lngWaitCount + 1
 		Loop
 
@@ -100,7 +101,7 @@ Partial Module mFunctions
 		If llRowNo * llColNo = 0 Then
 			lrReturn = C
 		Else
-			lrReturn = C(llRowNo - 1, llColNo)
+			lrReturn = C(llRowNo - 1, llColNo - 1)
 		End If
 
 		objIE.Quit()
@@ -108,6 +109,11 @@ Partial Module mFunctions
 		objIE = Nothing
 		objHTMLDocument = Nothing
 		Return lrReturn
+L0:
+		' The hidden browser is closed on failure too, and the error goes on to the caller.
+		Dim liError As Integer = Err.Number, lsError As String = Err.Description
+		If Not IsNothing(objIE) Then objIE.Quit()
+		Err.Raise(liError, , lsError)
 
 	End Function
 
@@ -364,13 +370,13 @@ Finish:
 
 		'keep references to cells In objHTML.body 
 		objCells = objHTML.body.getElementsByTagName("td")
-		' The width comes from ldCells / ldRows, converted to Long with banker's rounding. For
-		' example, 10 cells over 4 rows gives 2.5, which becomes 2. Zero rows makes the conversion
-		' overflow, which lands in ErrorHandler.
+		' The width is ldCells / ldRows rounded up, so that every cell has a place when rows differ
+		' in length. For example, 10 cells over 4 rows gives 2.5, which becomes 3. Zero rows makes
+		' the conversion overflow, which lands in ErrorHandler.
 		ldCells = objCells.Length
 
 		'calculate number of columns 
-		lcColumns = ldCells / ldRows
+		lcColumns = Math.Ceiling(ldCells / ldRows)
 
 		'create output array 
 		ReDim larHTMLcells(ldRows - 1, lcColumns - 1)
@@ -536,7 +542,8 @@ Finish:
 				End If
 			End If
 		Next
-		If lmColCounter = liTableNo Then
+		' The requested table was captured when the page has at least that many tables.
+		If lmColCounter >= liTableNo Then
 			' Trims the buffer to the rows and columns actually seen.
 			ReDim Preserve larHTMLcellsFull(lmCellRowsFull, lmCellColsFull)
 

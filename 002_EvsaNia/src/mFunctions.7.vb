@@ -73,7 +73,7 @@ L0:
 
 L1:
         ''ripuliamo la memoria
-        lo.Quit
+        If Not IsNothing(lo) Then lo.Quit
         lo = Nothing
         lodoc = Nothing
         latables = Nothing
@@ -306,11 +306,11 @@ L0:
         On Error GoTo L0
 
         ' The output is zero-based with the bounds swapped. A 1-based range value of 1..2 by 1..3
-        ' gives 0..3 by 0..2, and row 0 and column 0 stay empty.
-        ReDim laArrayOut(UBound(laArrayIn, 2), UBound(laArrayIn, 1))
+        ' gives 0..2 by 0..1.
+        ReDim laArrayOut(UBound(laArrayIn, 2) - LBound(laArrayIn, 2), UBound(laArrayIn, 1) - LBound(laArrayIn, 1))
         For i = LBound(laArrayIn, 1) To UBound(laArrayIn, 1)
             For j = LBound(laArrayIn, 2) To UBound(laArrayIn, 2)
-                laArrayOut(j, i) = laArrayIn(i, j)
+                laArrayOut(j - LBound(laArrayIn, 2), i - LBound(laArrayIn, 1)) = laArrayIn(i, j)
             Next
         Next
 

@@ -18,10 +18,9 @@ Partial Module mFunctions
         Dim html As String = ""
 
         Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(adress)
-        Dim response As System.Net.WebResponse = request.GetResponse()
-        Dim re As System.IO.StreamReader = New StreamReader(response.GetResponseStream())
-        html = re.ReadToEnd()
-        re.Close()
+        Using response As System.Net.WebResponse = request.GetResponse(), re As System.IO.StreamReader = New StreamReader(response.GetResponseStream())
+            html = re.ReadToEnd()
+        End Using
 
         Return html
     End Function

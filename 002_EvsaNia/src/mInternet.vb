@@ -145,7 +145,9 @@ pxError:
             lwFtpScript.WriteLine("bye")
             lwFtpScript.WriteLine("exit")
         End Using
-        Shell("cmd /c ftp.exe -i -s:" & lsFtpScript & IIf(lbTempFilesNotDelete, " > " & lsFtpLog & "", ""), AppWinStyle.Hide)
+        ' The paths are quoted, as the documents folder may hold spaces, and the run is waited for, so
+        ' that the script with the password is deleted only once ftp.exe has finished with it.
+        Shell("cmd /c ftp.exe -i -s:""" & lsFtpScript & """" & IIf(lbTempFilesNotDelete, " > """ & lsFtpLog & """", ""), AppWinStyle.Hide, True)
         If Not lbTempFilesNotDelete Then
             On Error Resume Next
             System.Threading.Thread.Sleep(1000)
@@ -178,7 +180,7 @@ pxEnd:
         Dim loc As Long
         loc = InStr(lsParameters, "ByUser", CompareMethod.Text)
         If loc > 0 Then lsParameters = Mid(lsParameters, 10, 1000)
-        lsResults = AFnAwsPutValueByHttpPost(lsParameters & "&val=" & lsFileText)
+        lsResults = AFnAwsPutValueByHttpPost(lsParameters & "&val=" & FUrlEncode(lsFileText))
         poExcelApp.SendKeys("{Enter}")
         MsgBox(">" & lsResults & "<")
         If UCase(Mid(lsResults, 1, 1)) <> "#" Then
@@ -270,7 +272,7 @@ pxError:
             If lbDebug Then MsgBox("mInternet.pGetTable.22")
             My.Computer.Clipboard.SetText(lsData, TextDataFormat.UnicodeText)
             If lbDebug Then MsgBox("mInternet.pGetTable.24")
-            poExcelApp.Workbooks(lsWbk).Sheets(lsSht).Paste()
+            poExcelApp.Workbooks(lsWbk).Sheets(lsSht).Paste(poExcelApp.Workbooks(lsWbk).Sheets(lsSht).range(lsRng))
             If lbDebug Then MsgBox("mInternet.pGetTable.26")
             poExcelApp.CutCopyMode = False
             If lbDebug Then MsgBox("mInternet.pGetTable.28")
@@ -290,7 +292,7 @@ pxError:
                 If lbDebug Then MsgBox("mInternet.pGetTable.32")
                 My.Computer.Clipboard.SetText(lsTable, TextDataFormat.UnicodeText)
                 If lbDebug Then MsgBox("mInternet.pGetTable.34")
-                poExcelApp.Workbooks(lsWbk).Sheets(lsSht).Paste()
+                poExcelApp.Workbooks(lsWbk).Sheets(lsSht).Paste(poExcelApp.Workbooks(lsWbk).Sheets(lsSht).range(lsRng))
                 If lbDebug Then MsgBox("mInternet.pGetTable.36")
                 poExcelApp.CutCopyMode = False
                 If lbDebug Then MsgBox("mInternet.pGetTable.38")
@@ -365,6 +367,9 @@ pxError:
                 lsWbk = poEvsaNiaWorksheet.parent.name
             End If
             poExcelApp.Workbooks(lsWbk).Sheets(lsSht).cells.delete()
+            ' What the keys copied from the page is pasted at the target.
+            poExcelApp.Workbooks(lsWbk).Sheets(lsSht).Paste(poExcelApp.Workbooks(lsWbk).Sheets(lsSht).range(lsRng))
+            poExcelApp.CutCopyMode = False
         End If
         If lbDebug Then MsgBox("mInternet.pPageCopyPaste.20")
 

@@ -323,30 +323,24 @@ L0:
             If lbDebug Then MsgBox("mInternetExplorer.pGetElement.32")
             lsRowHtml = ""
             lsCellHtml = ""
-            ' The branch is chosen by the requested TagName, not by the node name of the current
-            ' element.
+            ' The branch is chosen by the requested TagName; lsRowHtml is the text that an element
+            ' of that kind gives, by which the element is picked below.
             Select Case LCase(lsTagName)
                 Case "all"
                     lsRowHtml = "[all]"
                     ' For "all", the text is read from the URL through FGetTextFromTextSource, not
                     ' from the browser document.
                     lsCellHtml = FGetTextFromTextSource(lsUrl)
-                    MsgBox(lsCellHtml)
-                    PPasteTableData(lsCellHtml, lsParameters)
                 Case "body"
                     lsRowHtml = "[object HTMLBodyElement]"
                     lsCellHtml = "<" & LCase(lsTagName) & ">" _
                                & loHtmlElement.innerhtml _
                                & "</" & LCase(lsTagName) & ">"
-                    MsgBox(lsCellHtml)
-                    PPasteTableData(lsCellHtml, lsParameters)
                 Case "table"
                     lsRowHtml = "[object HTMLTableElement]"
                     lsCellHtml = "<" & LCase(lsTagName) & ">" _
                                & loHtmlElement.innerhtml _
                                & "</" & LCase(lsTagName) & ">"
-                    MsgBox(lsCellHtml)
-                    PPasteTableData(lsCellHtml, lsParameters)
                 Case "row"
                     lsRowHtml = "[object HTMLTableRowElement]"
                     lsCellHtml = "<" & LCase(lsTagName) & ">" _
@@ -371,6 +365,15 @@ L0:
                     lsRowHtml = "[object HTMLDivElement]"
                     lsCellHtml = loHtmlElement.innerhtml
             End Select
+            ' Only the ElementNo-th element of that kind is shown and pasted ("all" is the page).
+            If lsRowHtml = "[all]" Or lsRowHtml = loHtmlElement.toString() Then
+                If liCurElementNo = liElementNo Then
+                    MsgBox(lsCellHtml)
+                    PPasteTableData(lsCellHtml, lsParameters)
+                    Exit For
+                End If
+                liCurElementNo = liCurElementNo + 1
+            End If
 
             If lbDebug Then MsgBox("mInternetExplorer.pGetElement.40")
             If lbDebug Then MsgBox("mInternetExplorer.pGetElement.NodeName=" & loHtmlElement.nodename)
@@ -477,7 +480,8 @@ L0:
 
 L1:
         poExcelApp.DisplayAlerts = True
-        mDeclarations.psErrorText = Err.Description
+        ' The caller's handler reports the failure, so that it does not go on to report OK.
+        Err.Raise(Err.Number, , Err.Description)
     End Sub
 
     Public Sub PSaveHtml(ByVal lsUrl As String _

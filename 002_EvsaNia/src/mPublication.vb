@@ -62,7 +62,7 @@ Module mPublication
             psPL = "Ten otwarty skoroszyt uniemożliwia działanie publikacji: "
             MsgBox(FMB() + lsXlsxName, vbCritical, "EvsaNia")
             poExcelApp.Workbooks(lsXlsxName).Activate()
-            Exit Sub
+            GoTo LExit
         End If
         'Continue publication
         On Error GoTo LError
@@ -151,6 +151,7 @@ Module mPublication
                             ";uid=" + lsPublicationFtpUid + _
                             ";pwd=" + lsPublicationFtpPwd
             lsSelbezaFtpResult = FFileUpload(lsSelbezaFtpHtmlFullName, lsSelbezaFtpHtmlNameExtract, lsSelbezaFtpHtmlUsrString)
+            If lsSelbezaFtpResult <> "OK" Then lsFtpHtmlFullName = lsSelbezaFtpResult ' the failure is listed instead
 
             lsResultList = lsResultList + vbCr + vbCr + "FTP: " + vbCr + lsFtpHtmlFullName
         End If
@@ -176,6 +177,8 @@ LModworksXLSX:  'MODWORKS error point
         Resume Next
 LExit:  'Terminate
         poExcelApp.StatusBar = False
+        poExcelApp.ScreenUpdating = True
+        poExcelApp.DisplayAlerts = True
         lpoXlWbk = Nothing
         lpoSht = Nothing
         lpoCell = Nothing

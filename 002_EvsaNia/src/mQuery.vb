@@ -89,6 +89,8 @@ Module mQuery
             ElseIf lsClear = "4" Then
                 oSheet.cells.delete()
             End If
+        Else
+            lsRange = "A1"
         End If
         '------------------------------------------------------------------------------
         If UCase(Left(lsObject, 4)) <> "URL;" And _
@@ -199,6 +201,7 @@ Module mQuery
             psEN = "#1S:Unknown command!"
             psPL = "#1S:Nieznane polecenie!"
             psErrorText = FMB()
+            Exit Sub
         End If
         '----------------------------------------------------------------------
 
@@ -239,6 +242,8 @@ L1:
         psPL = "Zaznacz komórkę"
         ' Type 8 makes InputBox return a Range.
         Dim oTarget = poExcelApp.InputBox(FMB(), psApplSelbezaName, , , , , , 8)
+        ' Cancel gives False instead of a range, and nothing is written.
+        If TypeOf oTarget Is Boolean Then Exit Sub
         ' Apostrophes that quote workbook and sheet names are removed before the lookup.
         poExcelApp.Workbooks(Replace(oTarget.parent.parent.name, "'", "")).Activate()
         poExcelApp.Sheets(Replace(oTarget.parent.name, "'", "")).Activate()

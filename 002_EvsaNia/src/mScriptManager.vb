@@ -417,7 +417,7 @@ ErrHandler:
             ' For example, "2.5" sleeps 2500 ms. Negative values other than -1 do not wait, and
             ' very large values overflow CInt and are reported through ErrHandler.
             If CDbl(lsTimeSeconds) <> 0 And CDbl(lsTimeSeconds) <> -1 Then
-                ldTimeSeconds = Val(lsTimeSeconds)
+                ldTimeSeconds = CDbl(lsTimeSeconds) ' as the checks above read it
 
                 If ldTimeSeconds > 0 Then
                     System.Threading.Thread.Sleep(CInt(ldTimeSeconds * 1000))

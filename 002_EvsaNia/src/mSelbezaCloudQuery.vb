@@ -97,8 +97,8 @@ L0:
             For Each lvGroup In .DataPivotField.PivotItems
                 If Not IsError(lvGroup.Position) Then
 
-                    lvName = lvGroup.Name
-                    lvName = Mid(lvName, InStrRev(lvName, " ") + 1)
+                    ' The data field's source column, whatever its caption ("Sum of unit price").
+                    lvName = lvGroup.LabelRange.PivotField.SourceName
                     lvName = Replace(lvName, "'", "")
 
                     If lvIType = 1 Then lvName = FName2Letter(lvName, lvData)
@@ -110,7 +110,11 @@ L0:
                         Case -4112 'xlCount
                             lvFunction = "COUNT"
                         Case -4106 'xlAverage
-                            lvFunction = "AVERAGE"
+                            lvFunction = "AVG"
+                        Case -4136 'xlMax
+                            lvFunction = "MAX"
+                        Case -4139 'xlMin
+                            lvFunction = "MIN"
                     End Select
 
                     If InStr(1, lvDataSheetName, "SQL Server", vbTextCompare) > 0 Then
@@ -126,7 +130,7 @@ L0:
                         lvSelect2 = lvSelect2 & ", " & lvFunction & "(" & lvName & ") """ & FLetter2Name(lvName, lvData) & """"
                     Else
                         If lvIType = 2 Then
-                            lvSelect1 = lvSelect1 & ", " & lvFunction & "(t." & lvName & ") AS " & lvChar1 & lvName & lvChar2
+                            lvSelect1 = lvSelect1 & ", " & lvFunction & "(t." & lvChar1 & lvName & lvChar2 & ") AS " & lvChar1 & lvName & lvChar2
                         End If
                     End If
 

@@ -52,6 +52,9 @@ Module mShell
                 X = 0
                 WShellObject1 = CreateObject("WScript.Shell")
                 WShellObject2 = WShellObject1.Exec(CmdExe & lsCommand)
+                ' The output is read to its end, so that a command that writes more than the pipe
+                ' holds is not left waiting for a reader.
+                WShellObject2.StdOut.ReadAll()
 
                 ' Status 0 means the process is still running. It is polled every 100 ms, so X of
                 ' 25 means about 2.5 seconds.
@@ -123,10 +126,10 @@ ObsCykli:
             WScript = CreateObject("WScript.Shell")
             lbExec = WScript.Exec("cmd.exe /c " & lsShellCommand)
 
-            Do
+            Do Until lbExec.StdOut.AtEndOfStream
                 ltLinia = lbExec.StdOut.ReadLine
                 ltTekst = ltTekst & vbLf & ltLinia
-            Loop Until lbExec.StdOut.AtEndOfStream
+            Loop
 
             ' Lines are joined with a leading LF, which Mid drops: lines "a" and "b" build LF a LF
             ' b and return "a" LF "b".

@@ -166,7 +166,8 @@ Err_:
                 Next lnY
             Next lnX
 
-            lnXmlString = "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCr
+            ' PSaveAsXmlFile writes the text as Unicode (UTF-16), as the declaration says.
+            lnXmlString = "<?xml version=""1.0"" encoding=""UTF-16""?>" & vbCr
             lnXmlString &= "<root>" & vbCr
             For lnX = LBound(xTableData, 1) To UBound(xTableData, 1)
                 ' rid is the 1-based row number, so the first data row gets rid="1".
@@ -182,7 +183,8 @@ Err_:
                     ElseIf IsNumeric(xTableData(lnX, lnY)) Then
                         xTableData(lnX, lnY) = Replace(xTableData(lnX, lnY), ",", ".")
                     End If
-                    lnXmlString = lnXmlString + " " + xColumnNames(lnY) + "=" + """" + xTableData(lnX, lnY) + """"
+                    ' Names and values are escaped for XML: "unit price" becomes unit_x0020_price, and & becomes &amp;.
+                    lnXmlString = lnXmlString + " " + Xml.XmlConvert.EncodeName(xColumnNames(lnY)) + "=" + """" + Security.SecurityElement.Escape(CStr(xTableData(lnX, lnY))) + """"
                 Next lnY
                 lnXmlString &= "/>" & vbCr
             Next lnX
@@ -408,7 +410,12 @@ Exit_:
             Case "2"
                 lrWorksheet.Range(lsRangeName).CurrentRegion.ClearContents()
             Case "3"
-                lrWorksheet.usedrange.cells.ClearContents()
+                ' On the program sheet the script rows (from 11) stay: only rows 1 to 10 are cleared.
+                If Not IsNothing(poEvsaNiaWorksheet) AndAlso lrWorksheet.name = poEvsaNiaWorksheet.name AndAlso lrWorkbook.name = poEvsaNiaWorksheet.parent.name Then
+                    lrWorksheet.Range("1:10").ClearContents()
+                Else
+                    lrWorksheet.usedrange.cells.ClearContents()
+                End If
             Case "4"
                 lrWorksheet.cells.delete()
         End Select
@@ -630,7 +637,11 @@ Exit_:
                 Case "2"
                     lrWorksheet.Range(lsRangeName).CurrentRegion.ClearContents()
                 Case "3"
-                    lrWorksheet.usedrange.cells.ClearContents()
+                    If Not IsNothing(poEvsaNiaWorksheet) AndAlso lrWorksheet.name = poEvsaNiaWorksheet.name AndAlso lrWorkbook.name = poEvsaNiaWorksheet.parent.name Then
+                        lrWorksheet.Range("1:10").ClearContents()
+                    Else
+                        lrWorksheet.usedrange.cells.ClearContents()
+                    End If
                 Case "4"
                     lrWorksheet.cells.delete()
             End Select
@@ -843,10 +854,13 @@ Exit_:
                 Loop
             Finally
                 loDbRdr.Close()
+                loDbCmd.Connection.Close()
                 loDbCmd.Dispose()
             End Try
         Catch ex As Exception
             FGetDataOdbcNet = "#0:" & ex.Message
+            ' A query that fails leaves its connection open too.
+            loDbCmd?.Connection?.Close()
         End Try
 
         lnChk = Nothing
@@ -927,6 +941,7 @@ Exit_:
 
             Finally
                 loDbRdr.Close()
+                loDbCmd.Connection.Close()
                 loDbCmd.Dispose()
             End Try
         Catch ex As Exception

@@ -347,7 +347,7 @@ NextLine:
             liLineEnd = liLineEnd + 1
         End If
         'Use the error log if set.
-        If Len(psErrorLog) > 0 And Len(psErrorText) > 0 And psErrorText <> "OK" Then
+        If Len(psErrorLog) > 0 And Len(psErrorText) > 0 And psErrorText <> "OK" And psErrorText <> "Comment" Then
             ' The log line is built only after the status cell has been written, so rewriting
             ' psErrorText here does not change the cell. It is reset for the next row.
             psErrorText = Now() & " " & psErrorText & " | " & loScriptSheet.parent.name & " | " & loScriptSheet.name & " | " & loCommandColumnA & " | " & loCommandColumnB & " | " & loCommandColumnC & " | " & loCommandColumnD

@@ -243,10 +243,10 @@ L4:
         Dim lbUnpivot As Boolean = False
         Dim lbErrorButton As Boolean = False
 
-        ' The calculation mode is saved and set to 3 while pasting. Every exit path passes through
-        ' L4, which restores it.
+        ' The calculation mode is saved and set to manual (-4135) while pasting. Every exit path
+        ' passes through L4, which restores it.
         lvCalculation = poExcelApp.Calculation
-        poExcelApp.Calculation = 3
+        poExcelApp.Calculation = -4135
         lsPasteTo = FGetParValue("PasteTo", lsParameters, ";")
         If lsPasteTo = "" Then lsPasteTo = FGetParValue(">", lsParameters, ";")
 
@@ -301,7 +301,12 @@ L4:
             If lsClear = "2" Then lvWorksheet.Range(lsRng).CurrentRegion.ClearContents()
             'Przed nadpisaniem cały arkusz.
             If lsClear = "3" Then
-                lvWorksheet.usedrange.cells.ClearContents
+                ' On the program sheet its columns A:F stay: only the columns from G on are cleared.
+                If lvWorksheet.name = poEvsaNiaWorksheet.name And lvWorkbook.name = poEvsaNiaWorksheet.parent.name Then
+                    lvWorksheet.Range("G:XFD").ClearContents
+                Else
+                    lvWorksheet.usedrange.cells.ClearContents
+                End If
             End If
             'Przed nadpisaniem cały arkusz.
             If lsClear = "4" Then
@@ -387,8 +392,8 @@ L3:
 
 L4:
         lvWorksheet = Nothing
-        ' The saved mode is restored only if the mode is still 3 at exit.
-        If poExcelApp.Calculation = 3 Then
+        ' The saved mode is restored only if the mode is still manual at exit.
+        If poExcelApp.Calculation = -4135 Then
             poExcelApp.Calculation = CInt(lvCalculation)
         End If
 

@@ -33,6 +33,7 @@ Module mWord
         End If
         Exit Sub
 L0:
+        psErrorText = "#0:" & Err.Description
     End Sub 'PWordCommands
     ''' <summary>
     ''' Returns the document's text runs joined into one string, or Nothing for an empty file name.
@@ -67,10 +68,14 @@ L0:
             End If
         Loop
         FGetWordText = lsText & ""
+        ' A Word that GetObject started for the document (not shown) is ended with it; a document
+        ' that the user has open in Word stays open.
+        If Not wad.Application.Visible Then wad.Application.Quit(False)
         wad = Nothing
         Exit Function
 L3:
         FGetWordText = "#0:" & Err.Description
+        If Not IsNothing(wad) AndAlso Not wad.Application.Visible Then wad.Application.Quit(False)
     End Function 'FGetWordText
     Function FGetWordTable(lsWordFileName As String, Optional liTableNo As Object = 1, Optional liRowNo As Object = 0,
             Optional liColNo As Object = 0)
@@ -88,6 +93,7 @@ L3:
             Dim liTablesCount As Integer = wad.tables.Count
             If liTablesCount = 0 Then
                 FGetWordTable = "#No tables"
+                If Not wad.Application.Visible Then wad.Application.Quit(False)
                 Exit Function
             End If
             With .tables(liTableNo)
@@ -111,9 +117,11 @@ L3:
         Else
             FGetWordTable = laWdTable
         End If
+        If Not wad.Application.Visible Then wad.Application.Quit(False)
         wad = Nothing
         Exit Function
 L0:
         FGetWordTable = "#0:" & Err.Description
+        If Not IsNothing(wad) AndAlso Not wad.Application.Visible Then wad.Application.Quit(False)
     End Function 'FGetWordTable
 End Module 'mWord

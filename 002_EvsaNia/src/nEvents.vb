@@ -30,9 +30,10 @@ ErrorHandler:
         'Dlatego należy ją używać tylko test przypadków gdy średniki są np. tylko na początku formuły lub jej części.
         Dim loSheet As Object 'Excel.Worksheet
         Dim Celka 'As Excel.Range
-        ' Any error, including a sheet whose used range does not overlap A1:F10, ends the loop for
-        ' all remaining sheets without a message.
+        ' A sheet whose used range does not overlap A1:F10 has nothing to convert; any other error
+        ' ends the loop for all remaining sheets without a message.
         For Each loSheet In poExcelApp.ActiveWorkbook.Worksheets
+            If IsNothing(poExcelApp.Intersect(loSheet.usedrange, loSheet.range("A1:F10"))) Then Continue For
             'dla każdej celki w używanym obszarze tabeli w A1:F10
             For Each Celka In poExcelApp.Intersect(loSheet.usedrange, loSheet.range("A1:F10")).Cells
                 'sprawdza czy zaczyna się od funkcji tablicowej
@@ -103,7 +104,7 @@ ErrorHandler:
         If llPos = 0 Then Exit Sub
         ' The address is split at the first "!", e.g. "Data!B5" gives sheet "Data" and cell "B5";
         ' at most 100 characters after it are kept.
-        lsSheet = Mid(lsValue, 1, llPos - 1)
+        lsSheet = Replace(Mid(lsValue, 1, llPos - 1), "'", "") ' a name with spaces comes quoted: 'My sheet'!A1
         lsCell = Mid(lsValue, llPos + 1, 100)
         With poExcelApp.Sheets(lsSheet)
             ' The sheet is made visible first because a hidden sheet cannot be activated, and a

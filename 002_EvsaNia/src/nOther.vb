@@ -47,7 +47,7 @@ L0:
         poExcelApp.EnableEvents = True
         ' '%' stands for Alt in SendKeys, so this replays ribbon access keys and depends on the
         ' ribbon of the running Excel. Events are switched on just before the keys are sent and
-        ' off again at L1.
+        ' stay on at L1, for the queued keys and the add-in's other handlers.
         poExcelApp.SendKeys("%UH2")
         GoTo L1
 L0:
@@ -55,7 +55,7 @@ L0:
 ' Reached after both success and error. DataEntryMode 1 is switched off, and Esc is sent to leave
 ' any input state the keystrokes left open.
 L1:
-        poExcelApp.EnableEvents = False
+        poExcelApp.EnableEvents = True
         If poExcelApp.DataEntryMode = 1 Then
             poExcelApp.DataEntryMode = Microsoft.Office.Interop.Excel.Constants.xlOff
             poExcelApp.SendKeys("{ESC}")
@@ -80,7 +80,7 @@ L1:
 L0:
         MsgBox(Err.Description, vbCritical + vbOKOnly, psApplSelbezaName)
 L1:
-        poExcelApp.EnableEvents = False
+        poExcelApp.EnableEvents = True
         If poExcelApp.DataEntryMode = 1 Then
             poExcelApp.DataEntryMode = Microsoft.Office.Interop.Excel.Constants.xlOff
             poExcelApp.SendKeys("{ESC}")
@@ -410,7 +410,7 @@ L1:
                 End If
                 ' Keeps the SQL on one line so that the ' FROM ' and keyword searches below also
                 ' match across former line breaks.
-                lsSQL = Replace(lsSQL, vbCrLf, " ")
+                lsSQL = Replace(Replace(lsSQL, vbCrLf, " "), vbLf, " ")
 
                 ' Identifier quoting uses brackets for SQL Server, Excel and Access drivers and
                 ' backticks otherwise. Example filter: AND [Region]='North'.
@@ -473,8 +473,8 @@ L1:
                 If lbTest Then MsgBox(6)
 
                 'TEST IMMED. Jeżeli Kolumn aggr. DataPivot nie ma na SQL to błąd stop...:
-                liPos7 = InStr(1, lsSQL, "SELECT ")
-                liPos9 = InStr(1, lsSQL, " FROM ")
+                liPos7 = InStr(1, lsSQL, "SELECT ", vbTextCompare)
+                liPos9 = InStr(1, lsSQL, " FROM ", vbTextCompare)
                 If lbTest Then MsgBox(65)
                 lsCriteriaOfFunctionArgs = ""
                 ' Walks the pairs (2,3), (4,5) and so on. String items are wrapped in single
@@ -596,8 +596,11 @@ L9:
         If Err.Number <> 0 Then MsgBox("#GPDTGDO0:" & Err.Description, vbExclamation + vbOKOnly, psApplSelbezaName)
         On Error GoTo L12
         ' Runs for every failure, including a No answer to the missing-field question, so a
-        ' half-converted EvsaNiaTemporalFunction formula does not stay in the cell.
-        lvAkt.clearContents()   'gdyby nie mogła wstawić
+        ' half-converted EvsaNiaTemporalFunction formula does not stay in the cell: the user's own
+        ' formula comes back, with events off so that it is not converted again.
+        poExcelApp.EnableEvents = False
+        lvAkt.Formula = lsActCellFunctionSQL   'gdyby nie mogła wstawić
+        poExcelApp.EnableEvents = True
         GoTo L12
 L10:    'Dla Excela 2000 i 2003 - gdzie formuaa tablicowa ma do 255 znaków:
         pv1 = lsConnString
@@ -695,10 +698,10 @@ L12:
                 .Cells(lNextGroupElementsIndex, liIndex).Value = lNextGroupElementsIndex - 1 - 4
                 .Cells(lNextGroupElementsIndex, liWorksheet).Value = lComparedSheet.Name
                 If lComparedSheet.Type = XlSheetType.xlWorksheet Then
-                    .Hyperlinks.Add(Anchor:=lPolishTemplate.Cells(lNextGroupElementsIndex, liHyperlink), Address:="", SubAddress:=lComparedSheet.Name + "!A1", TextToDisplay:=lComparedSheet.Name + "!A1")
+                    .Hyperlinks.Add(Anchor:=lPolishTemplate.Cells(lNextGroupElementsIndex, liHyperlink), Address:="", SubAddress:="'" + lComparedSheet.Name + "'!A1", TextToDisplay:=lComparedSheet.Name + "!A1")
                     ' RC2 is this row's sheet name in column B, and R5C is row 5 of this column
                     ' ("A1"). The cell shows that sheet's A1, or (-) when A1 is empty.
-                    .Cells(lNextGroupElementsIndex, liA1).FormulaR1C1 = "=IF(LEN(INDIRECT(RC2&""!""&R5C))>0,INDIRECT(RC2&""!""&R5C),""(-)"")"
+                    .Cells(lNextGroupElementsIndex, liA1).FormulaR1C1 = "=IF(LEN(INDIRECT(""'""&RC2&""'!""&R5C))>0,INDIRECT(""'""&RC2&""'!""&R5C),""(-)"")"
                 Else
                     .Cells(lNextGroupElementsIndex, liWorksheet).Value = "<NoWorksheet>" & lComparedSheet.Name
                 End If

@@ -1,6 +1,7 @@
 ' Stand-in for Access's engine (ADOX.Catalog, DAO.DBEngine.36/.120, Access.Application), a host program.
 ' An Access database file here is an SQLite database, reached through the SQLite ODBC driver. A catalog
-' of an Excel workbook lists its sheets as Sheet$ tables, with the first row as columns.
+' of an Excel workbook lists its sheets as Sheet$ tables, with the first row as columns; a catalog of a folder
+' (the text driver's source) lists its .csv and .txt files.
 Imports System.Data.Odbc
 Imports System.Runtime.InteropServices
 Imports System.Xml.Linq
@@ -33,7 +34,7 @@ Namespace ADOX
             End Get
             Set(value As Object)
                 msSource = DataSource(CStr(value))
-                If Not IO.File.Exists(msSource) Then Throw New COMException("Could not find file '" & msSource & "'.")
+                If Not IO.File.Exists(msSource) And Not IO.Directory.Exists(msSource) Then Throw New COMException("Could not find file '" & msSource & "'.")
             End Set
         End Property
 
@@ -43,6 +44,11 @@ Namespace ADOX
                     Using loBook As New ClosedXML.Excel.XLWorkbook(msSource)
                         Return loBook.Worksheets.Select(Function(s) New Table(s.Name & "$", s.FirstRowUsed()?.CellsUsed().Select(Function(c) New Column(c.GetString(), If(c.CellBelow().DataType = ClosedXML.Excel.XLDataType.Number, 5, 202))).ToList())).ToList()
                     End Using
+                End If
+                ' A folder is the text driver's source: each delimited file is a table (sales.csv as sales#csv), its first line the columns.
+                If IO.Directory.Exists(msSource) Then
+                    Return IO.Directory.GetFiles(msSource).Where(Function(f) f.EndsWith(".csv", StringComparison.OrdinalIgnoreCase) Or f.EndsWith(".txt", StringComparison.OrdinalIgnoreCase)).
+                        Select(Function(f) New Table(IO.Path.GetFileName(f).Replace("."c, "#"c), If(IO.File.ReadLines(f).FirstOrDefault(), "").Split(","c).Select(Function(c) New Column(c.Trim().Trim(""""c), 202)).ToList())).ToList()
                 End If
                 Dim loTables As New List(Of Table)
                 Using loOdbc As New OdbcConnection(Engine.OdbcString(msSource))

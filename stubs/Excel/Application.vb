@@ -44,7 +44,17 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property DisplayAlerts As Boolean = True
         Public Property EnableEvents As Boolean = True
         Public Property StatusBar As Object = False
-        Public Property Calculation As XlCalculation = XlCalculation.xlCalculationAutomatic
+        Private miCalculation As XlCalculation = XlCalculation.xlCalculationAutomatic
+        ''' <summary>Only a mode of XlCalculation is taken, as in Excel.</summary>
+        Public Property Calculation As XlCalculation
+            Get
+                Return miCalculation
+            End Get
+            Set(value As XlCalculation)
+                If Not [Enum].IsDefined(GetType(XlCalculation), value) Then Throw New COMException("Unable to set the Calculation property of the Application class")
+                miCalculation = value
+            End Set
+        End Property
         Public Property CalculateBeforeSave As Boolean = True
         Public Property CutCopyMode As Object = False
         Friend Copied As Range

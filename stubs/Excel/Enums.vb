@@ -13,6 +13,7 @@ Namespace Microsoft.Office.Interop.Excel
     Public Enum XlCalculation
         xlCalculationAutomatic = -4105
         xlCalculationManual = -4135
+        xlCalculationSemiautomatic = 2
     End Enum
     Public Enum XlPasteType
         xlPasteValues = -4163

@@ -52,7 +52,9 @@ Namespace Scripting
         Public Function ReadAll() As String
             Return moReader.ReadToEnd()
         End Function
+        ''' <summary>The next line; past the end it raises "Input past end of file", as Windows' TextStream does.</summary>
         Public Function ReadLine() As String
+            If moReader.EndOfStream Then Throw New EndOfStreamException("Input past end of file")
             Return moReader.ReadLine()
         End Function
         Public Sub Write(Text As String)

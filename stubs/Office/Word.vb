@@ -30,8 +30,8 @@ Namespace Word
                 Return New Tables(moBody.Descendants(W + "tbl").ToList())
             End Get
         End Property
-        Public Sub Close(Optional SaveChanges As Object = Nothing)
-        End Sub
+        ''' <summary>The Word that GetObject(path) started for the document: one of its own, not shown.</summary>
+        Public ReadOnly Property Application As New Application()
 
         Friend Shared Function TextOf(loElement As XElement) As String
             Return String.Join(vbCr, loElement.Elements(W + "p").Select(Function(p) String.Concat(p.Descendants(W + "t").Select(Function(t) t.Value))))
@@ -41,6 +41,13 @@ Namespace Word
                 Return W
             End Get
         End Property
+    End Class
+
+    ''' <summary>A Word with the document read into memory: there is no file to release when it quits.</summary>
+    Public Class Application
+        Public ReadOnly Property Visible As Boolean = False
+        Public Sub Quit(Optional SaveChanges As Object = Nothing)
+        End Sub
     End Class
 
     Public Class Tables

@@ -120,6 +120,10 @@ Namespace MSHTML
                 Return moDocument.Wrap(moElement.Children)
             End Get
         End Property
+        ''' <summary>The element's kind as the DOM names it, such as [object HTMLTableElement].</summary>
+        Public Overrides Function ToString() As String
+            Return "[object HTML" & moElement.GetType().Name.Substring(4) & "]"
+        End Function
         Public Sub focus()
         End Sub
         ''' <summary>A submit button or image sends its form; other elements do nothing without script.</summary>
