@@ -51,19 +51,23 @@ Public Class EventTests
     End Sub
 
 
+    ''' <summary>A cloud-query workbook on the table: its data sheet (connection, table, the three fields over "(?)" in row 10) and the pivot table on it.</summary>
+    Private Shared Function CloudQueryPivot(lsConnection As String, lsTable As String, lsField1 As String, lsField2 As String, lsField3 As String) As Object
+        Dim loBook = Host.OpenBook("AFINCLOUDQUERY_" & lsTable & ".xlsx", "A10", lsField1, "B10", lsField2, "C10", lsField3, "A11", "(?)", "B11", "(?)", "C11", "(?)")
+        loBook.ActiveSheet.Name = "ACQ_DataSheet"
+        loBook.ActiveSheet.Range("A2").Value = lsConnection
+        loBook.ActiveSheet.Range("A3").Value = lsTable
+        loBook.ActiveSheet.Range("A10").CurrentRegion.Name = "PivotSource"
+        loBook.Sheets.Add().Name = "ACQ_PivotTable"
+        Return loBook.PivotCaches.Create(1, "PivotSource").CreatePivotTable("A3", "ACQ_PivotTable")
+    End Function
+
     <Fact>
     Public Sub CloudQuerySheetUpdatesFromThePivotUpdateEventAndFromItsStart()
         Host.Start()
         Dim lsConnection = Database.Make("cloud.db")
-        Dim loBook = Host.OpenBook("AFINCLOUDQUERY_sales.xlsx", "A10", "region", "B10", "amount", "C10", "day", "A11", "(?)", "B11", "(?)", "C11", "(?)")
-        Dim loData = loBook.ActiveSheet
-        loData.Name = "ACQ_DataSheet"
-        loData.Range("A2").Value = lsConnection
-        loData.Range("A3").Value = "sales"
-        loData.Range("A10").CurrentRegion.Name = "PivotSource"
-        Dim loPivotSheet = loBook.Sheets.Add()
-        loPivotSheet.Name = "ACQ_PivotTable"
-        Dim loPivot = loBook.PivotCaches.Create(1, "PivotSource").CreatePivotTable("A3", "ACQ_PivotTable")
+        Dim loPivot = CloudQueryPivot(lsConnection, "sales", "region", "amount", "day")
+        Dim loPivotSheet = loPivot.Parent, loBook = loPivotSheet.Parent, loData = loBook.Sheets("ACQ_DataSheet")
         loPivot.PivotFields("region").Orientation = 1
         loPivot.AddDataField(loPivot.PivotFields("amount"), "Sum of amount", -4157)
         Dialogs.Answer("Yes")
@@ -82,20 +86,12 @@ Public Class EventTests
         Dim lsConnection = Database.Make("stock.db")
         Database.Query(lsConnection, "CREATE TABLE stock (item TEXT, ""unit price"" REAL, qty INTEGER)")
         Database.Query(lsConnection, "INSERT INTO stock VALUES ('a', 2, 1), ('a', 4, 5), ('b', 10, 3)")
-        Dim loBook = Host.OpenBook("AFINCLOUDQUERY_stock.xlsx", "A10", "item", "B10", "unit price", "C10", "qty", "A11", "(?)", "B11", "(?)", "C11", "(?)")
-        Dim loData = loBook.ActiveSheet
-        loData.Name = "ACQ_DataSheet"
-        loData.Range("A2").Value = lsConnection
-        loData.Range("A3").Value = "stock"
-        loData.Range("A10").CurrentRegion.Name = "PivotSource"
-        Dim loPivotSheet = loBook.Sheets.Add()
-        loPivotSheet.Name = "ACQ_PivotTable"
-        Dim loPivot = loBook.PivotCaches.Create(1, "PivotSource").CreatePivotTable("A3", "ACQ_PivotTable")
+        Dim loPivot = CloudQueryPivot(lsConnection, "stock", "item", "unit price", "qty")
         loPivot.PivotFields("item").Orientation = 1
         loPivot.AddDataField(loPivot.PivotFields("unit price"), "Average of unit price", -4106)
         loPivot.AddDataField(loPivot.PivotFields("qty"), "Max of qty", -4136)
         Dialogs.Answer("Yes")
         loPivot.RefreshTable()
-        Assert.Equal({"item", "unit price", "qty", "a", "3", "5", "b", "10", "3"}, Host.Cells(loData, "A10", "B10", "C10", "A11", "B11", "C11", "A12", "B12", "C12"))
+        Assert.Equal({"item", "unit price", "qty", "a", "3", "5", "b", "10", "3"}, Host.Cells(loPivot.Parent.Parent.Sheets("ACQ_DataSheet"), "A10", "B10", "C10", "A11", "B11", "C11", "A12", "B12", "C12"))
     End Sub
 End Class
