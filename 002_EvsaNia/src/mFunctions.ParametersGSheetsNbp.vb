@@ -295,21 +295,20 @@ L4:
     Public Function FGetRateNbp(ByVal myCurrency As String, ByVal myDate As String)
         On Error GoTo Err_Handler
         Dim objHTTP, lv As Object
-        Dim sURL, sError, vo As String
+        Dim sURL, sResponse As String
         ' The result is the mid rate of the first entry in rates.
         sURL = "http://api.nbp.pl/api/exchangerates/rates/a/" & myCurrency & "/" & myDate & "/"
 
         objHTTP = CreateObject("WinHttp.WinHttpRequest.5.1")
         objHTTP.Open("GET", sURL, False)
         objHTTP.setRequestHeader("User-Agent", "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.0)")
-        objHTTP.setRequestHeader("Content-type", "application/x-www-form-lsUrlencoded")
+        objHTTP.setRequestHeader("Content-type", "application/x-www-form-urlencoded")
         objHTTP.send("keyword=php")
-        sError = objHTTP.responseText
+        sResponse = objHTTP.responseText
         lv = CreateObject("scriptcontrol")
         lv.Language = "JScript"
-        vo = sError
-        If Not FIsJsonText(vo) Then Err.Raise(5)
-        lv.Eval("var obj=" & "(" & vo & ")")
+        If Not FIsJsonText(sResponse) Then Err.Raise(5)
+        lv.Eval("var obj=" & "(" & sResponse & ")")
         lv.AddCode("function myFun1(){return obj.rates[0].mid;}")
         FGetRateNbp = lv.Run("myFun1")
         Exit Function
