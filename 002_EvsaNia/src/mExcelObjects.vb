@@ -33,8 +33,8 @@ Module mExcelObjects
         Dim lsArgument4 As String = ""
         Dim lsSheetName As String
         Dim liXlFileFormat As Integer
-        Dim poSheet
-        Dim poQueryTable As Object
+        Dim loSheet
+        Dim loQueryTable As Object
         Dim lbDebug As Boolean = False
 
         ' The "0" prefix turns an empty Debug value into "0" (False) and "1" into "01" (True); a
@@ -264,22 +264,22 @@ Module mExcelObjects
 
                 If lsArgument2 <> "" Then
 
-                    For Each poQueryTable In poExcelApp.Workbooks(lsArgument1).Worksheets(lsArgument2).ListObjects
+                    For Each loQueryTable In poExcelApp.Workbooks(lsArgument1).Worksheets(lsArgument2).ListObjects
                         ' Background refresh is turned off so each query finishes before the
                         ' refresh call returns and before the script's next step.
-                        poQueryTable.QueryTable.BackgroundQuery = False
-                        poQueryTable.QueryTable.Refresh()
+                        loQueryTable.QueryTable.BackgroundQuery = False
+                        loQueryTable.QueryTable.Refresh()
                     Next
 
-                    For Each poQueryTable In poExcelApp.Workbooks(lsArgument1).Worksheets(lsArgument2).QueryTables
-                        poQueryTable.Refresh(False)
+                    For Each loQueryTable In poExcelApp.Workbooks(lsArgument1).Worksheets(lsArgument2).QueryTables
+                        loQueryTable.Refresh(False)
                     Next
 
                 Else
 
-                    For Each poSheet In poExcelApp.Workbooks(lsArgument1).Worksheets
-                        For Each poQueryTable In poSheet.ListObjects
-                            poQueryTable.QueryTable.BackgroundQuery = False
+                    For Each loSheet In poExcelApp.Workbooks(lsArgument1).Worksheets
+                        For Each loQueryTable In loSheet.ListObjects
+                            loQueryTable.QueryTable.BackgroundQuery = False
                         Next
                     Next
 
@@ -385,8 +385,8 @@ Module mExcelObjects
 
             If lsArgument1 <> "" Then
 
-                For Each poSheet In poExcelApp.Workbooks(lsArgument1).Sheets
-                    lsSheetName = UCase(poSheet.name)
+                For Each loSheet In poExcelApp.Workbooks(lsArgument1).Sheets
+                    lsSheetName = UCase(loSheet.name)
                     ' Names are compared in upper case, so kept sheets match in any case: e.g.
                     ' "af_report", "Sales_AF", "GR_x", "#tmp" stay and "Data" is deleted.
                     If lsSheetName = "AF" Or _
@@ -400,7 +400,7 @@ Module mExcelObjects
                             InStr(1, lsSheetName, ".") = 1 Then
                         'DoNothing
                     Else
-                        poSheet.delete()
+                        loSheet.delete()
                     End If
                 Next
 

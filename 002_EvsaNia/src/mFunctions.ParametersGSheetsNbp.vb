@@ -117,7 +117,7 @@ L0:
         Or InStr(1, lsTextToTest, "ALTER ", vbTextCompare) > 0 _
         Then FSqlCommandExecutable = True
     End Function
-    Public Function FTranspose2dArray(Of Array)(ByVal inArray As Array(,)) As Array(,)
+    Public Function FTranspose2dArray(Of T)(ByVal inArray As T(,)) As T(,)
         Dim j As Integer
         ' An r-by-c input gives a c-by-r output, where out(i,j) = in(j,i).
         Dim c As Integer = inArray.GetLength(1)

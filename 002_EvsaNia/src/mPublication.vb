@@ -189,17 +189,17 @@ LExit:  'Terminate
     ''' </summary>
     Public Function GetSheetPropertyValue(strSheetPropertyName As String, strWbkName As String)
         On Error GoTo LError
-        Dim poSheet, poCell
+        Dim loSheet, loCell
         Dim lsCell, lsValue As String
 
-        poSheet = poExcelApp.Workbooks(strWbkName).Worksheets("#afproperties#")
+        loSheet = poExcelApp.Workbooks(strWbkName).Worksheets("#afproperties#")
         GetSheetPropertyValue = "#ND!"
 
-        For Each poCell In poExcelApp.Intersect(poSheet.Columns(1), poSheet.UsedRange).Cells
-            lsCell = UCase(CStr(poCell.Value))
+        For Each loCell In poExcelApp.Intersect(loSheet.Columns(1), loSheet.UsedRange).Cells
+            lsCell = UCase(CStr(loCell.Value))
             If Left(lsCell, 3) = "AFP" Then
                 If lsCell = UCase(strSheetPropertyName) Then
-                    lsValue = poCell.Offset(0, 1).Value
+                    lsValue = loCell.Offset(0, 1).Value
                     If Len(lsValue) > 0 Then Return lsValue
                     Return ""
                 End If
@@ -210,8 +210,8 @@ LExit:  'Terminate
 LError: '#ND! Error handler
         GetSheetPropertyValue = "#" + Err.Description
 LExit:
-        poCell = Nothing
-        poSheet = Nothing
+        loCell = Nothing
+        loSheet = Nothing
     End Function
 
     ''' <summary>

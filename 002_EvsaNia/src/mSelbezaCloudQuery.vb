@@ -40,7 +40,7 @@ L0:
         Dim lvChar1, lvChar2 As String
         Dim lvCnt, lvCnt1, lvCnt2, lvIType As Integer
 
-        Dim lvFieldsIsbn As Boolean
+        Dim lvFieldsOnly As Boolean
         Dim lvFoundInFromheader As Boolean
         Dim lvDoRefreshDataDesc As Boolean = False
 
@@ -197,18 +197,18 @@ L0:
 
         'Here the parameters are passed to Excel, to generate the pivot-table
         On Error Resume Next
-        lvFieldsIsbn = False
+        lvFieldsOnly = False
         If VarType(lvResult) = vbString Then
-            If Left(lvResult, 1) = "#" Then lvFieldsIsbn = True
+            If Left(lvResult, 1) = "#" Then lvFieldsOnly = True
         End If
 
         If Not IsArray(lvResult) Or (Len(lvSelect1) < 1 And Len(lvSelect) < 1) Then
-            lvFieldsIsbn = True
+            lvFieldsOnly = True
         End If
 
         On Error GoTo L6
 
-        If lvFieldsIsbn Then
+        If lvFieldsOnly Then
             PFieldsOnly(lvData)
         Else
 

@@ -106,7 +106,7 @@ ObsCykli:
     Public Function FGetFromShell(lsShellCommand As String) As Object
 
         Dim WScript As Object
-        Dim lbExec As Object
+        Dim loExec As Object
 
         On Error GoTo ObsCykli
 
@@ -124,10 +124,10 @@ ObsCykli:
             ltTekst = ""
 
             WScript = CreateObject("WScript.Shell")
-            lbExec = WScript.Exec("cmd.exe /c " & lsShellCommand)
+            loExec = WScript.Exec("cmd.exe /c " & lsShellCommand)
 
-            Do Until lbExec.StdOut.AtEndOfStream
-                ltLinia = lbExec.StdOut.ReadLine
+            Do Until loExec.StdOut.AtEndOfStream
+                ltLinia = loExec.StdOut.ReadLine
                 ltTekst = ltTekst & vbLf & ltLinia
             Loop
 
@@ -139,7 +139,7 @@ ObsCykli:
 ObsCykli:
         FGetFromShell = "#GFS0:" & Err.Description
         WScript = Nothing
-        lbExec = Nothing
+        loExec = Nothing
         Exit Function
 
     End Function

@@ -1002,7 +1002,7 @@ Exit_:
     End Function
 
     Public Function FGetDataOdbcNetOK(ByVal lsConnStr As String, ByVal lsQueryText As String)
-        Dim loDbCmd2 As Odbc.OdbcConnection
+        Dim loDbConn As Odbc.OdbcConnection
         Dim loDbCmd As Odbc.OdbcCommand
         Dim loDbDataAdapter As Odbc.OdbcDataAdapter
         Dim loDbRdr As Odbc.OdbcDataReader
@@ -1023,15 +1023,15 @@ Exit_:
         lsOut = ""
         ' Create and configure the OdbcCommand object.
 
-        loDbCmd2 = New System.Data.Odbc.OdbcConnection
+        loDbConn = New System.Data.Odbc.OdbcConnection
         loDbCmd = New System.Data.Odbc.OdbcCommand
         loDbDataAdapter = New System.Data.Odbc.OdbcDataAdapter
         loDataSet = New DataSet
 
         Try
-            loDbCmd2.ConnectionString = lsConnStr
-            loDbCmd2.Open()
-            loDbCmd.Connection = loDbCmd2
+            loDbConn.ConnectionString = lsConnStr
+            loDbConn.Open()
+            loDbCmd.Connection = loDbConn
             loDbCmd.CommandText = lsQueryText
             loDbDataAdapter.SelectCommand = loDbCmd
         Catch ex As Exception
@@ -1043,7 +1043,7 @@ Exit_:
             loDbRdr = loDbCmd.ExecuteReader()
         Catch ex As Exception
             FGetDataOdbcNetOK = "#" & ex.Message
-            loDbCmd2.Close()
+            loDbConn.Close()
             GoTo Cleanup
         End Try
 
@@ -1104,7 +1104,7 @@ Exit_:
 
         Catch ex As Exception
             FGetDataOdbcNetOK = "#" & ex.Message
-            loDbCmd2.Close()
+            loDbConn.Close()
             GoTo Cleanup
         End Try
 
@@ -1114,10 +1114,10 @@ Cleanup:
         If Not IsNothing(loDbRdr) Then
             loDbRdr.Close()
         End If
-        If Not IsNothing(loDbCmd2) Then
-            loDbCmd2.Close()
+        If Not IsNothing(loDbConn) Then
+            loDbConn.Close()
         End If
-        loDbCmd2 = Nothing
+        loDbConn = Nothing
         loDbCmd = Nothing
         loDbDataAdapter = Nothing
         loDbRdr = Nothing

@@ -24,7 +24,7 @@ Module mVba
 
     '- - - - - - - - - - - - - - - - - - - - - - - - - - - - - - - - - - - - - - - 
     Public Sub PVbaCommands(ByVal PustyArgument As String, ByVal lsObject As String, ByVal lsCommand As String, ByVal lsParameters As String)
-        'Fаза Runtime, bez podziału na newralgiczne miejsca.
+        'Faza Runtime, bez podziału na newralgiczne miejsca.
         Dim lv1 As Object = 0
         Dim lvActiveWorkbook, lvMacroWorkbook As Object
         Dim lsInfo4Vba, lsPasteTo, lsClear, lsTranspose, lsUnpivot, lsName, lsAddLabels As String
@@ -231,7 +231,7 @@ L4:
             ByVal lvDataToPaste As Object,
             ByVal lsParameters As String)
 
-        'Fаза Runtime, bez podziału na newralgiczne miejsca.
+        'Faza Runtime, bez podziału na newralgiczne miejsca.
         Dim lvWorkbook, lvWorksheet, lvRange As Object
         Dim lv1 As Object = ""
         Dim lvCalculation, lvH1Array(0) As Object

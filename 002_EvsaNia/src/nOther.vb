@@ -627,7 +627,7 @@ L12:
         Dim lSelectedSheets As Object
         Dim LastRow As Long
         Dim lNextGroupElementsIndex As Long
-        Dim lPolishTemplate As Object
+        Dim lGroupSheet As Object
         Dim lDoesFirstGroupElExist As Long
         Const liIndex As Integer = 1, liWorksheet As Integer = 2, liHyperlink As Integer = 3, liA1 As Integer = 4
         lSelectedSheets = poExcelApp.ActiveWindow.SelectedSheets
@@ -648,33 +648,33 @@ L12:
                 lDoesFirstGroupElExist = lComparedSheet.Index 'Mniejszy od tego co daje num index który wierzę że nie istnieje - aby dotrzeć do niego...
             End If
         Next
-        lPolishTemplate = poExcelApp.Sheets.Add(poExcelApp.Sheets(lDoesFirstGroupElExist), , 1) 'w ten sposób biors mniejszy wg indexu
+        lGroupSheet = poExcelApp.Sheets.Add(poExcelApp.Sheets(lDoesFirstGroupElExist), , 1) 'w ten sposób biors mniejszy wg indexu
         On Error GoTo L0
         ' GR_ plus yyyyMMdd_HHmmss is 18 characters, within Excel's 31-character limit for sheet
         ' names. A second group made within the same second gets a duplicate name, and L0 reports
         ' it and deletes the new sheet.
-        lPolishTemplate.Name = psGroupNamePrefix & Format(Now, "yyyyMMdd_HHmmss")
+        lGroupSheet.Name = psGroupNamePrefix & Format(Now, "yyyyMMdd_HHmmss")
         On Error GoTo 0
-        With lPolishTemplate
+        With lGroupSheet
             .Select()
             .Tab.Color = 10498160
         End With
 
         ' OnAction calls the three subs by name, so renaming pUnhideGroupOfSheets,
         ' pHideGroupOfSheets or pDeleteGroupOfSheets breaks the buttons.
-        lPolishTemplate.Buttons.Add(5, 5, 100, 10).Select()
+        lGroupSheet.Buttons.Add(5, 5, 100, 10).Select()
         With poExcelApp.Selection
             .OnAction = "pUnhideGroupOfSheets"
             .Characters.Text = ">>>"
         End With
 
-        lPolishTemplate.Buttons.Add(5, 20, 100, 10).Select()
+        lGroupSheet.Buttons.Add(5, 20, 100, 10).Select()
         With poExcelApp.Selection
             .OnAction = "pHideGroupOfSheets"
             .Characters.Text = "<<<"
         End With
 
-        lPolishTemplate.Buttons.Add(5, 35, 100, 10).Select()
+        lGroupSheet.Buttons.Add(5, 35, 100, 10).Select()
         With poExcelApp.Selection
             .OnAction = "pDeleteGroupOfSheets"
             .Characters.Text = "X"
@@ -684,7 +684,7 @@ L12:
 
         ' Row 5 is the header. Sheet names start in column B at row 6, and the column D formulas
         ' read D5 ("A1") as the cell to show.
-        With lPolishTemplate
+        With lGroupSheet
             .range("A5").value = "ID"
             .range("B5").value = "Worksheet"
             .range("C5").value = "Hyperlink"
@@ -693,12 +693,12 @@ L12:
 
         For Each lComparedSheet In lSelectedSheets
             lNextGroupElementsIndex = lNextGroupElementsIndex + 1
-            With lPolishTemplate
+            With lGroupSheet
                 ' ID = row − 5, so row 6 gets ID 1.
                 .Cells(lNextGroupElementsIndex, liIndex).Value = lNextGroupElementsIndex - 1 - 4
                 .Cells(lNextGroupElementsIndex, liWorksheet).Value = lComparedSheet.Name
                 If lComparedSheet.Type = XlSheetType.xlWorksheet Then
-                    .Hyperlinks.Add(Anchor:=lPolishTemplate.Cells(lNextGroupElementsIndex, liHyperlink), Address:="", SubAddress:="'" + lComparedSheet.Name + "'!A1", TextToDisplay:=lComparedSheet.Name + "!A1")
+                    .Hyperlinks.Add(Anchor:=lGroupSheet.Cells(lNextGroupElementsIndex, liHyperlink), Address:="", SubAddress:="'" + lComparedSheet.Name + "'!A1", TextToDisplay:=lComparedSheet.Name + "!A1")
                     ' RC2 is this row's sheet name in column B, and R5C is row 5 of this column
                     ' ("A1"). The cell shows that sheet's A1, or (-) when A1 is empty.
                     .Cells(lNextGroupElementsIndex, liA1).FormulaR1C1 = "=IF(LEN(INDIRECT(""'""&RC2&""'!""&R5C))>0,INDIRECT(""'""&RC2&""'!""&R5C),""(-)"")"
@@ -710,16 +710,16 @@ L12:
         ' Hides all selected sheets in one call. The new group sheet is not among them, so the
         ' workbook still has a visible sheet.
         lSelectedSheets.Visible = False
-        With lPolishTemplate
+        With lGroupSheet
             .Activate()
             .Columns("A:D").EntireColumn.AutoFit()
         End With
         GoTo L1
 L0:
         MsgBox(Err.Description, vbCritical + vbOKOnly, psApplSelbezaName)
-        lPolishTemplate.Delete()
+        lGroupSheet.Delete()
 L1:
-        lPolishTemplate = Nothing
+        lGroupSheet = Nothing
         lComparedSheet = Nothing
         lSelectedSheets = Nothing
     End Sub
