@@ -202,17 +202,14 @@ L2:
         'cerca piu pattern in una lista di pattern
         'cerca piu pattern in una lista di pattern
         'lsPatternsList should be formatted as "oct|ave|foot"
-        Dim lsRegExp As String
         Dim lsRegExpMatch As Object
         Dim lsListOut() As Object = {}
         Dim lnk As Long = -1
 
         On Error GoTo L0
 
-        lsRegExp = lsText
-
         'separa gli elementi trovati
-        lsRegExpMatch = System.Text.RegularExpressions.Regex.Matches(lsRegExp, lsPatternsList)
+        lsRegExpMatch = System.Text.RegularExpressions.Regex.Matches(lsText, lsPatternsList)
 
         For Each r As Object In lsRegExpMatch
             lnk = lnk + 1

@@ -7,11 +7,8 @@ Partial Module mFunctions
     Public Function FGetDataJson(ByVal myUrl As String, Optional ByVal myReturn As String = "1")
         Dim objs
         Dim objd As New System.Net.WebClient
-        Dim obji As String
-        Dim SourceStr, UrlSt As String
+        Dim SourceStr As String
         On Error GoTo L0
-
-        UrlSt = myUrl
 
         ' An address or a file is read; JSON text given directly may hold addresses of its own.
         If InStr(1, myUrl, "http://", CompareMethod.Text) = 1 _
@@ -22,7 +19,7 @@ Partial Module mFunctions
            Or
            My.Computer.FileSystem.FileExists(myUrl) Then
 
-            Dim reader As New StreamReader(objd.OpenRead(UrlSt))
+            Dim reader As New StreamReader(objd.OpenRead(myUrl))
             If UCase(Right(myUrl, 4)) = ".DOC" Or UCase(Right(myUrl, 5)) = ".DOCX" Then
                 SourceStr = FGetWordText(myUrl)
             Else
@@ -33,17 +30,15 @@ Partial Module mFunctions
             SourceStr = myUrl
         End If
 
-        obji = SourceStr
-
         If myReturn = "1" Or myReturn = "" Then
-            Return (FGetDataJsonTableParser(obji, True))
+            Return (FGetDataJsonTableParser(SourceStr, True))
         ElseIf myReturn = "0" Then
-            Return (FGetDataJsonTableParser(obji, False))
+            Return (FGetDataJsonTableParser(SourceStr, False))
         ElseIf myReturn = "?" Or Right(myReturn, 1) = ":" Then
-            If Len(obji) > 1000 Then
-                Return ("#LONG! (1000): " + Left(obji, 1000))
+            If Len(SourceStr) > 1000 Then
+                Return ("#LONG! (1000): " + Left(SourceStr, 1000))
             Else
-                Return (obji)
+                Return (SourceStr)
             End If
         Else
 
@@ -51,8 +46,8 @@ Partial Module mFunctions
             objs.UseSafeSubset = True
             objs.Language = "JScript"
             ' Only text made of JSON tokens reaches the JScript Eval.
-            If Not FIsJsonText(obji) Then Err.Raise(5)
-            objs.Eval("var obj=(" + obji + ")")
+            If Not FIsJsonText(SourceStr) Then Err.Raise(5)
+            objs.Eval("var obj=(" + SourceStr + ")")
             objs.AddCode("function myFun1(){return obj." + myReturn + ";}")
 
             Return (objs.Run("myFun1"))

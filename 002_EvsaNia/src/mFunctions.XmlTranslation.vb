@@ -216,7 +216,6 @@ L0:     ' On error
         Dim http As Object, strURL As String, lsTextTemp As String
         Dim lsSearchInner As Object, lsSearchInnerOut As Object
         '
-        Dim Myresult As String
         Dim MyWebClient As New System.Net.WebClient()
         Dim objStreamReader As System.IO.StreamReader = Nothing
         Dim s_htm As Object
@@ -228,8 +227,7 @@ L0:     ' On error
             strURL = "http://vendor.example/ws/translate.php?key=YOUR_API_KEY&text=" & FUrlEncode(lsText) & "&from=" & lsLangFrom & "&to=" & lsLangTo
             ' The whole response body is returned unchanged.
             objStreamReader = New System.IO.StreamReader(MyWebClient.OpenRead(strURL))
-            Myresult = objStreamReader.ReadToEnd()
-            FGetTranslation = Myresult
+            FGetTranslation = objStreamReader.ReadToEnd()
         Else
             strURL = "https://translate.google.com/m?sl=" & lsLangFrom & "&tl=" & lsLangTo & "&hl=en&ie=UTF-8&q=" & FUrlEncode(lsText)
             http = CreateObject("MSXML2.ServerXMLHTTP")  ' C1=ok, OK EN-US

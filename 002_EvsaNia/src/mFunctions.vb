@@ -303,7 +303,6 @@ L1:
 
         ' Defines parts of strings which should be marked with {{constant}} 
         Dim sKey As String
-        Dim lsCorrected As String
 
         Dim liOpenBraket As Integer = 0
         Dim liCloseBraket As Integer = 0
@@ -314,9 +313,8 @@ L1:
                 If liCloseBraket > 0 Then
                     sKey = Mid(lsToCorrect, liOpenBraket + 2, liCloseBraket - liOpenBraket - 2)
                     If Len(sKey) > 0 Then
-                        lsCorrected = _
+                        lsToCorrect = _
                             Replace(lsToCorrect, "{{" & sKey & "}}", FGetVar(sKey), , , CompareMethod.Text)
-                        lsToCorrect = lsCorrected
                     End If
                 End If
             End If

@@ -168,12 +168,10 @@ pxEnd:
         On Error GoTo pxError
         Dim lsResults As String = ""
 
-        Dim lsFilePath As String
         Dim lsFileText As String
         Dim fsoFile As Object
         fsoFile = CreateObject("Scripting.FileSystemObject")
-        lsFilePath = lsObject
-        With fsoFile.OpenTextFile(lsFilePath, 1, , -1)
+        With fsoFile.OpenTextFile(lsObject, 1, , -1)
             lsFileText = .ReadAll()
             .Close()
         End With
@@ -215,7 +213,6 @@ pxError:
         'finall version: 2013-04-01
 
         Dim loWEB As Object
-        Dim lsUrl2 As String
         Dim lsData As String
         Dim lsTable As String
         Dim loNewSheet As Object
@@ -236,9 +233,8 @@ pxError:
         If lbDebug Then MsgBox("mInternet.pGetTable.nr=" & liTableNo)
 
         Dim liStartPosition As Integer, liEndPosition As Integer
-        lsUrl2 = lsUrl
         loWEB = CreateObject("MSXML2.XMLHTTP") ' Visual basic 6 late bind
-        loWEB.Open("GET", lsUrl2, False)
+        loWEB.Open("GET", lsUrl, False)
         loWEB.send
 
         lsData = loWEB.responseText

@@ -264,7 +264,6 @@ L1:
 
     Public Function FGetArgsFromQuery(ByVal liArgNo As Integer) As String
         Dim lsArg1 As String
-        Dim lsArg2 As String
         Dim lsConnectionString As String
         Dim lsSelect As String
         Dim lsDBQ As String
@@ -292,8 +291,7 @@ L1:
             lsArg1 = Replace(lsConnectionString, "; *.", "xxxxxxxxxx")
             lsArg1 = Replace(lsArg1, ";", ";" & vbCrLf)
             lsArg1 = Replace(lsArg1, "xxxxxxxxxx", "; *.")
-            lsArg2 = .sql
-            lsSelect = lsArg2
+            lsSelect = .sql
             lsDBQ = FGetParValue("DBQ", lsArg1, ";")
             'If Excel file is a source, the SQL would start with excel sheet info:
             'SELECT `sheet1$`.Name, `SHEET1$`.Height FROM `..\..\sheetfile.xls`.`sheet1$` sheet1

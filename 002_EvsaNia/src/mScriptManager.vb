@@ -56,7 +56,6 @@ Module mScriptManager
                                  lsCommand As String, lsParameters As String)
         Dim ldCurrentDateTime As DateTime = DateTime.Now
         Dim ldDate As Date = New Date(ldCurrentDateTime.Year, ldCurrentDateTime.Month, ldCurrentDateTime.Day, 0, 0, 0, 59)
-        Dim pvNextEndOfminuteObj As Object
         Dim liAfterSeconds As Long
         Dim lsRestartJobs, lsByUser, lsText, lsFormat As String
         Dim lsRestartFromByUser As String = ""
@@ -162,7 +161,7 @@ Module mScriptManager
                     ' The OnTime macro is called only while piRestartJobCount is at most 1, and
                     ' each call raises the count.
                     If piRestartJobCount <= 1 Then
-                        pvNextEndOfminuteObj = poExcelApp.Run("'EvsaNia.xlam'!EvsaNiaOnTimeStart")
+                        poExcelApp.Run("'EvsaNia.xlam'!EvsaNiaOnTimeStart")
                         piRestartJobCount = piRestartJobCount + 1
                     End If
                     lsByUser = FGetParValue("ByUser", lsParameters, ";")

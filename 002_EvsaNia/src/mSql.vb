@@ -26,7 +26,6 @@ Err_:
 
     Public Sub PSqlCommands(ByVal PustyArgument As String, ByVal lsObject As String, ByVal lsCommand As String, ByVal lsParameters As String)
         Dim lsMethod As String = ""
-        Dim lsConnString As String = ""
         Dim LsSaveAsXml As String = ""
         Dim lbSqlCommandExec As Boolean = False
         Dim lbInfoShow As Boolean = False
@@ -75,9 +74,8 @@ Err_:
                 Call PExecuteSqlAdoDb("", lsObject, lsCommand)
             Else
                 lsObject = FCorrectShortConnString(lsObject, False)
-                lsConnString = _
+                psErrorText = _
                     poExcelApp.Run("'EvsaNia.xlam'!AdoDbConnExecute", lsObject, lsCommand)
-                psErrorText = lsConnString
             End If
         Else
             If lbSqlCommandExec = False Then
@@ -541,7 +539,6 @@ Exit_:
         Dim lsSnn As String = ""
         Dim lsSAXF As String        'SaveAsXml  Fully Qualified
         Dim lsClear As String = ""
-        Dim lsRetC As String = ""   'Result from AddIn
         Dim lbDebug As Boolean = False
         Dim llCalcState As Object
 
@@ -649,9 +646,8 @@ Exit_:
         End If
 
         On Error GoTo Err_4
-        lsRetC = _
-            CType(poExcelApp.Run("'EvsaNia.xlam'!AdoDbIntoASheet", lsConnStr, lsQueryText, lsWorkbookName, lsWorksheetName, lsRangeName, lsSnn, lsSAXF), String)
-        psErrorText = lsRetC
+        psErrorText = _
+            poExcelApp.Run("'EvsaNia.xlam'!AdoDbIntoASheet", lsConnStr, lsQueryText, lsWorkbookName, lsWorksheetName, lsRangeName, lsSnn, lsSAXF)
         GoTo Exit_
 
 Err_:

@@ -92,9 +92,8 @@ Module nInterface
         DodajMenuPPM("Column")
         DodajMenuPPM("Row")
         DodajMenuArkuszPPM()
-        Dim lcExcelApp As Excel.Application = poExcelApp
         Dim lcontextMenue
-        With lcExcelApp
+        With poExcelApp
             lcontextMenue = .CommandBars("PivotTable Context Menu")
             With lcontextMenue.Controls.Add(Type:=msoControlPopup, _
                     Before:=lcontextMenue.Controls.Count + 1, _
@@ -147,7 +146,7 @@ Module nInterface
                     End With
                 End With
             End If
-            lcExcelApp.StatusBar = ""
+            .StatusBar = ""
         End With
         ' Keeps the normal path from falling into the error label.
         Exit Sub

@@ -133,7 +133,7 @@ L0:
         If MsgBox(FMB(), vbQuestion + vbYesNo, psApplSelbezaName) = vbYes Then
             ' Emptied before FSetEvsaNiaDB() is called. The object it returns is not used.
             psVariablesFromUser = ""
-            Dim lEDB As Object = FSetEvsaNiaDB()
+            FSetEvsaNiaDB()
         End If
     End Sub
 
@@ -205,7 +205,6 @@ L0:
         Dim lvNew As Object 'Zawartość do komórki
         Dim lvPos As Object 'Pozycja ]
 
-        Dim loActiveCell As Object = poExcelApp.ActiveCell
         lvOrg = poExcelApp.ActiveCell.Address(External:=True)
 
         psEN = "Select a range"
@@ -233,10 +232,9 @@ L0:
             End If
         End If
         lvPos = InStr(1, lvOrg, "]")
-        lvNew = lvOrg
         ' Keeps the text after ']' and restores the opening quote. Example: 'Sheet1'!$A$1, which
         ' is the address sent after F5.
-        lvNew = "'" & Mid(lvNew, InStr(1, lvNew, "]") + 1, 1000)
+        lvNew = "'" & Mid(lvOrg, InStr(1, lvOrg, "]") + 1, 1000)
 
         lvAkt = poExcelApp.ActiveCell.Address(External:=True)
         If InStr(1, lvAkt, "'") = 0 Then
