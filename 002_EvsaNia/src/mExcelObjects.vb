@@ -218,7 +218,7 @@ Module mExcelObjects
             If lsArgument2 <> "" And UCase(lsArgument3) = "PDF" And lsArgument4 <> "" Then
 
                 'pdf
-                poExcelApp.Workbooks(lsArgument1).Sheets(lsArgument2).ExportAsFixedFormat(Type:=0, Filename:=lsArgument4, Quality:=0, IncludeDocProperties:=True, IgnorePrintAreas:=False, OpenAfterPublish:=False)
+                poExcelApp.Workbooks(lsArgument1).Sheets(lsArgument2).ExportAsFixedFormat(Type:=Excel.XlFixedFormatType.xlTypePDF, Filename:=lsArgument4, Quality:=0, IncludeDocProperties:=True, IgnorePrintAreas:=False, OpenAfterPublish:=False)
 
                 psErrorText = "OK"
 

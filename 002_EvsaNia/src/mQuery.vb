@@ -16,8 +16,7 @@ Module mQuery
                "{{/}}Czy potrzebujesz więcej informacji z witryny {{pv1}}?"
         Dim liAnswer As Integer
         liAnswer = MsgBox(FMB(), MsgBoxStyle.Information + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, psApplSelbezaName)
-        ' 6 is the Yes answer.
-        If liAnswer = 6 Then PGoToUrl("http://www.script-tools.example/help", "")
+        If liAnswer = vbYes Then PGoToUrl("http://www.script-tools.example/help", "")
     End Sub
 
 

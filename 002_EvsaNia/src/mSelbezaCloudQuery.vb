@@ -76,7 +76,7 @@ L0:
         With poExcelApp.Sheets("ACQ_PivotTable").PivotTables(1)
             For Each lvGroup In .PivotFields
                 If Not IsError(lvGroup.Position) Then
-                    If lvGroup.orientation > 0 Then 'xlHidden = 0
+                    If lvGroup.orientation > Excel.XlPivotFieldOrientation.xlHidden Then
                         Select Case lvIType
                             Case 1
                                 lvSelect = lvSelect & ", " & FName2Letter(lvGroup.Name, lvData)
@@ -89,7 +89,7 @@ L0:
 
             'If there exists an outside data region (called "DataHierarchy" at MS), make sure that the measurement fields are in the "SELECT" SQL-statement.
             If Not IsError(.DataPivotField.Orientation) Then
-                If .DataPivotField.Orientation <> 0 Then
+                If .DataPivotField.Orientation <> Excel.XlPivotFieldOrientation.xlHidden Then
                     lvSelect = Replace(lvSelect, ", " & .DataPivotField.Name, "") 'Delete it if it is also a group ==> it may be a double group
                 End If
             End If
@@ -105,15 +105,15 @@ L0:
 
                     '6. Now things are getting hard: the 'Functions' need to be translated
                     Select Case lvGroup.LabelRange.PivotField.Function
-                        Case -4157 'xlSum
+                        Case Excel.XlConsolidationFunction.xlSum
                             lvFunction = "SUM"
-                        Case -4112 'xlCount
+                        Case Excel.XlConsolidationFunction.xlCount
                             lvFunction = "COUNT"
-                        Case -4106 'xlAverage
+                        Case Excel.XlConsolidationFunction.xlAverage
                             lvFunction = "AVG"
-                        Case -4136 'xlMax
+                        Case Excel.XlConsolidationFunction.xlMax
                             lvFunction = "MAX"
-                        Case -4139 'xlMin
+                        Case Excel.XlConsolidationFunction.xlMin
                             lvFunction = "MIN"
                     End Select
 
@@ -313,7 +313,7 @@ L0:
         Dim lvPivot
 
         For Each lvPivot In poExcelApp.Sheets("ACQ_PivotTable").PivotTables(1).PivotFields
-            lvPivot.Orientation = 0
+            lvPivot.Orientation = Excel.XlPivotFieldOrientation.xlHidden
         Next
 
     End Sub

@@ -214,9 +214,9 @@ Err_:
         End If
 
         llCalcState = poExcelApp.Calculation
-        ' -4135 switches calculation to manual, so pasting many cells does not trigger a
+        ' Manual calculation means that pasting many cells does not trigger a
         ' recalculation for each write. The old mode is saved first so Exit_ can put it back.
-        poExcelApp.Calculation = -4135  ' Manual
+        poExcelApp.Calculation = Excel.XlCalculation.xlCalculationManual
         On Error GoTo Err_5
 
         lsPasteTo = FGetParValue("PasteTo", lsPars, ";")
@@ -295,7 +295,7 @@ Exit_:
         lrWorkbook = Nothing
         ' Calculation is restored only if it is still manual. A mode changed by other code during
         ' the run is kept. This line is reached on every exit after the mode was saved.
-        If poExcelApp.Calculation = -4135 Then
+        If poExcelApp.Calculation = Excel.XlCalculation.xlCalculationManual Then
             poExcelApp.Calculation = llCalcState
         End If
     End Sub
@@ -339,7 +339,7 @@ Exit_:
         lsConnStr = FCorrectShortConnString(lsConnStr, False)
 
         llCalcState = poExcelApp.Calculation
-        poExcelApp.Calculation = -4135  ' Manual
+        poExcelApp.Calculation = Excel.XlCalculation.xlCalculationManual
 
         On Error GoTo Err_
 
@@ -517,7 +517,7 @@ Exit_:
         lrWorksheet = Nothing
         lrWorkbook = Nothing
 
-        If poExcelApp.Calculation = -4135 Then
+        If poExcelApp.Calculation = Excel.XlCalculation.xlCalculationManual Then
             poExcelApp.Calculation = llCalcState
         End If
     End Sub
@@ -557,7 +557,7 @@ Exit_:
         lsConnStr = FCorrectShortConnString(lsConnStr, False)
 
         llCalcState = poExcelApp.Calculation
-        poExcelApp.Calculation = -4135  ' Manual
+        poExcelApp.Calculation = Excel.XlCalculation.xlCalculationManual
 
         On Error GoTo Err_4
 
@@ -674,7 +674,7 @@ Exit_:
         lrWorksheet = Nothing
         lrWorkbook = Nothing
 
-        If poExcelApp.Calculation = -4135 Then
+        If poExcelApp.Calculation = Excel.XlCalculation.xlCalculationManual Then
             poExcelApp.Calculation = llCalcState
         End If
     End Sub

@@ -243,10 +243,10 @@ L4:
         Dim lbUnpivot As Boolean = False
         Dim lbErrorButton As Boolean = False
 
-        ' The calculation mode is saved and set to manual (-4135) while pasting. Every exit path
+        ' The calculation mode is saved and set to manual while pasting. Every exit path
         ' passes through L4, which restores it.
         lvCalculation = poExcelApp.Calculation
-        poExcelApp.Calculation = -4135
+        poExcelApp.Calculation = Excel.XlCalculation.xlCalculationManual
         lsPasteTo = FGetParValue("PasteTo", lsParameters, ";")
         If lsPasteTo = "" Then lsPasteTo = FGetParValue(">", lsParameters, ";")
 
@@ -393,8 +393,8 @@ L3:
 L4:
         lvWorksheet = Nothing
         ' The saved mode is restored only if the mode is still manual at exit.
-        If poExcelApp.Calculation = -4135 Then
-            poExcelApp.Calculation = CInt(lvCalculation)
+        If poExcelApp.Calculation = Excel.XlCalculation.xlCalculationManual Then
+            poExcelApp.Calculation = lvCalculation
         End If
 
     End Sub

@@ -10,11 +10,11 @@ Module mWord
         psPL = "Biblioteka Selbeza.Word oferuje (obiekt|komenda|parametry):{{/}}" + _
             "{{/}}1. ={{/}}2. (...)" + _
             "{{/}}{{/}}Czy potrzebujesz więcej informacji ze strony internetowej?"
-        Dim lsButton As Integer
-        lsButton = MsgBox(FMB(), MsgBoxStyle.Information + MsgBoxStyle.DefaultButton2 + MsgBoxStyle.YesNo, _
+        Dim liAnswer As Integer
+        liAnswer = MsgBox(FMB(), MsgBoxStyle.Information + MsgBoxStyle.DefaultButton2 + MsgBoxStyle.YesNo, _
             psApplSelbezaName)
-        ' MsgBox returns 6 for Yes, so only a Yes opens the help page.
-        If lsButton = 6 Then PGoToUrl("http://help.example/scripting", "")
+        ' Only a Yes opens the help page.
+        If liAnswer = vbYes Then PGoToUrl("http://help.example/scripting", "")
     End Sub 'PInfo
     ''' <param name="lsObject">Can be something like "[Mail body]"</param>
     ''' <param name="lsParameters">Can be something like "To=...; Title=...; Attachment=..."</param>

@@ -630,9 +630,9 @@ L12:
         Const liIndex As Integer = 1, liWorksheet As Integer = 2, liHyperlink As Integer = 3, liA1 As Integer = 4
         lSelectedSheets = poExcelApp.ActiveWindow.SelectedSheets
 
-        ' 1000000 (&HF4240) is larger than any sheet index, so after the loop this holds the
+        ' 1000000 is larger than any sheet index, so after the loop this holds the
         ' smallest selected index.
-        lDoesFirstGroupElExist = &HF4240 'Wierzę, że jeszcze nie istnieje - aby dotrzeć do niego... (W stosunku do każdego nowego arkusza wartość ta maleje - co wg MS nie przekroczy kiedyś 15-tu cyfr)
+        lDoesFirstGroupElExist = 1000000 'Wierzę, że jeszcze nie istnieje - aby dotrzeć do niego... (W stosunku do każdego nowego arkusza wartość ta maleje - co wg MS nie przekroczy kiedyś 15-tu cyfr)
         lNextGroupElementsIndex = 5
         LastRow = lSelectedSheets.Count 'Last Row Number
         ' Any chart or macro sheet aborts the command before anything is created.

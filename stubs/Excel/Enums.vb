@@ -28,6 +28,8 @@ Namespace Microsoft.Office.Interop.Excel
     Public Enum XlConsolidationFunction
         xlAverage = -4106
         xlCount = -4112
+        xlMax = -4136
+        xlMin = -4139
         xlSum = -4157
     End Enum
     Public Enum XlPivotFieldOrientation
