@@ -318,7 +318,7 @@ Exit_:
         Dim lsWorksheetName As String = ""
         Dim lsRangeName As String = ""
         Dim lsClear As String = ""
-        Dim lsSnn As String = ""
+        Dim lsName As String = ""
         Dim lnI As Integer = 0
         Dim lnDataCountOut As Long = 1
         Dim lbDebug As Boolean = False
@@ -348,10 +348,10 @@ Exit_:
         lsPasteTo = FGetParValue(">", lsPars, ";")
         If lsPasteTo <> "" Then
             lsPasteAt = lsPasteTo
-            lsSnn = lsPasteTo
+            lsName = lsPasteTo
         Else
             lsPasteTo = FGetParValue("PasteTo", lsPars, ";")
-            lsSnn = FGetParValue("Name", lsPars, ";")
+            lsName = FGetParValue("Name", lsPars, ";")
         End If
 
         On Error GoTo Err_1
@@ -467,11 +467,11 @@ Exit_:
             lrWorksheet.range(lrWorksheet.Range(lsRangeName).offset(1, 0), lrWorksheet.Range(lsRangeName).offset(loDataSet.Tables(0).Rows.Count, loDataSet.Tables(0).Columns.Count - 1)).value = lsOutArray
 
             On Error GoTo Err_4
-            If Len(lsSnn) > 0 Then
+            If Len(lsName) > 0 Then
                 ' The loops above leave lnDataCountOut at the row count and lnI at the column
                 ' count, so the loops must run before this line. With 5 rows and 3 columns at B2,
                 ' the name covers B2:D7, which is the header plus all data rows.
-                lrWorksheet.range(lrWorksheet.cells(lrWorksheet.range(lsRangeName).row, lrWorksheet.range(lsRangeName).column), lrWorksheet.cells(lrWorksheet.range(lsRangeName).row + lnDataCountOut, lrWorksheet.range(lsRangeName).column + lnI - 1)).name = lsSnn
+                lrWorksheet.range(lrWorksheet.cells(lrWorksheet.range(lsRangeName).row, lrWorksheet.range(lsRangeName).column), lrWorksheet.cells(lrWorksheet.range(lsRangeName).row + lnDataCountOut, lrWorksheet.range(lsRangeName).column + lnI - 1)).name = lsName
             End If
             On Error GoTo Err_
         End With
@@ -496,14 +496,14 @@ Err_3:
 
 Err_4:
         psInfoText = _
-            "'" & lsSnn & "' is a bad name."
+            "'" & lsName & "' is a bad name."
         Resume Next
 
 ' A bad address stops the paste. Unlike the other fallbacks, this handler jumps to cleanup instead
 ' of resuming.
 Err_5:
         psInfoText = _
-            "$Bad address!: '" & lsSnn & "'"
+            "$Bad address!: '" & lsName & "'"
         GoTo Exit_
 
 Err_:
@@ -536,7 +536,7 @@ Exit_:
         Dim lsRangeName As String = ""
         Dim lnI As Integer = 0
         Dim lnDataCountOut As Long = 1
-        Dim lsSnn As String = ""
+        Dim lsName As String = ""
         Dim lsSAXF As String        'SaveAsXml  Fully Qualified
         Dim lsClear As String = ""
         Dim lbDebug As Boolean = False
@@ -564,10 +564,10 @@ Exit_:
         lsPasteTo = FGetParValue(">", lsPars, ";")
         If lsPasteTo <> "" Then
             lsPasteAt = lsPasteTo
-            lsSnn = lsPasteTo
+            lsName = lsPasteTo
         Else
             lsPasteTo = FGetParValue("PasteTo", lsPars, ";")
-            lsSnn = FGetParValue("Name", lsPars, ";")
+            lsName = FGetParValue("Name", lsPars, ";")
         End If
 
         lsSAXF = FGetParValue("SaveAsXml", lsPars, ";")
@@ -647,7 +647,7 @@ Exit_:
 
         On Error GoTo Err_4
         psErrorText = _
-            poExcelApp.Run("'EvsaNia.xlam'!AdoDbIntoASheet", lsConnStr, lsQueryText, lsWorkbookName, lsWorksheetName, lsRangeName, lsSnn, lsSAXF)
+            poExcelApp.Run("'EvsaNia.xlam'!AdoDbIntoASheet", lsConnStr, lsQueryText, lsWorkbookName, lsWorksheetName, lsRangeName, lsName, lsSAXF)
         GoTo Exit_
 
 Err_:

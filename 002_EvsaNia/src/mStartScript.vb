@@ -264,7 +264,7 @@ Sub PStartScript(ByRef loScriptSheet As Object, Optional ByVal lsParameters As S
             End If
             loScriptSheet.Rows(liLineEnd).font.colorindex = -4105
         Else
-            If UCase(loCommandColumnA) = "INFO" Or UCase(loCommandColumnA) = "INFO" Or UCase(loCommandColumnA) = "INFO" Or UCase(loCommandColumnA) = "INFO" Then
+            If UCase(loCommandColumnA) = "INFO" Then
                 'Info about the library package (if called from its rows)
                 PInfo()
             End If
